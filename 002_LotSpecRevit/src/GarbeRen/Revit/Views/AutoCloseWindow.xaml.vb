@@ -1,0 +1,19 @@
+Imports LotSpec.Revit
+Imports System.Windows
+
+Namespace Global.GarbeRen.Revit.Views
+    Public Class AutoCloseWindow
+        ''' <summary>
+        ''' Closes itself three seconds after loading through the OK path, so DialogResult is True.
+        ''' </summary>
+        Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+            System.Threading.Thread.Sleep(3000)
+            Button_Click(Nothing, Nothing)
+        End Sub
+
+        Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
+            DialogResult = True
+            Me.Close()
+        End Sub
+    End Class
+End Namespace

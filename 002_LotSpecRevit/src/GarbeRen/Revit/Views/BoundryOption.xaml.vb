@@ -1,0 +1,10 @@
+Imports LotSpec.Revit
+Imports System.Windows
+
+Namespace Global.GarbeRen.Revit.Views
+    ''' <summary>
+    ''' The code-behind adds no members; the canvas is declared only in the XAML.
+    ''' </summary>
+    Public Class BoundryOption
+    End Class
+End Namespace
