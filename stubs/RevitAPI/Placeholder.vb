@@ -1,0 +1,1 @@
+' Stand-in for the Revit API (RevitAPI.dll): see README.

@@ -1,0 +1,1 @@
+' Stand-in for the Revit API (RevitAPIUI.dll): see README.
