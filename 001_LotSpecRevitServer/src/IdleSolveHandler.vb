@@ -41,7 +41,7 @@ Public Class IdleSolveHandler
         End If
 
         ' Only jobs for the solve server are taken. An empty queue does nothing.
-        Dim dnNextJob As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.Solve, diDispatchQueue)
+        Dim dnNextJob As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.Revit, diDispatchQueue)
         If dnNextJob Is Nothing Then
             Exit Sub
         End If
@@ -56,7 +56,7 @@ Public Class IdleSolveHandler
             ExtApp.thisApp.dpServer.IsProcessing = True
             ExtApp.thisApp.dpServer.Focus()
 
-            If dnNextJob.JobType = JobType.Project Then
+            If dnNextJob.JobType = JobType.SolveProject Then
 
                 Dim sSolvedFiles As New List(Of String)
 
@@ -154,7 +154,7 @@ Public Class IdleSolveHandler
                 End If
 
                 ' The solved folder sits beside lotspec.xml.
-                Dim diSolvedFolder As New DirectoryInfo(fiProjectFile.Directory.FullName & "\" & LotSpecDefaults.SolvedCategory)
+                Dim diSolvedFolder As New DirectoryInfo(fiProjectFile.Directory.FullName & "\" & Common.LotSpecDefaults.SolvedCategory)
                 If Not diSolvedFolder.Exists Then
                     diSolvedFolder.Create()
                 End If
@@ -168,7 +168,7 @@ Public Class IdleSolveHandler
                     pfTmp.SourceFilePath = dnNextJob.JobDirectory.FullName & "\" & pfTmp.FileName & ".rvt"
                     'This is the Project file in the SOLVED folder for the directory
                     If String.IsNullOrEmpty(pfTmp.SolvedFileName) Then pfTmp.SolvedFileName = pfTmp.FileName
-                    pfTmp.SolvedFilePath = diSolvedFolder.FullName & "\" & pfTmp.SolvedFileName & LotSpecDefaults.SolvedExtension & ".rvt"
+                    pfTmp.SolvedFilePath = diSolvedFolder.FullName & "\" & pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension & ".rvt"
                 Next
                 Try
                     For Each pfTmp As ProjectFile In pfProjectFiles
@@ -184,7 +184,7 @@ Public Class IdleSolveHandler
                             End If
                         End If
 
-                        Dim fiSolvedProject As New FileInfo(diSolvedFolder.FullName & "\" & pfTmp.SolvedFileName & LotSpecDefaults.SolvedExtension & ".rvt")
+                        Dim fiSolvedProject As New FileInfo(diSolvedFolder.FullName & "\" & pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension & ".rvt")
 
                         Try
                             Dim fiRvtTmp As New FileInfo(pfTmp.SourceFilePath)
@@ -225,8 +225,8 @@ Public Class IdleSolveHandler
                                     ' The solved suffix is stripped so that a link to either the
                                     ' raw or the solved file matches the project file list. The
                                     ' match ignores case.
-                                    If sTrkFile.EndsWith(LotSpecDefaults.SolvedExtension) Then
-                                        sTrkFile = sTrkFile.Substring(0, sTrkFile.LastIndexOf(LotSpecDefaults.SolvedExtension))
+                                    If sTrkFile.EndsWith(Common.LotSpecDefaults.SolvedExtension) Then
+                                        sTrkFile = sTrkFile.Substring(0, sTrkFile.LastIndexOf(Common.LotSpecDefaults.SolvedExtension))
                                     End If
 
                                     Dim pfTmp2 = From pfTmp3 In pfProjectFiles
@@ -238,10 +238,10 @@ Public Class IdleSolveHandler
                                         ' file name. Otherwise the solved suffix is put before
                                         ' ".rvt", for example "Garage.rvt" becomes "Garage" +
                                         ' SolvedExtension + ".rvt" in the solved folder.
-                                        If sPath.Contains(LotSpecDefaults.SolvedExtension & ".rvt") Then
+                                        If sPath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
                                             sNewPath = diSolvedFolder.FullName & "\" & lk.Name
                                         Else
-                                            sNewPath = diSolvedFolder.FullName & "\" & lk.Name.Replace(".rvt", LotSpecDefaults.SolvedExtension & ".rvt")
+                                            sNewPath = diSolvedFolder.FullName & "\" & lk.Name.Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
                                         End If
 
                                         Try
@@ -411,7 +411,7 @@ Public Class IdleSolveHandler
                                     bFailUseSSL)
                 End Try
 
-            ElseIf dnNextJob.JobType = JobType.OptionSetLot Then
+            ElseIf dnNextJob.JobType = JobType.SolveOptSet Then
 
                 Try
                     Dim sProjFile As String = dnNextJob.LotSpecFile.FullName
@@ -449,11 +449,11 @@ Public Class IdleSolveHandler
                     Next
 
                     'Set Folder path's
-                    Dim diLotSpecProject As DirectoryInfo = LotSpecDefaults.GetProjectDir(sProjFile)
+                    Dim diLotSpecProject As DirectoryInfo = LotSpec.Revit.LotSpecDefaults.GetProjectDir(sProjFile)
                     Dim diOptSetFolder As New DirectoryInfo(diLotSpecProject.FullName &
-                        "\" & LotSpecDefaults.OptionSetsCategory)
+                        "\" & Common.LotSpecDefaults.OptionSetsCategory)
                     Dim diOptSetXrayFolder As New DirectoryInfo(diLotSpecProject.FullName &
-                        "\" & LotSpecDefaults.OptionSetsXrayCategory)
+                        "\" & Common.LotSpecDefaults.OptionSetsXrayCategory)
 
                     ' Sources here come from the LotSpec project folder, not the job folder.
                     For Each pfTmp As ProjectFile In olToSolve
@@ -555,24 +555,24 @@ Public Class IdleSolveHandler
                             If erLinkRef.PathType = PathType.Absolute Then
                                 Dim sPath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(erLinkRef.GetAbsolutePath())
                                 Dim sTrkFile As String = System.IO.Path.GetFileNameWithoutExtension(sPath)
-                                If sTrkFile.EndsWith(LotSpecDefaults.SolvedExtension) Then
-                                    sTrkFile = sTrkFile.Substring(0, sTrkFile.LastIndexOf(LotSpecDefaults.SolvedExtension))
+                                If sTrkFile.EndsWith(Common.LotSpecDefaults.SolvedExtension) Then
+                                    sTrkFile = sTrkFile.Substring(0, sTrkFile.LastIndexOf(Common.LotSpecDefaults.SolvedExtension))
                                 End If
 
                                 Dim pfTmp2 = From pfTmp3 In olSet
                                             Where (pfTmp3.FileName.ToLower = sTrkFile.ToLower) OrElse (pfTmp3.SolvedFileName.ToLower = sTrkFile.ToLower)
                                 If pfTmp2.Count > 0 Then
                                     Dim sNewPath As String = ""
-                                    If sPath.Contains(LotSpecDefaults.SolvedExtension & ".rvt") Then
+                                    If sPath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
                                         If bMirror Then
                                             ' A link to a solved file is redirected to the
                                             ' option-set copy of that file in the same output
                                             ' folder. For example, with code "A1" the solved name
                                             ' of "Garage" becomes "Garage-A1.rvt", or
                                             ' "Garage-M-A1.rvt" when mirrored.
-                                            sNewPath = diOutput.FullName & "\" & lk.Name.Replace(LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & osSet.Code & ".rvt")
+                                            sNewPath = diOutput.FullName & "\" & lk.Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & osSet.Code & ".rvt")
                                         Else
-                                            sNewPath = diOutput.FullName & "\" & lk.Name.Replace(LotSpecDefaults.SolvedExtension & ".rvt", "-" & osSet.Code & ".rvt")
+                                            sNewPath = diOutput.FullName & "\" & lk.Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-" & osSet.Code & ".rvt")
                                         End If
                                     Else
                                         If bMirror Then
@@ -633,7 +633,7 @@ Public Class IdleSolveHandler
                                 ' The purge list is filled by GetPurgeableElements. A failure
                                 ' anywhere in the purge is ignored and the model continues
                                 ' unpurged.
-                                If PurgeTool.GetPurgeableElements(docSolved, listIds) Then
+                                If PurgeTools.GetPurgeableElements(docSolved, listIds) Then
                                     If listIds.Count > 0 Then
                                         Using trans As New Transaction(docSolved, "Purge Unused")
                                             trans.Start()

@@ -1,7 +1,7 @@
 Imports Autodesk.Revit.DB
 Imports LotSpec.Revit.Enums
 Imports LotSpec.Revit.Models
-Public Module AutoDimTools
+Partial Public Module AutoDimTools
 
 #Region "Private Methods"
 

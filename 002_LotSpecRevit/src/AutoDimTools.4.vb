@@ -629,4 +629,21 @@ SkipDetailLine:
         End If
     End Sub
 #End Region
+
+    ' One bay between two consecutive wall ticks: tells which opening ticks fall strictly inside it,
+    ' along X for front/back sides and along Y (_LH) for left/right sides.
+    Private Class dh
+        Public crv1 As DetailCurve
+        Public crv2 As DetailCurve
+
+        Public Function isOldWall(c As DetailCurve) As Boolean
+            Dim x = c.GeometryCurve.GetEndPoint(0).X
+            Return x > crv1.GeometryCurve.GetEndPoint(0).X AndAlso x < crv2.GeometryCurve.GetEndPoint(0).X
+        End Function
+
+        Public Function isOldWall_LH(c As DetailCurve) As Boolean
+            Dim y = c.GeometryCurve.GetEndPoint(0).Y
+            Return y > crv1.GeometryCurve.GetEndPoint(0).Y AndAlso y < crv2.GeometryCurve.GetEndPoint(0).Y
+        End Function
+    End Class
 End Module

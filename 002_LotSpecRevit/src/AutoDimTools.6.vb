@@ -480,4 +480,9 @@ Partial Public Module AutoDimTools
         Next
     End Sub
 
+    ' A detail line or spline marked with interior auto-dimension line data.
+    Private Function IsIntAutoDimLine(ce As CurveElement) As Boolean
+        Return (TypeOf ce Is DetailNurbSpline OrElse TypeOf ce Is DetailCurve) AndAlso ce.GetEntity(MySchemas.InteriorAutoDimLineSchema).IsValid
+    End Function
+
 End Module

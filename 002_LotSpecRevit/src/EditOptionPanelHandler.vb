@@ -27,7 +27,7 @@ Public Class EditOptionPanelHandler
 			Call RefreshMainPage(doc)
 			Call LotSpec.Revit.ProjectTools.FindReplaceOptionRules(app, Me.FindRule, Me.ReplaceRule)
 		ElseIf request = EditOptionsPanelRequest.RenameOptionSet Then
-			Dim LotSpecXmlFile As String = LotSpec.Common.LotSpecDefaults.GetLotSpecXML(doc)
+			Dim LotSpecXmlFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 			Dim thisFileInfo As New System.IO.FileInfo(LotSpecXmlFile)
 
 			' ******************************************
@@ -350,7 +350,7 @@ dryRunDir:
 	''' </summary>
 	Public Sub RefreshMainPage(ByVal doc As Autodesk.Revit.DB.Document)
 
-		Dim LotSpecXmlFile As String = LotSpec.Common.LotSpecDefaults.GetLotSpecXML(doc)
+		Dim LotSpecXmlFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 		If Not System.IO.File.Exists(LotSpecXmlFile) Then LotSpecXmlFile = ""
 
 		dpEditOptions.lspecFile = LotSpecXmlFile

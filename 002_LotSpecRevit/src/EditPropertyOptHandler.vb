@@ -126,7 +126,7 @@ Public Class EditPropertyOptHandler
     End If
   End Sub
 
-  Public Function GetName() As String
+  Public Function GetName() As String Implements IExternalEventHandler.GetName
 
     Return Nothing
 

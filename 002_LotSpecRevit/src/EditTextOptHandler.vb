@@ -124,7 +124,7 @@ Public Class EditTextOptHandler
     End Using
   End Sub
 
-  Public Function GetName() As String
+  Public Function GetName() As String Implements IExternalEventHandler.GetName
 
     Return Nothing
 

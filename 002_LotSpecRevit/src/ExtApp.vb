@@ -264,7 +264,7 @@ Public Class ExtApp
         Dim tempPaneGuid As String = "{" & e.PaneId.Guid.ToString().ToLower & "}"
         ' Any visibility change of the server pane, whether shown or hidden, stops the server.
         ' Changes to other panes are ignored.
-        If tempPaneGuid = Common.LotSpecDefaults.ServerPaletteId.ToLower Then
+        If tempPaneGuid = LotSpecDefaults.ServerPaletteId.ToLower Then
             ServerPanel.StopServer()
         End If
     End Sub
@@ -309,7 +309,7 @@ Public Class ExtApp
             Dim eeOptionsPanelGUI As ExternalEvent = ExternalEvent.Create(editOptionPanelHandler)
             EditOptionsPanel.m_Handler = editOptionPanelHandler
             EditOptionsPanel.m_ExEvent = eeOptionsPanelGUI
-            Dim id As New DockablePaneId(New Guid(Common.LotSpecDefaults.EditOptionsPaletteId))
+            Dim id As New DockablePaneId(New Guid(LotSpecDefaults.EditOptionsPaletteId))
             uiapp.RegisterDockablePane(id, "Options Palette", EditOptionsPanel)
         Catch ex As Exception
 
@@ -321,7 +321,7 @@ Public Class ExtApp
             Dim eeQuickSheetsGUI As ExternalEvent = ExternalEvent.Create(quickSheetsHandler)
             QuickSheetsPanel.m_Handler = quickSheetsHandler
             QuickSheetsPanel.m_ExEvent = eeQuickSheetsGUI
-            Dim id As New DockablePaneId(New Guid(Common.LotSpecDefaults.QuickSheetsPaletteId))
+            Dim id As New DockablePaneId(New Guid(LotSpecDefaults.QuickSheetsPaletteId))
             uiapp.RegisterDockablePane(id, "Quick Sheets", QuickSheetsPanel)
         Catch ex As Exception
 
@@ -336,7 +336,7 @@ Public Class ExtApp
                 Dim eeServerPanelGUI As ExternalEvent = ExternalEvent.Create(serverPanelHandler)
                 ServerPanel.m_Handler = serverPanelHandler
                 ServerPanel.m_ExEvent = eeServerPanelGUI
-                Dim id As New DockablePaneId(New Guid(Common.LotSpecDefaults.ServerPaletteId))
+                Dim id As New DockablePaneId(New Guid(LotSpecDefaults.ServerPaletteId))
                 uiapp.RegisterDockablePane(id, "LotSpec Server", ServerPanel)
             End If
         Catch ex As Exception
@@ -351,7 +351,7 @@ Public Class ExtApp
     ''' </summary>
     Public Sub HideLotSpecPanels(uiapp As UIApplication)
         Try
-            Dim dockPaneId = New DockablePaneId(New Guid(Common.LotSpecDefaults.EditOptionsPaletteId))
+            Dim dockPaneId = New DockablePaneId(New Guid(LotSpecDefaults.EditOptionsPaletteId))
             Dim dockPane = uiapp.GetDockablePane(dockPaneId)
             dockPane.Hide()
         Catch ex As Exception
@@ -359,7 +359,7 @@ Public Class ExtApp
         End Try
 
         Try
-            Dim dockPaneId = New DockablePaneId(New Guid(Common.LotSpecDefaults.QuickSheetsPaletteId))
+            Dim dockPaneId = New DockablePaneId(New Guid(LotSpecDefaults.QuickSheetsPaletteId))
             Dim dockPane = uiapp.GetDockablePane(dockPaneId)
             dockPane.Hide()
         Catch ex As Exception
@@ -367,7 +367,7 @@ Public Class ExtApp
         End Try
 
         Try
-            Dim dockPaneId = New DockablePaneId(New Guid(Common.LotSpecDefaults.ServerPaletteId))
+            Dim dockPaneId = New DockablePaneId(New Guid(LotSpecDefaults.ServerPaletteId))
             Dim dockPane = uiapp.GetDockablePane(dockPaneId)
             dockPane.Hide()
         Catch ex As Exception
@@ -1096,7 +1096,7 @@ Public Class ExtApp
         Dim doc As Document = uidoc.Document
         ' The option file path is taken from the active document and handed to the browser
         ' before it loads its data.
-        Dim lspecFile As String = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        Dim lspecFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 
         Dim ob As New Views.OptionBrowser()
         ob.lspecFile = lspecFile
@@ -1125,7 +1125,7 @@ Public Class ExtApp
     Public Sub ShowBatchOptionBrowser(uiapp As UIApplication)
         Dim uidoc As UIDocument = uiapp.ActiveUIDocument
         Dim doc As Document = uidoc.Document
-        Dim lspecFile As String = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        Dim lspecFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 
         Dim bob As New Views.BatchOptionBrowser()
         bob.lspecFile = lspecFile
@@ -1177,7 +1177,7 @@ Public Class ExtApp
         EditObjectOpt = New Views.EditObjectOpt(doc.ActiveView)
         EditObjectOpt.EditOpt = EditOpt
         ' OriginalOpt is read from the element's stored option rather than taken from EditOpt.
-        EditObjectOpt.OriginalOpt = Models.OptionTools.GetObjectOption(EditOpt.Elem)
+        EditObjectOpt.OriginalOpt = OptionTools.GetObjectOption(EditOpt.Elem)
         ' The count shown comes from EditOpt.Elems, not from the current selection.
         EditObjectOpt.SelElemCount = EditOpt.Elems.Count
 
@@ -1187,7 +1187,7 @@ Public Class ExtApp
         'Register event handler object and external event with form class.
         EditObjectOpt.m_Handler = ObjectOptionHandler
         EditObjectOpt.m_ExEvent = eeObjectOption
-        EditObjectOpt.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditObjectOpt.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditObjectOpt)
@@ -1197,7 +1197,7 @@ Public Class ExtApp
     Public Sub ShowEditIntAutoDimLineDialog(uiapp As UIApplication, iadl As Models.IntAutoDimLine)
         Dim uidoc As UIDocument = uiapp.ActiveUIDocument
         Dim doc As Document = uidoc.Document
-        Dim lspecFile As String = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        Dim lspecFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 
         EditIntAutoDimLine = New Views.EditIntAutoDimLine(doc.ActiveView)
         EditIntAutoDimLine.IntAutoDimLine = iadl
@@ -1253,13 +1253,13 @@ Public Class ExtApp
     Public Sub ShowEditIntAutoDimWallOverrideDialog(uiapp As UIApplication, IntAutoDimWallOverride As Models.IntAutoDimWallOverride)
         Dim uidoc As UIDocument = uiapp.ActiveUIDocument
         Dim doc As Document = uidoc.Document
-        Dim lspecFile As String = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        Dim lspecFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 
         EditIntAutoDimWallOverride = New Views.EditIntAutoDimWallOverride(doc.ActiveView)
         EditIntAutoDimWallOverride.IntAutoDimWallOverride = IntAutoDimWallOverride
         ' The original is read from the element's stored wall override. Only the edited copy
         ' is prepared with the document below.
-        EditIntAutoDimWallOverride.OriginalIntAutoDimWallOverride = Models.AutoDimTools.GetIntAutoDimWallOverride(IntAutoDimWallOverride.Elem)
+        EditIntAutoDimWallOverride.OriginalIntAutoDimWallOverride = AutoDimTools.GetIntAutoDimWallOverride(IntAutoDimWallOverride.Elem)
         EditIntAutoDimWallOverride.SelElemCount = IntAutoDimWallOverride.Elems.Count
         EditIntAutoDimWallOverride.PrepareForEdit(doc)
 
@@ -1304,7 +1304,7 @@ Public Class ExtApp
 
         EditTransformOpt = New Views.EditTransformOpt(doc.ActiveView)
         EditTransformOpt.EditOpt = EditOpt
-        EditTransformOpt.OriginalOpt = Models.OptionTools.GetTransformOption(doc, EditOpt.Elem)
+        EditTransformOpt.OriginalOpt = OptionTools.GetTransformOption(doc, EditOpt.Elem)
         ' Conditions(0) needs at least one condition. An empty list throws here, after the
         ' field already holds the new window but before it is shown.
         EditTransformOpt.SelCond = EditOpt.Conditions(0)
@@ -1317,7 +1317,7 @@ Public Class ExtApp
         EditTransformOpt.EditOpt.m_Handler = TransOptionHandler
         EditTransformOpt.EditOpt.m_ExEvent = eeTransOption
 
-        EditTransformOpt.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditTransformOpt.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditTransformOpt)
@@ -1354,7 +1354,7 @@ Public Class ExtApp
 
         EditExtOpeningAutoDim = New Views.EditExtOpeningAutoDim()
         EditExtOpeningAutoDim.EditOpt = EditOpt
-        EditExtOpeningAutoDim.OriginalOpt = Models.AutoDimTools.GetExtOpeningAutoDim(doc, EditOpt.Elem)
+        EditExtOpeningAutoDim.OriginalOpt = AutoDimTools.GetExtOpeningAutoDim(doc, EditOpt.Elem)
         EditExtOpeningAutoDim.OriginalOpt.PrepareForEdit(doc)
         ' The first condition is selected initially, so at least one condition is required.
         EditExtOpeningAutoDim.SelCond = EditOpt.Conditions(0)
@@ -1367,7 +1367,7 @@ Public Class ExtApp
         EditExtOpeningAutoDim.EditOpt.m_Handler = ExtOpeningADHandler
         EditExtOpeningAutoDim.EditOpt.m_ExEvent = eeExtOpeningAutoDim
 
-        EditExtOpeningAutoDim.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditExtOpeningAutoDim.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditExtOpeningAutoDim)
@@ -1417,7 +1417,7 @@ Public Class ExtApp
         EditPropertyOpt.EditOpt.SelCond = EditOpt.Conditions(0)
         EditPropertyOpt.SelElemCount = EditOpt.Elems.Count
 
-        EditPropertyOpt.OriginalOpt = Models.OptionTools.GetPropertyOption(doc, EditOpt.Elem, False)
+        EditPropertyOpt.OriginalOpt = OptionTools.GetPropertyOption(doc, EditOpt.Elem, False)
         EditPropertyOpt.OriginalOpt.PrepareForEdit(doc)
 
         Dim PropertyOptionHandler As New EditPropertyOptHandler
@@ -1427,7 +1427,7 @@ Public Class ExtApp
         EditPropertyOpt.EditOpt.m_Handler = PropertyOptionHandler
         EditPropertyOpt.EditOpt.m_ExEvent = eeObjectOption
 
-        EditPropertyOpt.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditPropertyOpt.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditPropertyOpt)
@@ -1461,7 +1461,7 @@ Public Class ExtApp
 
         EditTextOpt = New Views.EditTextOpt(doc.ActiveView)
         EditTextOpt.EditOpt = EditOpt
-        EditTextOpt.OriginalOpt = Models.OptionTools.GetTextOption(doc, EditOpt.Elem)
+        EditTextOpt.OriginalOpt = OptionTools.GetTextOption(doc, EditOpt.Elem)
         ' The selected condition starts as the first one, so at least one condition is
         ' required.
         EditTextOpt.EditOpt.SelCond = EditOpt.Conditions(0)
@@ -1474,7 +1474,7 @@ Public Class ExtApp
         EditTextOpt.EditOpt.m_Handler = TextOptionHandler
         EditTextOpt.EditOpt.m_ExEvent = eeTextOption
 
-        EditTextOpt.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditTextOpt.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditTextOpt)
@@ -1518,10 +1518,10 @@ Public Class ExtApp
         ' replaces that object. OriginalScopeBoxOpt then comes from a second call rather than
         ' the same object. When nothing is stored, OriginalScopeBoxOpt is not set.
         EditScopeBoxOpt.ScopeBoxOpt.ScopeBox = sb
-        Dim tmpScopeBoxOpt = Models.OptionTools.GetScopeBoxOptionForEdit(doc, sb)
+        Dim tmpScopeBoxOpt = OptionTools.GetScopeBoxOptionForEdit(doc, sb)
         If Not tmpScopeBoxOpt Is Nothing Then
             EditScopeBoxOpt.ScopeBoxOpt = tmpScopeBoxOpt
-            EditScopeBoxOpt.OriginalScopeBoxOpt = Models.OptionTools.GetScopeBoxOptionForEdit(doc, sb)
+            EditScopeBoxOpt.OriginalScopeBoxOpt = OptionTools.GetScopeBoxOptionForEdit(doc, sb)
         End If
 
         Dim ScopeBoxOptionHandler As New EditScopeBoxOptHandler
@@ -1531,7 +1531,7 @@ Public Class ExtApp
         EditScopeBoxOpt.ScopeBoxOpt.m_Handler = ScopeBoxOptionHandler
         EditScopeBoxOpt.ScopeBoxOpt.m_ExEvent = eeScopeBoxOption
 
-        EditScopeBoxOpt.lspecFile = Common.LotSpecDefaults.GetLotSpecXML(doc)
+        EditScopeBoxOpt.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
         'Show the window
         Dim hw As New System.Windows.Interop.WindowInteropHelper(EditScopeBoxOpt)

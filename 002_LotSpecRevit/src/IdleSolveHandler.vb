@@ -54,7 +54,7 @@ Public Class IdleSolveHandler
                 Dim lotspecFile As String = dnJob.JobDirectory.FullName & "\lotspec.xml"
                 fiLotSpecFile = New IO.FileInfo(lotspecFile)
 
-                Dim psCurrent As Models.ProjectSettings = LotSpecXml.GetProjectSettings(lotspecFile)
+                Dim psCurrent As Common.Models.ProjectSettings = LotSpecXml.GetProjectSettings(lotspecFile)
                 Dim xmlDispatchNote As XDocument = XDocument.Load(dnJob.JobFile.FullName)
                 Dim strJobName As String = xmlDispatchNote.Root.Attribute("JobName").Value
                 Dim bolCreateDWF As Boolean = False
@@ -94,11 +94,11 @@ Public Class IdleSolveHandler
                 End If
 
                 'create selected option list
-                Dim optsels As New List(Of Models.OptSel)
+                Dim optsels As New List(Of Common.Models.OptSel)
                 ' The note must have an Options element. If it is missing, this throws outside the
                 ' inner Try, and the job fails through the outer handler without an e-mail.
                 For Each optionItem As XElement In xmlDispatchNote.Root.Element("Options").Elements
-                    Dim os As Models.OptSel = LotSpecXml.GetOptSel(lotspecFile, New OptSel(optionItem.Value, ""), True)
+                    Dim os As Common.Models.OptSel = LotSpecXml.GetOptSel(lotspecFile, New OptSel(optionItem.Value, ""), True)
                     If Not os Is Nothing Then optsels.Add(os)
                 Next
 
@@ -129,7 +129,7 @@ Public Class IdleSolveHandler
                 Dim bolMirrorPlan As Boolean = CBool(xmlDispatchNote.Root.Attribute("MirrorPlan").Value)
                 If bolMirrorPlan Then optsels.Add(New OptSel("MIRROR", ""))
 
-                Dim diDefaultSolveSaveLocation As New IO.DirectoryInfo(String.Format("{0}\{1}", fiLotSpecFile.Directory.FullName, LotSpecDefaults.SolvedCategory))
+                Dim diDefaultSolveSaveLocation As New IO.DirectoryInfo(String.Format("{0}\{1}", fiLotSpecFile.Directory.FullName, Common.LotSpecDefaults.SolvedCategory))
                 If Not diDefaultSolveSaveLocation.Exists Then diDefaultSolveSaveLocation.Create()
 
 
@@ -139,7 +139,7 @@ Public Class IdleSolveHandler
                     If String.IsNullOrEmpty(pf.SolvedFileName) Then pf.SolvedFileName = pf.FileName
                     ' Solved copies go to the solved category folder beside lotspec.xml, named
                     ' SolvedFileName (or FileName when empty) & SolvedExtension & ".rvt".
-                    pf.SolvedFilePath = diDefaultSolveSaveLocation.FullName & "\" & pf.SolvedFileName & LotSpecDefaults.SolvedExtension & ".rvt"
+                    pf.SolvedFilePath = diDefaultSolveSaveLocation.FullName & "\" & pf.SolvedFileName & Common.LotSpecDefaults.SolvedExtension & ".rvt"
                 Next
 
                 ' Any exception that escapes the per-file loop fails the job and sends the failure
@@ -161,7 +161,7 @@ Public Class IdleSolveHandler
                         End If
 
                         'Copy project file to solved Dir
-                        Dim fiRevitFileSolvedLocation = New IO.FileInfo(diDefaultSolveSaveLocation.FullName & "\" & pfTmp.SolvedFileName & LotSpecDefaults.SolvedExtension & ".rvt")
+                        Dim fiRevitFileSolvedLocation = New IO.FileInfo(diDefaultSolveSaveLocation.FullName & "\" & pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension & ".rvt")
                         Try
                             Dim fiRevitFileLocal = New IO.FileInfo(pfTmp.SourceFilePath)
                             ' The source model is overwritten onto the solved path, so each run
@@ -209,8 +209,8 @@ Public Class IdleSolveHandler
                                         ' entry. For example, "Garage" followed by SolvedExtension
                                         ' matches a project whose FileName is "Garage". The match
                                         ' ignores case.
-                                        If strLinkedModelFileName.EndsWith(LotSpecDefaults.SolvedExtension) Then
-                                            strLinkedModelFileName = strLinkedModelFileName.Substring(0, strLinkedModelFileName.LastIndexOf(LotSpecDefaults.SolvedExtension))
+                                        If strLinkedModelFileName.EndsWith(Common.LotSpecDefaults.SolvedExtension) Then
+                                            strLinkedModelFileName = strLinkedModelFileName.Substring(0, strLinkedModelFileName.LastIndexOf(Common.LotSpecDefaults.SolvedExtension))
                                         End If
 
                                         ' Links are matched against every project in lotspec.xml,
@@ -226,10 +226,10 @@ Public Class IdleSolveHandler
                                             ' A link already pointing at a solved file keeps its
                                             ' name. Otherwise ".rvt" becomes SolvedExtension &
                                             ' ".rvt", so both cases resolve to the solved folder.
-                                            If strLinkedModelFilePath.Contains(LotSpecDefaults.SolvedExtension & ".rvt") Then
+                                            If strLinkedModelFilePath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
                                                 strSolvedPath = diDefaultSolveSaveLocation.FullName & "\" & rli.Name()
                                             Else
-                                                strSolvedPath = diDefaultSolveSaveLocation.FullName & "\" & rli.Name().Replace(".rvt", LotSpecDefaults.SolvedExtension & ".rvt")
+                                                strSolvedPath = diDefaultSolveSaveLocation.FullName & "\" & rli.Name().Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
                                             End If
                                             'when using loadfrom, no backups are made of previous file since it is not in a workset...this is a workaround
                                             Try
@@ -254,7 +254,7 @@ Public Class IdleSolveHandler
                             ' written.
                             If eidLocal Is Nothing OrElse eidLocal = ElementId.InvalidElementId Then
                                 ExtApp.thisApp.sl.Failed = True
-                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage("", "Primary Solve View not found."))
+                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage("", "Primary Solve View not found."))
                             Else
                                 'set active view
                                 Dim fvpCollector As New FilteredElementCollector(doc)
@@ -325,7 +325,7 @@ Public Class IdleSolveHandler
                                         End If
                                     End If
                                 Catch ex As Exception
-                                    ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.StackTrace, "Error exporting X-Ray : " & ex.Message))
+                                    ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error exporting X-Ray : " & ex.Message))
                                 End Try
 
                                 'export FBX views
@@ -343,7 +343,7 @@ Public Class IdleSolveHandler
 
                         Catch ex As Exception
                             ExtApp.thisApp.sl.Failed = True
-                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.Message, "Unexpected failure."))
+                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.Message, "Unexpected failure."))
                         End Try
 
                         'update solve history
@@ -415,17 +415,17 @@ Public Class IdleSolveHandler
                 End Try
 
             ' *** LOTSPEC OPTIONSET PROJECT JOB ***
-            ElseIf dnJob.JobType = JobType.OptionSets Then
+            ElseIf dnJob.JobType = JobType.SolveOptSet Then
                 Try
                     Dim strLotSpecFilePath As String = dnJob.LotSpecFile.FullName
-                    Dim psCurrent As Models.ProjectSettings = LotSpecXml.GetProjectSettings(strLotSpecFilePath)
+                    Dim psCurrent As Common.Models.ProjectSettings = LotSpecXml.GetProjectSettings(strLotSpecFilePath)
                     Dim bolCreateXray As Boolean = dnJob.ExportXray
                     Dim bolCreateIFC As Boolean = dnJob.ExportIFC
                     Dim bolCreateFBX As Boolean = dnJob.ExportFBX
                     Dim bolMirrorPlan As Boolean = dnJob.MirrorPlan
                     Dim bolExecuteRoutines As Boolean = dnJob.ExecuteRoutines
                     'get optset
-                    Dim osCurrent As Models.OptSet = LotSpecXml.GetOptSet(strLotSpecFilePath, New Models.OptSet(dnJob.JobName, ""), True)
+                    Dim osCurrent As Common.Models.OptSet = LotSpecXml.GetOptSet(strLotSpecFilePath, New Common.Models.OptSet(dnJob.JobName, ""), True)
                     Dim lfProjectFiles As List(Of ProjectFile) = SettingTools.GetProjectFiles(strLotSpecFilePath)
                     Dim lfDispatchProjectFiles As New List(Of ProjectFile)
                     Dim vmList As New List(Of Models.ViewModel)
@@ -446,8 +446,8 @@ Public Class IdleSolveHandler
                     Next
 
                     Dim diProjectFolder As IO.DirectoryInfo = LotSpecDefaults.GetProjectDir(strLotSpecFilePath)
-                    Dim diOptionSetFolder As New IO.DirectoryInfo(diProjectFolder.FullName & "\" & LotSpecDefaults.OptionSetsCategory)
-                    Dim diXrayOutputFolder As New IO.DirectoryInfo(diProjectFolder.FullName & "\" & LotSpecDefaults.OptionSetsXrayCategory)
+                    Dim diOptionSetFolder As New IO.DirectoryInfo(diProjectFolder.FullName & "\" & Common.LotSpecDefaults.OptionSetsCategory)
+                    Dim diXrayOutputFolder As New IO.DirectoryInfo(diProjectFolder.FullName & "\" & Common.LotSpecDefaults.OptionSetsXrayCategory)
 
                     ' *** SET RVT PROJECT SOURCE FILE PATHS ***
                     For Each pf As Models.ProjectFile In lfDispatchProjectFiles
@@ -554,8 +554,8 @@ Public Class IdleSolveHandler
                                     'get filename of linked model
                                     Dim strLinkedModelFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(efr.GetAbsolutePath())
                                     Dim strLinkedModelFileName As String = IO.Path.GetFileNameWithoutExtension(strLinkedModelFilePath)
-                                    If strLinkedModelFileName.EndsWith(LotSpecDefaults.SolvedExtension) Then
-                                        strLinkedModelFileName = strLinkedModelFileName.Substring(0, strLinkedModelFileName.LastIndexOf(LotSpecDefaults.SolvedExtension))
+                                    If strLinkedModelFileName.EndsWith(Common.LotSpecDefaults.SolvedExtension) Then
+                                        strLinkedModelFileName = strLinkedModelFileName.Substring(0, strLinkedModelFileName.LastIndexOf(Common.LotSpecDefaults.SolvedExtension))
                                     End If
 
                                     ' Only linked names from the lotspec.xml project list are
@@ -573,11 +573,11 @@ Public Class IdleSolveHandler
                                         ' the option set name. For example, "Garage.rvt" becomes
                                         ' "Garage-OS1.rvt", or "Garage-M-OS1.rvt" when mirrored,
                                         ' in the same folder.
-                                        If strLinkedModelFilePath.Contains(LotSpecDefaults.SolvedExtension & ".rvt") Then
+                                        If strLinkedModelFilePath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
                                             If bolMirrorPlan Then
-                                                strSolvedPath = diSolvedSaveLocation.FullName & "\" & rli.Name().Replace(LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & osCurrent.Code & ".rvt")
+                                                strSolvedPath = diSolvedSaveLocation.FullName & "\" & rli.Name().Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & osCurrent.Code & ".rvt")
                                             Else
-                                                strSolvedPath = diSolvedSaveLocation.FullName & "\" & rli.Name().Replace(LotSpecDefaults.SolvedExtension & ".rvt", "-" & osCurrent.Code & ".rvt")
+                                                strSolvedPath = diSolvedSaveLocation.FullName & "\" & rli.Name().Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-" & osCurrent.Code & ".rvt")
                                             End If
                                         Else
                                             If bolMirrorPlan Then
@@ -605,7 +605,7 @@ Public Class IdleSolveHandler
 
                         If eidLocal Is Nothing OrElse eidLocal = ElementId.InvalidElementId Then
                             ExtApp.thisApp.sl.Failed = True
-                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage("", "Primary Solve View not found."))
+                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage("", "Primary Solve View not found."))
                         Else
                             'set active view
                             Dim fvpCollector As New FilteredElementCollector(doc)
@@ -678,7 +678,7 @@ Public Class IdleSolveHandler
                                     End If
                                 End If
                             Catch ex As Exception
-                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.StackTrace, "Error exporting X-Ray : " & ex.Message))
+                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error exporting X-Ray : " & ex.Message))
                             End Try
 
                             'export FBX views
@@ -705,7 +705,7 @@ Public Class IdleSolveHandler
                                     doc.Save()
                                 End If
                             Catch ex As Exception
-                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.StackTrace, "Error saving solved project : " & ex.Message))
+                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error saving solved project : " & ex.Message))
                             End Try
 
                             If doc.IsWorkshared Then
@@ -833,7 +833,7 @@ Public Class IdleSolveHandler
                 End If
             Next
         Catch ex As Exception
-            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.StackTrace, "Error exporting FBX : " & ex.Message))
+            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error exporting FBX : " & ex.Message))
         End Try
     End Sub
 
@@ -867,7 +867,7 @@ Public Class IdleSolveHandler
             End Using
 
         Catch ex As Exception
-            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Models.FailureMessage(ex.StackTrace, "Error exporting IFC : " & ex.Message))
+            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error exporting IFC : " & ex.Message))
         End Try
     End Sub
 

@@ -1171,7 +1171,7 @@ Public Module OptionLabelTools
             ' When there is an offset line, the exterior orientation is not shown.
             If Not IsNothing(oo.OffsetLineId) AndAlso oo.OffsetLineId <> ElementId.InvalidElementId Then
                 txt = txt & vbCrLf & "w/Offset Line"
-            ElseIf oo.ExteriorOrientation <> Models.IntAutoDimExtOrientation.None Then
+            ElseIf oo.ExteriorOrientation <> Orientation.None Then
                 txt = txt & vbCrLf & "@Exterior " & oo.ExteriorOrientation.ToString
             End If
             Dim pc1 As XYZ

@@ -455,6 +455,25 @@ Public Module OptionTools
         Return opt
     End Function
 
+    ''' <summary>
+    ''' Returns one PropertyOpt for each non-type element carrying the property option entity (in v
+    ''' when given). ExcludeGroups keeps elements outside groups, GroupsOnly those in a group.
+    ''' </summary>
+    Public Function GetPropertyOptions(doc As Document, mode As PropertyOptionCollectMode, Optional v As View = Nothing) As List(Of PropertyOpt)
+        Dim schema As Schema = MySchemas.PropertyOptionSchema()
+        Dim col As FilteredElementCollector
+        If v Is Nothing Then
+            col = New FilteredElementCollector(doc)
+        Else
+            col = New FilteredElementCollector(doc, v.Id)
+        End If
+
+        col.WhereElementIsNotElementType()
+        Dim elems As IEnumerable(Of Element) = col.Where(Function(elem) elem.GetEntity(schema).IsValid AndAlso
+            (mode = PropertyOptionCollectMode.All OrElse (mode = PropertyOptionCollectMode.GroupsOnly) = (elem.GroupId <> ElementId.InvalidElementId)))
+        Return elems.Select(Function(elem) GetPropertyOption(doc, elem)).ToList
+    End Function
+
     Public Function GetPropertyOption(doc As Document, elem As Element,
                                       Optional GetLoadingData As Boolean = False) As PropertyOpt
         Dim schema As Schema = MySchemas.PropertyOptionSchema()

@@ -176,7 +176,7 @@ Public Class SelObjectOptHandler
 
   End Function
 
-  Public Function GetName() As String
+  Public Function GetName() As String Implements IExternalEventHandler.GetName
 
     Return Nothing
 

@@ -8,6 +8,7 @@ Imports System.Windows.Threading
 Imports QuaveVex.Revit.XRAY
 Imports LotSpec.Common
 Imports LotSpec.Common.Models
+Imports FailureMessage = LotSpec.Common.Models.FailureMessage
 Imports LotSpec.Revit.Models
 Imports LotSpec.Revit.Views
 

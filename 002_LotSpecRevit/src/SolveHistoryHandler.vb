@@ -4,6 +4,7 @@ Imports System.Windows
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports LotSpec.Common.Models
+Imports FailureMessage = LotSpec.Common.Models.FailureMessage
 Imports LotSpec.Revit.Models
 Imports LotSpec.Revit.Views
 

@@ -210,6 +210,24 @@ Partial Public Module SolveTools
 
     End Sub
 
+    ''' <summary>
+    ''' Mirrors the plan's model elements in place, left to right, about the vertical plane through
+    ''' the middle of their extents.
+    ''' </summary>
+    Public Sub MirrorProject(doc As Document, pjs As ProjectSettings)
+        Dim elems = New FilteredElementCollector(doc).WhereElementIsNotElementType().
+            Where(Function(e) e.Category IsNot Nothing AndAlso e.Category.CategoryType = CategoryType.Model AndAlso
+                      Not e.ViewSpecific AndAlso ElementTransformUtils.CanMirrorElement(doc, e.Id)).ToList
+        Dim boxes = elems.Select(Function(e) e.BoundingBox(Nothing)).Where(Function(bb) bb IsNot Nothing).ToList
+        If boxes.Count = 0 Then Exit Sub
+        Dim midX = (boxes.Min(Function(bb) bb.Min.X) + boxes.Max(Function(bb) bb.Max.X)) / 2
+        Using t As New Transaction(doc, "Mirror Project")
+            t.Start()
+            ElementTransformUtils.MirrorElements(doc, elems.Select(Function(e) e.Id).ToList, Plane.CreateByNormalAndOrigin(XYZ.BasisX, New XYZ(midX, 0, 0)), False)
+            t.Commit()
+        End Using
+    End Sub
+
 
     ''' <summary>
     ''' Runs the enabled routines of one phase in SortOrder. A failing routine is recorded as a
@@ -346,7 +364,7 @@ Partial Public Module SolveTools
             Dim vwName As String = vw.Parameter(BuiltInParameter.VIEW_NUMBER).AsString + "-" + vw.Name
 
             If ost Is Nothing Then
-                vwName += LotSpecDefaults.SolvedExtension
+                vwName += Common.LotSpecDefaults.SolvedExtension
             Else
                 If Mirror Then
                     vwName += "-M-" + ost.Code

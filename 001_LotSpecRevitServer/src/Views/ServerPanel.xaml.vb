@@ -213,7 +213,7 @@ Namespace Views
     ''' </summary>
     Public ReadOnly Property StartServerCommand As ICommand
         Get
-            Return New Global.LotSpec.Revit.Helpers.RelayCommand(AddressOf StartServerCommand_Execute,
+            Return New Helpers.RelayCommand(AddressOf StartServerCommand_Execute,
                                     AddressOf StartServerCommand_CanExecute)
         End Get
     End Property

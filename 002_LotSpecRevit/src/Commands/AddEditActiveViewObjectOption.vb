@@ -16,7 +16,7 @@ Public Class AddEditActiveViewObjectOption
         Implements IExternalCommand.Execute
 
         Dim app As UIApplication = commandData.Application
-        Dim uiApp As Application = commandData.Application.Application
+        Dim uiApp As Autodesk.Revit.ApplicationServices.Application = commandData.Application.Application
         Dim uidoc As Document = commandData.Application.ActiveUIDocument.Document
 
         Dim objectOption = GetObjectOption(uidoc.ActiveView)

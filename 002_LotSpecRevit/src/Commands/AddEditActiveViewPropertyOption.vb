@@ -17,7 +17,7 @@ Public Class AddEditActiveViewPropertyOption
         Implements IExternalCommand.Execute
 
         Dim app As UIApplication = commandData.Application
-        Dim uiApp As Application = commandData.Application.Application
+        Dim uiApp As Autodesk.Revit.ApplicationServices.Application = commandData.Application.Application
         Dim uidoc As Document = commandData.Application.ActiveUIDocument.Document
 
         ' The active view is both the source of the option and the only element it will be saved

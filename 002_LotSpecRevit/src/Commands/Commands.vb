@@ -466,7 +466,7 @@ Namespace Commands
                     Dim pathName = ModelPathUtils.ConvertModelPathToUserVisiblePath(rlt.GetExternalFileReference.GetAbsolutePath)
                     ' Compares names without the last extension and ignores case. For example,
                     ' entry "Lot1" matches "Lot1.rvt", and also "Lot1" & SolvedExtension & ".rvt".
-                    Dim results = From pfTmp As Models.ProjectFile In lsFileList Where pfTmp.FileName.ToLower = Path.GetFileNameWithoutExtension(pathName).ToLower OrElse (pfTmp.SolvedFileName & LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(pathName).ToLower
+                    Dim results = From pfTmp As Models.ProjectFile In lsFileList Where pfTmp.FileName.ToLower = Path.GetFileNameWithoutExtension(pathName).ToLower OrElse (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(pathName).ToLower
                     If results.Count > 0 Then
                         Try
                             ' Each link is reloaded on its own, so one failure is reported and the

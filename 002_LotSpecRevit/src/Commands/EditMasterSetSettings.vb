@@ -20,7 +20,7 @@ Public Class EditMasterSetSettings
         Implements IExternalCommand.Execute
 
         Dim app As UIApplication = commandData.Application
-        Dim rvtApp As Application = commandData.Application.Application
+        Dim rvtApp As Autodesk.Revit.ApplicationServices.Application = commandData.Application.Application
         Dim uiDoc As Document = commandData.Application.ActiveUIDocument.Document
 
         Dim xmlDoc = LotSpecDefaults.GetLotSpecXML(uiDoc)

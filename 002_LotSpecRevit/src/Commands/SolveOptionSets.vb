@@ -472,4 +472,20 @@ Namespace Commands
     End Function
 
   End Class
+
+  ''' <summary>
+  ''' Shows the wait cursor until disposed.
+  ''' </summary>
+  Public Class WaitCursor
+    Implements IDisposable
+    Private ReadOnly previous As Cursor = Mouse.OverrideCursor
+
+    Public Sub New()
+      Mouse.OverrideCursor = Cursors.Wait
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      Mouse.OverrideCursor = previous
+    End Sub
+  End Class
 End Namespace

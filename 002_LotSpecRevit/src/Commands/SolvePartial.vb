@@ -111,7 +111,7 @@ Public Class SolvePartial
         Dim userlspecFile As String = lspecFile.Replace(
             "lotspec.xml", "lotspec-" & Environment.UserName & ".xml")
 
-        Dim slvProj As New SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
+        Dim slvProj As New Views.SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
         ' The settings group is hidden, and Mirror is neither loaded nor saved in this command, so
         ' the solve receives the dialog's own value.
         slvProj.gbSettings.Visibility = Visibility.Collapsed

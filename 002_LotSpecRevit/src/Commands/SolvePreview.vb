@@ -46,7 +46,7 @@ Public Class SolvePreview
         Dim userlspecFile As String = lspecFile.Replace(
             "lotspec.xml", "lotspec-" & Environment.UserName & ".xml")
 
-        Dim slvProj As New SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
+        Dim slvProj As New Views.SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
         slvProj.lspecFile = lspecFile
         slvProj.OptSets = LotSpecXml.GetOptSets(lspecFile)
         ' OptGroups must be set before the user selections are loaded, because they are applied

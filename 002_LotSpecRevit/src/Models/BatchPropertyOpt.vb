@@ -138,7 +138,7 @@ Public Class BatchPropertyOpt
     ''' </summary>
     Public Sub PrepareForEdit(doc As Document)
         PropertyOpt.PrepareForEdit(doc)
-        For Each filter In Filters
+        For Each filter As BatchPropertyOptFilter In Filters
             filter.PrepareForEdit(doc)
         Next
     End Sub
@@ -224,7 +224,7 @@ Public Class BatchPropertyOpt
             ' filter holds. A filter with no conditions matches every element. With no filters,
             ' the whole category is affected.
             If Me.Filters.Count > 0 Then
-                For Each filter In Filters
+                For Each filter As BatchPropertyOptFilter In Filters
                     Dim c As Boolean = True
                     For Each c_ In filter.Conditions
                         ' ParameterId is cast to BuiltInParameter, so only built-in parameters are

@@ -74,6 +74,23 @@ Namespace Models
         End Property
         Public Shared IsHorizontalProperty As DependencyProperty = DependencyProperty.Register("IsHorizontal", GetType(Boolean), GetType(DimensionModel))
 
+        ' Sort keys for dimension strings: X and Y of the origin (the first segment's for a string).
+        Public ReadOnly Property OrigX As Double
+            Get
+                Return Origin().X
+            End Get
+        End Property
+
+        Public ReadOnly Property OrigY As Double
+            Get
+                Return Origin().Y
+            End Get
+        End Property
+
+        Private Function Origin() As XYZ
+            Return If(DimensionSegments.Count > 0, DimensionSegments(0).DimensionSegment.Origin, Dimension.Origin)
+        End Function
+
         Public Sub New(doc As Document, ByVal v As ViewPlan, d As Dimension, ByVal _IsHorizontal As Boolean)
             Dimension = d
             ' The collection is created per instance here rather than given as a default in the

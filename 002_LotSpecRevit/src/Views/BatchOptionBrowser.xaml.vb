@@ -141,7 +141,7 @@ Public Class BatchOptionBrowser
     End Sub
 
     'Update SelAffectedElements whenever user changes the selection
-    Private Sub dgBatchPropertyOptionAffectedElements_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+    Private Sub dgBatchPropertyOptionAffectedElements_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         SelAffectedElements = New ObservableCollection(Of Element)
         For Each item As Element In dgBatchPropertyOptionAffectedElements.SelectedItems
             SelAffectedElements.Add(item)
@@ -149,7 +149,7 @@ Public Class BatchOptionBrowser
     End Sub
 
     'Update SelExcludedElements whenever user changes the selection
-    Private Sub dgBatchPropertyOptionExcludedElements_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+    Private Sub dgBatchPropertyOptionExcludedElements_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         ' A new collection is built on each change instead of being cleared. Setting the
         ' dependency property then tells bindings and commands about the new selection. An empty
         ' selection gives an empty collection, which disables Select and Show.
@@ -162,7 +162,7 @@ Public Class BatchOptionBrowser
     End Sub
 
     'Update SelIncludedElements whenever user changes the selection
-    Private Sub dgBatchPropertyOptionIncludedElements_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+    Private Sub dgBatchPropertyOptionIncludedElements_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         SelIncludedElements = New ObservableCollection(Of Element)
         For Each item As Element In dgBatchPropertyOptionIncludedElements.SelectedItems
             SelIncludedElements.Add(item)

@@ -3,11 +3,11 @@ Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.ApplicationServices
 Imports System.Windows
-Imports GarbeRen.Common
-Imports GarbeRen.Common.Models
-Imports GarbeRen.Revit.Models
+Imports LotSpec.Common
+Imports LotSpec.Common.Models
+Imports LotSpec.Revit.Models
 
-Namespace Global.GarbeRen.Revit
+Namespace Global.LotSpec.Revit
 Partial Public Module AutoDimTools
     ''' <summary>
     ''' For every plan view, fills unset view settings from project defaults. It then replaces
@@ -262,29 +262,25 @@ Partial Public Module AutoDimTools
                 Else
                     Dim frontcondition =
                         extopeningad.Conditions.
-                        Where(Function(cond) cond.ExteriorOrientation =
-                        Orientation.Front).ToList
+                        Where(Function(cond) cond.IsFront).ToList
                     If frontcondition.Count > 0 Then
                         frontextopeningcond.Add(frontcondition(0))
                     End If
                     Dim backcondition =
                         extopeningad.Conditions.
-                        Where(Function(cond) cond.ExteriorOrientation =
-                        Orientation.Back).ToList
+                        Where(Function(cond) cond.IsBack).ToList
                     If backcondition.Count > 0 Then
                         backextopeningcond.Add(backcondition(0))
                     End If
                     Dim leftcondition =
                         extopeningad.Conditions.
-                        Where(Function(cond) cond.ExteriorOrientation =
-                        Orientation.Left).ToList
+                        Where(Function(cond) cond.IsLeft).ToList
                     If leftcondition.Count > 0 Then
                         leftextopeningcond.Add(leftcondition(0))
                     End If
                     Dim rightcondition =
                         extopeningad.Conditions.
-                        Where(Function(cond) cond.ExteriorOrientation =
-                        Orientation.Right).ToList
+                        Where(Function(cond) cond.IsRight).ToList
                     If rightcondition.Count > 0 Then
                         rightextopeningcond.Add(rightcondition(0))
                     End If
@@ -508,5 +504,10 @@ Partial Public Module AutoDimTools
                 Orientation.Right)
         Next
     End Sub
+
+    ' Plan views with a generating level: the view range is reset to that level.
+    Private Function isPlan(v As ViewPlan) As Boolean
+        Return v.GenLevel IsNot Nothing
+    End Function
 End Module
 End Namespace

@@ -1,11 +1,10 @@
 Imports LotSpec.Revit
 Imports Autodesk.Revit.UI
-Imports GarbeRen.Common
-Imports GarbeRen.Revit
-Imports GarbeRen.Revit.Models
-Imports GarbeRen.Revit.Views
+Imports LotSpec.Common
+Imports LotSpec.Revit.Models
+Imports LotSpec.Revit.Views
 
-Namespace Global.GarbeRen.Revit
+Namespace Global.LotSpec.Revit
     Public Class DynomiteHandler
         Implements IExternalEventHandler
         Public request As DynomiteRequest

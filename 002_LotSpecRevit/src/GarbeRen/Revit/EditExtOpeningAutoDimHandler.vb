@@ -3,13 +3,12 @@ Imports System.Windows
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Selection
-Imports GarbeRen.Common
-Imports GarbeRen.Common.Tools
-Imports GarbeRen.Revit
-Imports GarbeRen.Revit.Models
-Imports GarbeRen.Revit.Views
+Imports LotSpec.Common
+Imports LotSpec.Common.Tools
+Imports LotSpec.Revit.Models
+Imports LotSpec.Revit.Views
 
-Namespace Global.GarbeRen.Revit
+Namespace Global.LotSpec.Revit
     ''' <summary>
     ''' Handles requests from the exterior opening auto-dimension window. It runs inside Revit
     ''' through an ExternalEvent, so model edits and picking happen here rather than in the window.

@@ -2,10 +2,10 @@ Imports LotSpec.Revit
 Imports System.Windows
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.DB
-Imports GarbeRen.Revit.Models
-Imports GarbeRen.Revit.Views
+Imports LotSpec.Revit.Models
+Imports LotSpec.Revit.Views
 
-Namespace Global.GarbeRen.Revit
+Namespace Global.LotSpec.Revit
 ''' <summary>
 ''' Runs requests from the transform option pad inside Revit's API context. The request field picks
 ''' the branch that runs.

@@ -3,7 +3,7 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Selection
 
-Namespace Global.GarbeRen.Revit
+Namespace Global.LotSpec.Revit
     Public Module UserInput
         ''' <summary>
         ''' Returns Nothing when picking fails or is cancelled, not an empty list. With

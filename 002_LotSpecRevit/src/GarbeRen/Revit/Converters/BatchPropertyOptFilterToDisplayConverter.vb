@@ -1,7 +1,7 @@
 Imports LotSpec.Revit
-Imports GarbeRen.Revit.Models
+Imports LotSpec.Revit.Models
 Imports Autodesk.Revit.DB
-Namespace Global.GarbeRen.Revit.Converters
+Namespace Global.LotSpec.Revit.Converters
 
 Public Class BatchPropertyOptFilterToDisplayConverter
     Implements System.Windows.Data.IValueConverter

@@ -1,6 +1,6 @@
 Imports LotSpec.Revit
 Imports Autodesk.Revit.DB
-Namespace Global.GarbeRen.Revit.Converters
+Namespace Global.LotSpec.Revit.Converters
 
 Public Class DimensionTypeToMinAutoDimSpacingConverter
     Implements System.Windows.Data.IValueConverter

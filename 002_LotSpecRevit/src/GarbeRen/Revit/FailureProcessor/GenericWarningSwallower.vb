@@ -1,7 +1,7 @@
 Imports LotSpec.Revit
 Imports Autodesk.Revit.DB
 
-Namespace Global.GarbeRen.Revit.FailureProcessor
+Namespace Global.LotSpec.Revit.FailureProcessor
 Public Class GenericWarningSwallower
 
     Implements IFailuresPreprocessor

@@ -1,7 +1,7 @@
 Imports LotSpec.Revit
 Imports System.Windows
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
     Public Class AutoCloseWindow
         ''' <summary>
         ''' Closes itself three seconds after loading through the OK path, so DialogResult is True.

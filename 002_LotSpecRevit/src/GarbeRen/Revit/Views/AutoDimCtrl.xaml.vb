@@ -1,9 +1,9 @@
 Imports LotSpec.Revit
 Imports System.Windows
 Imports System.Windows.Controls
-Imports GarbeRen.Revit.Models
+Imports LotSpec.Revit.Models
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
 Partial Public Class AutoDimCtrl
     Inherits UserControl
 
@@ -76,9 +76,9 @@ Partial Public Class AutoDimCtrl
     ''' passed-in rule unchanged if the dialog is cancelled.
     ''' </summary>
     Private Function RuleBuilder(lspecfile As String, rule As String) As String
-        Dim dlg As New GarbeRen.Common.Views.RuleBuilder(lspecfile)
+        Dim dlg As New LotSpec.Common.Views.RuleBuilder(lspecfile)
         dlg.Rule = New Common.Models.OptRule(lspecfile, rule)
-        dlg.OptGroups = Common.GarbeRenXml.GetOptGroups(lspecfile, Nothing, Nothing, True)
+        dlg.OptGroups = Common.LotSpecXml.GetOptGroups(lspecfile, Nothing, Nothing, True)
         ' ShowDialog returns Nullable(Of Boolean), and both Nothing and False fall through to the
         ' original rule.
         If dlg.ShowDialog() Then

@@ -1,9 +1,9 @@
 Imports LotSpec.Revit
 Imports System.Windows
 Imports System.Windows.Controls
-Imports GarbeRen.Revit.Models
+Imports LotSpec.Revit.Models
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
     Partial Public Class BatchPropertyOptFilterCondCtrl
         Inherits UserControl
 

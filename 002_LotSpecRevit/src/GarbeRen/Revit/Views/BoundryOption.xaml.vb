@@ -1,7 +1,7 @@
 Imports LotSpec.Revit
 Imports System.Windows
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
     ''' <summary>
     ''' The code-behind adds no members; the canvas is declared only in the XAML.
     ''' </summary>

@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
 
     Partial Public Class EditIntAutoDimLine
         ''' <summary>
@@ -26,7 +26,7 @@ Namespace Global.GarbeRen.Revit.Views
         ''' </summary>
         Public IsDirty As Boolean = False
 
-        Public OriginalIntAutoDimLine As GarbeRen.Revit.Models.IntAutoDimLine
+        Public OriginalIntAutoDimLine As LotSpec.Revit.Models.IntAutoDimLine
 
 #Region "IsModalDialog"
         Public Property IsModalDialog As Boolean
@@ -71,45 +71,45 @@ Namespace Global.GarbeRen.Revit.Views
 #End Region
 
 #Region "IntAutoDimLine"
-        Public Property IntAutoDimLine As GarbeRen.Revit.Models.IntAutoDimLine
+        Public Property IntAutoDimLine As LotSpec.Revit.Models.IntAutoDimLine
             Get
-                Return CType(GetValue(IntAutoDimLineProperty), GarbeRen.Revit.Models.IntAutoDimLine)
+                Return CType(GetValue(IntAutoDimLineProperty), LotSpec.Revit.Models.IntAutoDimLine)
             End Get
-            Set(value As GarbeRen.Revit.Models.IntAutoDimLine)
+            Set(value As LotSpec.Revit.Models.IntAutoDimLine)
                 SetValue(IntAutoDimLineProperty, value)
             End Set
         End Property
 
         Public Shared ReadOnly IntAutoDimLineProperty As DependencyProperty =
-            DependencyProperty.Register("IntAutoDimLine", GetType(GarbeRen.Revit.Models.IntAutoDimLine), GetType(EditIntAutoDimLine))
+            DependencyProperty.Register("IntAutoDimLine", GetType(LotSpec.Revit.Models.IntAutoDimLine), GetType(EditIntAutoDimLine))
 #End Region
 
 #Region "ExteriorOrientations"
-        Public Property ExteriorOrientations As System.Collections.ObjectModel.ObservableCollection(Of GarbeRen.Revit.Models.EnumModel)
+        Public Property ExteriorOrientations As System.Collections.ObjectModel.ObservableCollection(Of LotSpec.Revit.Models.EnumModel)
             Get
-                Return CType(GetValue(ExteriorOrientationsProperty), System.Collections.ObjectModel.ObservableCollection(Of GarbeRen.Revit.Models.EnumModel))
+                Return CType(GetValue(ExteriorOrientationsProperty), System.Collections.ObjectModel.ObservableCollection(Of LotSpec.Revit.Models.EnumModel))
             End Get
-            Set(value As System.Collections.ObjectModel.ObservableCollection(Of GarbeRen.Revit.Models.EnumModel))
+            Set(value As System.Collections.ObjectModel.ObservableCollection(Of LotSpec.Revit.Models.EnumModel))
                 SetValue(ExteriorOrientationsProperty, value)
             End Set
         End Property
 
         Public Shared ReadOnly ExteriorOrientationsProperty As DependencyProperty =
-            DependencyProperty.Register("ExteriorOrientations", GetType(System.Collections.ObjectModel.ObservableCollection(Of GarbeRen.Revit.Models.EnumModel)), GetType(EditIntAutoDimLine))
+            DependencyProperty.Register("ExteriorOrientations", GetType(System.Collections.ObjectModel.ObservableCollection(Of LotSpec.Revit.Models.EnumModel)), GetType(EditIntAutoDimLine))
 #End Region
 
 #Region "SelExteriorOrientation"
-        Public Property SelExteriorOrientation As GarbeRen.Revit.Models.EnumModel
+        Public Property SelExteriorOrientation As LotSpec.Revit.Models.EnumModel
             Get
-                Return CType(GetValue(SelExteriorOrientationProperty), GarbeRen.Revit.Models.EnumModel)
+                Return CType(GetValue(SelExteriorOrientationProperty), LotSpec.Revit.Models.EnumModel)
             End Get
-            Set(value As GarbeRen.Revit.Models.EnumModel)
+            Set(value As LotSpec.Revit.Models.EnumModel)
                 SetValue(SelExteriorOrientationProperty, value)
             End Set
         End Property
 
         Public Shared ReadOnly SelExteriorOrientationProperty As DependencyProperty =
-            DependencyProperty.Register("SelExteriorOrientation", GetType(GarbeRen.Revit.Models.EnumModel), GetType(EditIntAutoDimLine), New FrameworkPropertyMetadata(AddressOf OnSelExteriorOrientationChanged))
+            DependencyProperty.Register("SelExteriorOrientation", GetType(LotSpec.Revit.Models.EnumModel), GetType(EditIntAutoDimLine), New FrameworkPropertyMetadata(AddressOf OnSelExteriorOrientationChanged))
 
         ''' <summary>
         ''' Copies the chosen list entry into the edited line's ExteriorOrientation. This reads
@@ -308,13 +308,13 @@ Namespace Global.GarbeRen.Revit.Views
 
             ' Empty models are assigned at once, so the CanExecute checks, which dereference both,
             ' have objects from the start.
-            IntAutoDimLine = New GarbeRen.Revit.Models.IntAutoDimLine
-            OriginalIntAutoDimLine = New GarbeRen.Revit.Models.IntAutoDimLine
-            ExteriorOrientations = New System.Collections.ObjectModel.ObservableCollection(Of GarbeRen.Revit.Models.EnumModel)
+            IntAutoDimLine = New LotSpec.Revit.Models.IntAutoDimLine
+            OriginalIntAutoDimLine = New LotSpec.Revit.Models.IntAutoDimLine
+            ExteriorOrientations = New System.Collections.ObjectModel.ObservableCollection(Of LotSpec.Revit.Models.EnumModel)
             ' Every value of Orientation is offered, each wrapped with its name as the display
             ' text.
             For Each oe As Orientation In [Enum].GetValues(GetType(Orientation))
-                Dim em As New GarbeRen.Revit.Models.EnumModel(oe.ToString, oe)
+                Dim em As New LotSpec.Revit.Models.EnumModel(oe.ToString, oe)
                 ExteriorOrientations.Add(em)
             Next
 

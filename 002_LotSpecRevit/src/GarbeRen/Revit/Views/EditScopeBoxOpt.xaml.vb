@@ -1,13 +1,13 @@
 Imports LotSpec.Revit
-Imports GarbeRen.Revit.Models
-Imports GarbeRen.Revit.Helpers
-Imports GarbeRen.Common.Models
+Imports LotSpec.Revit.Models
+Imports LotSpec.Revit.Helpers
+Imports LotSpec.Common.Models
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Input
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
     Partial Public Class EditScopeBoxOpt
         Public ActiveView As Autodesk.Revit.DB.View
         Public lspecFile As String

@@ -3,11 +3,11 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports System.Windows
 Imports System.Windows.Input
-Imports GarbeRen.Revit.Models
-Imports GarbeRen.Revit.Views
-Imports GarbeRen.Revit.Helpers
+Imports LotSpec.Revit.Models
+Imports LotSpec.Revit.Views
+Imports LotSpec.Revit.Helpers
 
-Namespace Global.GarbeRen.Revit.Views
+Namespace Global.LotSpec.Revit.Views
 Public Class WorksetOptions
     Public Property Worksets As Collections.ObjectModel.ObservableCollection(Of WorksetModel)
         Get
@@ -124,7 +124,7 @@ Public Class WorksetOptions
             win.Title = "Workset Option : " & wsm.Workset.Name
             win.ShowSelectedObjectCount = False
             win.IsModalDialog = True
-            win.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc)
+            win.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
 
             ' Two separate instances start with the same rule; only EditOpt is read back after OK.
             Dim opt1 As New ObjectOpt

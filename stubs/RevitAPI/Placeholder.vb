@@ -1,1 +1,0 @@
-' Stand-in for the Revit API (RevitAPI.dll): see README.
