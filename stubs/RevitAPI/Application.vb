@@ -18,14 +18,8 @@ Namespace Autodesk.Revit.ApplicationServices
             End Get
         End Property
 
-        Public Property Username As String = Environment.UserName
-        Public ReadOnly Property VersionNumber As String = "2022"
         Public ReadOnly Property ShortCurveTolerance As Double = 1 / 256.0
         Public Property RecordingJournalFilename As String = ""
-
-        Public Function NewProjectDocument(templateFileName As String) As Document
-            Return New Document(Me)
-        End Function
 
         ''' <summary>Opens a document saved by the stand-in; a document already open under that path is returned as it is.</summary>
         Public Function OpenDocumentFile(fileName As String) As Document
@@ -120,18 +114,6 @@ Namespace Autodesk.Revit.DB
         Public Function Contains(doc As Document) As Boolean
             Return _items.Contains(doc)
         End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.ToList().GetEnumerator()

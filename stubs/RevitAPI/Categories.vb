@@ -80,22 +80,10 @@ Namespace Autodesk.Revit.DB
 
         Public Property LineColor As New Color(0, 0, 0)
 
-        Public Function GetLineWeight(styleType As GraphicsStyleType) As Integer?
-            Dim w As Integer
-            If _weights.TryGetValue(styleType, w) Then Return w
-            Return Nothing
-        End Function
-
         Public Sub SetLineWeight(weight As Integer, styleType As GraphicsStyleType)
             If weight < 1 OrElse weight > 16 Then Throw New Autodesk.Revit.Exceptions.ArgumentOutOfRangeException("lineWeight")
             _weights(styleType) = weight
         End Sub
-
-        Public Function GetLinePatternId(styleType As GraphicsStyleType) As ElementId
-            Dim id As ElementId = Nothing
-            If _patterns.TryGetValue(styleType, id) Then Return id
-            Return ElementId.InvalidElementId
-        End Function
 
         Public Sub SetLinePatternId(patternId As ElementId, styleType As GraphicsStyleType)
             _patterns(styleType) = patternId
@@ -156,18 +144,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(name As String) As Category
-            Get
-                Return All().FirstOrDefault(Function(c) c._parent Is Nothing AndAlso c.Name = name)
-            End Get
-        End Property
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return All().Count(Function(c) c._parent Is Nothing)
-            End Get
-        End Property
-
         Public Function NewSubcategory(parent As Category, name As String) As Category
             If parent.SubCategories.Contains(name) Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The name is already in use.")
             Dim c As New Category(_doc, _doc.NextId().IntegerValue, name, parent)
@@ -193,24 +169,6 @@ Namespace Autodesk.Revit.DB
         Public Function Contains(name As String) As Boolean
             Return _items.Any(Function(c) c.Name = name)
         End Function
-
-        Default Public ReadOnly Property Item(name As String) As Category
-            Get
-                Return _items.FirstOrDefault(Function(c) c.Name = name)
-            End Get
-        End Property
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
@@ -251,9 +209,6 @@ Namespace Autodesk.Revit.DB
             Me.Name = name
         End Sub
 
-        Public Shared Function GetSolidPatternId() As ElementId
-            Return New ElementId(-3000010)
-        End Function
     End Class
 
     Public Class Color
@@ -267,11 +222,6 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property Green As Byte
         Public ReadOnly Property Blue As Byte
 
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return True
-            End Get
-        End Property
     End Class
 
     Public Class CategorySet
@@ -284,22 +234,6 @@ Namespace Autodesk.Revit.DB
             _items.Add(category)
             Return True
         End Function
-
-        Public Function Contains(category As Category) As Boolean
-            Return _items.Contains(category)
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
@@ -316,22 +250,6 @@ Namespace Autodesk.Revit.DB
             _items.Add(elem)
             Return True
         End Function
-
-        Public Function Contains(elem As Element) As Boolean
-            Return _items.Contains(elem)
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
@@ -351,11 +269,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return Count = 0
-            End Get
-        End Property
     End Class
 
 End Namespace

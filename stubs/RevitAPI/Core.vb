@@ -4,8 +4,7 @@
 ' AddParameter(id, name, StorageType[, value][, spec]) adds one; Parameter(bip)/LookupParameter(name) read it.
 ' Subclass fields of simple types (String, numbers, Boolean, enums, ElementId, XYZ, lists of these) are kept by
 ' Transaction rollback and by the saved file without extra work (other mutable objects: make them ICloneable).
-' Hooks to override: DependsOn (cascade delete), OnParameterSet, OnTransformed, OnCopied. Enums this code needs from
-' Enums*.vb: Autodesk.Revit.DB.ExtensibleStorage.AccessLevel (Public, Vendor, Application), ContainerType (Simple, Array, Map).
+' Hooks to override: DependsOn (cascade delete), OnParameterSet, OnTransformed, OnCopied.
 Imports System.Collections.Generic
 Imports System.Runtime.CompilerServices
 Imports Autodesk.Revit.DB.ExtensibleStorage
@@ -215,12 +214,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property Parameter(def As Definition) As Parameter
-            Get
-                Return _params.Values.FirstOrDefault(Function(p) p.Definition Is def OrElse p.Definition.Name = def.Name)
-            End Get
-        End Property
-
         Public ReadOnly Property Parameters As ParameterSet
             Get
                 Return New ParameterSet(_params.Values)
@@ -269,10 +262,6 @@ Namespace Autodesk.Revit.DB
 
         Public Function DeleteEntity(schema As Schema) As Boolean
             Return _entities.Remove(schema.GUID)
-        End Function
-
-        Public Function GetEntitySchemaGuids() As IList(Of Guid)
-            Return _entities.Keys.ToList()
         End Function
 
         ' ---- views ----
@@ -373,17 +362,6 @@ Namespace Autodesk.Revit.DB
             MyBase.New(items)
         End Sub
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return Count = 0
-            End Get
-        End Property
     End Class
 
 End Namespace

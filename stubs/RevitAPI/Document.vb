@@ -56,7 +56,6 @@ Namespace Autodesk.Revit.DB
         Public Property IsDetached As Boolean
         Public Property IsLinked As Boolean
         Public Property IsReadOnlyFile As Boolean
-        Public Property IsFamilyDocument As Boolean
         Public Property OwnerFamily As Family
         ''' <summary>Path of the central model when the document is workshared.</summary>
         Public Property CentralModelPath As String

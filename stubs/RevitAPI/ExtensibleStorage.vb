@@ -24,10 +24,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public ReadOnly Property ContainerType As ContainerType
         Public ReadOnly Property SubSchemaGUID As Guid
 
-        Public Function GetSpecTypeId() As ForgeTypeId
-            Return If(_spec, New ForgeTypeId(""))
-        End Function
-
         ''' <summary>The empty value Get returns for a field never set.</summary>
         Friend Function DefaultValue() As Object
             Select Case ContainerType
@@ -63,7 +59,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Friend _container As ContainerType
         Friend _subSchema As Guid
         Friend _spec As ForgeTypeId
-        Friend _documentation As String
 
         Friend Sub New(name As String, container As ContainerType, valueType As Type, Optional keyType As Type = Nothing)
             _name = name
@@ -85,14 +80,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             Return Me
         End Function
 
-        Public Function SetDocumentation(text As String) As FieldBuilder
-            _documentation = text
-            Return Me
-        End Function
-
-        Public Function NeedsUnits() As Boolean
-            Return _valueType Is GetType(Double) OrElse _valueType Is GetType(XYZ) OrElse _valueType Is GetType(UV)
-        End Function
     End Class
 
     Public Class SchemaBuilder
@@ -100,8 +87,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Private _name As String
         Private _read As AccessLevel = AccessLevel.Public
         Private _write As AccessLevel = AccessLevel.Public
-        Private _vendor As String = ""
-        Private _documentation As String
         Private ReadOnly _fields As New List(Of FieldBuilder)
 
         Public Sub New(guid As Guid)
@@ -123,16 +108,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
 
         Public Function SetWriteAccessLevel(level As AccessLevel) As SchemaBuilder
             _write = level
-            Return Me
-        End Function
-
-        Public Function SetVendorId(vendorId As String) As SchemaBuilder
-            _vendor = vendorId
-            Return Me
-        End Function
-
-        Public Function SetDocumentation(text As String) As SchemaBuilder
-            _documentation = text
             Return Me
         End Function
 
@@ -160,7 +135,7 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
                 Dim existing As Schema = Nothing
                 If Schema._registry.TryGetValue(_guid, existing) Then Return existing
                 If _name Is Nothing Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The schema has no name.")
-                Dim s As New Schema(_guid, _name, _read, _write, _vendor, _documentation, _fields)
+                Dim s As New Schema(_guid, _name, _read, _write, _fields)
                 Schema._registry(_guid) = s
                 Return s
             End SyncLock
@@ -171,13 +146,11 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Friend Shared ReadOnly _registry As New Dictionary(Of Guid, Schema)
         Private ReadOnly _fields As List(Of Field)
 
-        Friend Sub New(guid As Guid, name As String, read As AccessLevel, write As AccessLevel, vendor As String, documentation As String, fields As IEnumerable(Of FieldBuilder))
+        Friend Sub New(guid As Guid, name As String, read As AccessLevel, write As AccessLevel, fields As IEnumerable(Of FieldBuilder))
             Me.GUID = guid
             SchemaName = name
             ReadAccessLevel = read
             WriteAccessLevel = write
-            VendorId = vendor
-            Me.Documentation = documentation
             _fields = fields.Select(Function(b) New Field(Me, b)).ToList()
         End Sub
 
@@ -185,14 +158,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public ReadOnly Property SchemaName As String
         Public ReadOnly Property ReadAccessLevel As AccessLevel
         Public ReadOnly Property WriteAccessLevel As AccessLevel
-        Public ReadOnly Property VendorId As String
-        Public ReadOnly Property Documentation As String
-
-        Public ReadOnly Property IsValidObject As Boolean
-            Get
-                Return _registry.ContainsKey(GUID)
-            End Get
-        End Property
 
         Public Function GetField(name As String) As Field
             Return _fields.FirstOrDefault(Function(f) f.FieldName = name)
@@ -210,17 +175,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             End SyncLock
         End Function
 
-        Public Shared Function ListSchemas() As IList(Of Schema)
-            SyncLock _registry
-                Return _registry.Values.ToList()
-            End SyncLock
-        End Function
-
-        Public Shared Sub EraseSchemaAndAllEntities(schema As Schema, overrideWriteAccessWithUserPermission As Boolean)
-            SyncLock _registry
-                _registry.Remove(schema.GUID)
-            End SyncLock
-        End Sub
     End Class
 
     ''' <summary>The values of one schema's fields; Elements keep copies of the entities set on them.</summary>
@@ -364,9 +318,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             [Set](Of FieldType)(FieldNamed(fieldName), value, Nothing)
         End Sub
 
-        Public Sub Clear(fieldName As String)
-            _values.Remove(fieldName)
-        End Sub
     End Class
 
 End Namespace

@@ -22,17 +22,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property ServerPath As Boolean
-            Get
-                Return False
-            End Get
-        End Property
-
-        Public ReadOnly Property CentralServerPath As String
-            Get
-                Return ""
-            End Get
-        End Property
     End Class
 
     Public Class FilePath
@@ -55,8 +44,6 @@ Namespace Autodesk.Revit.DB
 
     Public Class OpenOptions
         Public Property DetachFromCentralOption As DetachFromCentralOption = DetachFromCentralOption.DoNotDetach
-        Public Property Audit As Boolean
-        Public Property AllowOpeningLocalByWrongUser As Boolean
     End Class
 
     Public Class WorksharingSaveAsOptions
@@ -67,8 +54,6 @@ Namespace Autodesk.Revit.DB
         Private _worksharing As WorksharingSaveAsOptions
 
         Public Property OverwriteExistingFile As Boolean
-        Public Property Compact As Boolean
-        Public Property MaximumBackups As Integer
 
         Public Sub SetWorksharingOptions(options As WorksharingSaveAsOptions)
             _worksharing = options

@@ -80,12 +80,6 @@ Namespace Autodesk.Revit.DB
             _inverted = inverted
         End Sub
 
-        Public ReadOnly Property Inverted As Boolean
-            Get
-                Return _inverted
-            End Get
-        End Property
-
         Protected MustOverride Function Matches(e As Element) As Boolean
 
         Public Function PassesFilter(e As Element) As Boolean

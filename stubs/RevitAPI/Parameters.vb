@@ -207,8 +207,6 @@ Namespace Autodesk.Revit.DB
     Public Class SpecTypeId
         Public Shared ReadOnly Property Length As New ForgeTypeId("autodesk.spec.aec:length-2.0.0")
         Public Shared ReadOnly Property Angle As New ForgeTypeId("autodesk.spec.aec:angle-2.0.0")
-        Public Shared ReadOnly Property Number As New ForgeTypeId("autodesk.spec:number-2.0.0")
-        Public Shared ReadOnly Property [String] As New ForgeTypeId("autodesk.spec:string-2.0.0")
 
         Public Class [Boolean]
             Public Shared ReadOnly Property YesNo As New ForgeTypeId("autodesk.spec:bool-1.0.0")
@@ -216,11 +214,9 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class UnitTypeId
-        Public Shared ReadOnly Property Feet As New ForgeTypeId("autodesk.unit.unit:feet-1.0.1")
         Public Shared ReadOnly Property Inches As New ForgeTypeId("autodesk.unit.unit:inches-1.0.1")
         Public Shared ReadOnly Property Millimeters As New ForgeTypeId("autodesk.unit.unit:millimeters-1.0.1")
         Public Shared ReadOnly Property Degrees As New ForgeTypeId("autodesk.unit.unit:degrees-1.0.1")
-        Public Shared ReadOnly Property Radians As New ForgeTypeId("autodesk.unit.unit:radians-1.0.1")
     End Class
 
     Public NotInheritable Class UnitUtils
@@ -233,13 +229,6 @@ Namespace Autodesk.Revit.DB
             Return 1
         End Function
 
-        Public Shared Function ConvertToInternalUnits(value As Double, unit As ForgeTypeId) As Double
-            Return value * ToInternalFactor(unit)
-        End Function
-
-        Public Shared Function ConvertFromInternalUnits(value As Double, unit As ForgeTypeId) As Double
-            Return value / ToInternalFactor(unit)
-        End Function
     End Class
 
     ''' <summary>The document's display units: feet and inches for lengths, degrees for angles.</summary>

@@ -17,18 +17,6 @@ Namespace Autodesk.Revit.DB
             _doc = doc
         End Sub
 
-        Public Function GetStatus() As TransactionStatus
-            Return _status
-        End Function
-
-        Public Function HasStarted() As Boolean
-            Return _status = TransactionStatus.Started
-        End Function
-
-        Public Function HasEnded() As Boolean
-            Return _status = TransactionStatus.Committed OrElse _status = TransactionStatus.RolledBack
-        End Function
-
         Protected Function Begin() As TransactionStatus
             If _status = TransactionStatus.Started Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has already started.")
             _state = _doc.TakeSnapshot()
@@ -77,22 +65,6 @@ Namespace Autodesk.Revit.DB
             _name = name
         End Sub
 
-        Public Function GetName() As String
-            Return _name
-        End Function
-
-        Public Sub SetName(name As String)
-            _name = name
-        End Sub
-
-        Public Function GetFailureHandlingOptions() As FailureHandlingOptions
-            Return _options
-        End Function
-
-        Public Sub SetFailureHandlingOptions(options As FailureHandlingOptions)
-            _options = options
-        End Sub
-
         Public Function Start() As TransactionStatus
             If _doc._openTransaction IsNot Nothing Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("Another transaction is already open in the document.")
             _doc._failures.Clear()
@@ -101,23 +73,14 @@ Namespace Autodesk.Revit.DB
             Return _status
         End Function
 
-        Public Function Start(name As String) As TransactionStatus
-            _name = name
-            Return Start()
-        End Function
-
         ''' <summary>Runs failure processing on the failures posted during the transaction, then commits or rolls back.</summary>
         Public Function Commit() As TransactionStatus
             CheckStarted()
             If _doc._failures.Count > 0 Then
                 Dim accessor As New FailuresAccessor(_doc, _doc._failures, _options)
-                Dim result = FailureProcessingResult.Continue
-                If _options.FailuresPreprocessor IsNot Nothing Then result = _options.FailuresPreprocessor.PreprocessFailures(accessor)
-                If result <> FailureProcessingResult.ProceedWithRollBack Then
-                    Dim args As New FailuresProcessingEventArgs(accessor)
-                    _doc.Application.RaiseFailuresProcessing(_doc, args)
-                    result = args.GetProcessingResult()
-                End If
+                Dim args As New FailuresProcessingEventArgs(accessor)
+                _doc.Application.RaiseFailuresProcessing(_doc, args)
+                Dim result = args.GetProcessingResult()
                 Dim errors = _doc._failures.Any(Function(f) f.GetSeverity() <> FailureSeverity.Warning)
                 If result = FailureProcessingResult.ProceedWithRollBack OrElse errors Then
                     _doc._failures.Clear()
@@ -165,11 +128,6 @@ Namespace Autodesk.Revit.DB
             Return Begin()
         End Function
 
-        Public Function Start(name As String) As TransactionStatus
-            _name = name
-            Return Start()
-        End Function
-
         Public Function Commit() As TransactionStatus
             Return Finish()
         End Function
@@ -185,7 +143,6 @@ Namespace Autodesk.Revit.DB
     End Interface
 
     Public Class FailureHandlingOptions
-        Friend FailuresPreprocessor As IFailuresPreprocessor
         Friend ClearAfterRollback As Boolean
 
         Public Function SetClearAfterRollback(clear As Boolean) As FailureHandlingOptions
@@ -193,10 +150,6 @@ Namespace Autodesk.Revit.DB
             Return Me
         End Function
 
-        Public Function SetFailuresPreprocessor(preprocessor As IFailuresPreprocessor) As FailureHandlingOptions
-            FailuresPreprocessor = preprocessor
-            Return Me
-        End Function
     End Class
 
     Public Class FailureDefinitionId
@@ -209,7 +162,7 @@ Namespace Autodesk.Revit.DB
 
     ''' <summary>A failure posted to a document during a transaction (Document.PostFailure).</summary>
     Public Class FailureMessage
-        Private ReadOnly _id As FailureDefinitionId
+        Friend ReadOnly _id As FailureDefinitionId
         Private ReadOnly _severity As FailureSeverity
         Private ReadOnly _text As String
         Friend _failing As New List(Of ElementId)
@@ -221,10 +174,6 @@ Namespace Autodesk.Revit.DB
             _severity = severity
             _text = description
         End Sub
-
-        Public Function GetFailureDefinitionId() As FailureDefinitionId
-            Return _id
-        End Function
 
         Public Function GetSeverity() As FailureSeverity
             Return _severity
@@ -286,20 +235,8 @@ Namespace Autodesk.Revit.DB
             Return Message.HasResolutions()
         End Function
 
-        Public Function GetDefaultResolutionCaption() As String
-            Return Message.GetDefaultResolutionCaption()
-        End Function
-
-        Public Function GetFailingElementIds() As ICollection(Of ElementId)
-            Return Message.GetFailingElements()
-        End Function
-
-        Public Function GetFailureDefinitionId() As FailureDefinitionId
-            Return Message.GetFailureDefinitionId()
-        End Function
-
         Public Function CloneFailureMessage() As FailureMessage
-            Dim copy As New FailureMessage(Message.GetFailureDefinitionId(), Message.GetSeverity(), Message.GetDescriptionText())
+            Dim copy As New FailureMessage(Message._id, Message.GetSeverity(), Message.GetDescriptionText())
             copy._failing = Message._failing.ToList()
             copy._additional = Message._additional.ToList()
             copy._resolution = Message._resolution
@@ -329,11 +266,6 @@ Namespace Autodesk.Revit.DB
 
         Public Function GetFailureMessages(severity As FailureSeverity) As IList(Of FailureMessageAccessor)
             Return _failures.Where(Function(f) f.GetSeverity() = severity).Select(Function(f) New FailureMessageAccessor(f)).ToList()
-        End Function
-
-        Public Function GetSeverity() As FailureSeverity
-            If _failures.Count = 0 Then Return FailureSeverity.None
-            Return _failures.Max(Function(f) f.GetSeverity())
         End Function
 
         Public Sub DeleteAllWarnings()
