@@ -22,6 +22,7 @@ Namespace Autodesk.Revit.DB
             _settings = New Settings(Me)
             _create = New Creation.Document(Me)
             _app.Documents.Insert(Me)
+            Dim info As New ProjectInfo(Me)
         End Sub
 
         Public ReadOnly Property Application As Application

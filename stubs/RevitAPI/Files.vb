@@ -270,6 +270,7 @@ Namespace Autodesk.Revit.DB
             Dim root = XElement.Load(path)
             If root.Name <> "RevitStandInDocument" Then Throw New Autodesk.Revit.Exceptions.FileArgumentNotFoundException("The file " & path & " is not a model.")
             Dim doc As New Document(app)
+            doc._elements.Clear()
             doc.PathName = path
             doc.IsWorkshared = CBool(Attr(root, "workshared"))
             doc.IsModelInCloud = CBool(Attr(root, "cloud"))
