@@ -55,6 +55,7 @@ Public Module DispatchTools
     Private Sub MoveNote(note As DispatchNote, dir As DirectoryInfo)
         If Not dir.Exists Then dir.Create()
         Dim target = Path.Combine(dir.FullName, note.DispatchNoteFile.Name)
+        If String.Equals(note.DispatchNoteFile.FullName, target, StringComparison.OrdinalIgnoreCase) Then Return
         If File.Exists(target) Then File.Delete(target)
         note.DispatchNoteFile.MoveTo(target)
     End Sub

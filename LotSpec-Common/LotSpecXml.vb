@@ -241,8 +241,14 @@ Public Module LotSpecXml
         Return GetOptSet(xDoc, New OptSet(Att(def, "Code")), includeLinked).OptSels.ToList
     End Function
 
+    ''' <summary>
+    ''' Matched on the codes written in each set, so it still finds the sets of a selection that
+    ''' was just deleted (the options palette deletes first, then offers these sets).
+    ''' </summary>
     Public Function GetOptSetsContaining(lspecFile As String, sel As OptSel) As IEnumerable(Of OptSet)
-        Return GetOptSets(lspecFile).Where(Function(os) os.OptSels.Any(Function(s) SameCode(s.Code, sel.Code))).ToList
+        Dim xDoc = GetXdoc(lspecFile)
+        Dim codes = xDoc.Root.Elements("OptSets").Elements("OptSet").Where(Function(se) se.Elements("OptSel").Any(Function(e) SameCode(Att(e, "Code"), sel.Code))).Select(Function(se) Att(se, "Code")).ToList
+        Return GetOptSets(xDoc).Where(Function(os) codes.Any(Function(c) SameCode(c, os.Code))).ToList
     End Function
 
     Private Sub WriteOptSet(se As XElement, os As OptSet)

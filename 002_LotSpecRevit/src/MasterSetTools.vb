@@ -115,10 +115,10 @@ Public Module MasterSetTools
                 If vView.IsTemplate Then Continue For
                 Dim vEntity As Entity = vView.GetEntity(vSchema)
                 If vEntity.IsValid Then
-                    Dim vParameter = vView.Parameter(BuiltInParameter.VIEW_FAMILY)
+                    Dim vParameter = vView.Parameter(BuiltInParameter.VIEWPORT_SHEET_NUMBER)
                     If UnusedOnly Then
-                        ' With UnusedOnly, views whose VIEW_FAMILY parameter has a value are left
-                        ' out, and so are legends.
+                        ' With UnusedOnly, views placed on a sheet (they have a sheet number) are
+                        ' left out, and so are legends.
                         If vParameter.HasValue Then Continue For
 
                         If UnusedOnly AndAlso vView.ViewType = ViewType.Legend Then Continue For

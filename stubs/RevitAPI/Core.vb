@@ -270,7 +270,8 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Function CanBeHidden(view As View) As Boolean
-            Return Not TypeOf Me Is View AndAlso Not TypeOf Me Is ElementType
+            ' Link types can be hidden in a view, as Revit allows.
+            Return TypeOf Me Is LinkTypeBase OrElse Not TypeOf Me Is View AndAlso Not TypeOf Me Is ElementType
         End Function
 
         Public Function CanHaveAnalyticalModel() As Boolean
@@ -300,6 +301,8 @@ Namespace Autodesk.Revit.DB
 
         ''' <summary>Called after Parameter.Set; override to keep a field in step with its parameter.</summary>
         Protected Friend Overridable Sub OnParameterSet(p As Parameter)
+            ' A scope box is named by its name parameter.
+            If p.Id.IntegerValue = BuiltInParameter.VOLUME_OF_INTEREST_NAME Then _name = p.AsString
         End Sub
 
         ''' <summary>Called after the element is copied (the copy is a shallow field copy); override to copy mutable state.</summary>

@@ -98,7 +98,6 @@ Namespace Autodesk.Revit.DB
         Inherits TextElement
 
         Friend _horizontal As HorizontalTextAlignment = HorizontalTextAlignment.Left
-        Friend _vertical As VerticalTextAlignment = VerticalTextAlignment.Top
         Friend _rotation As Double
         Friend _leaderEnds As New List(Of XYZ)
 
@@ -120,7 +119,7 @@ Namespace Autodesk.Revit.DB
             tn._ownerViewId = viewId
             tn._coord = position
             tn._horizontal = options.HorizontalAlignment
-            tn._vertical = options.VerticalAlignment
+            tn.AddParameter(TextNoteType.AlignVertParam, "Vertical Align", StorageType.Integer, CInt(options.VerticalAlignment))
             tn._rotation = options.Rotation
             tn.Location = New LocationPoint(position) With {.Rotation = options.Rotation}
             tn.Text = text

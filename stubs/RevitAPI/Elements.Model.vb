@@ -432,6 +432,7 @@ Namespace Autodesk.Revit.DB
             _cutVector = cutVector
             _name = name
             AddParameter(BuiltInParameter.CLINE_SUBCATEGORY, "Subcategory", StorageType.ElementId, ElementId.InvalidElementId)
+            AddParameter(BuiltInParameter.DATUM_VOLUME_OF_INTEREST, "Scope Box", StorageType.ElementId, ElementId.InvalidElementId)
         End Sub
 
         Public ReadOnly Property BubbleEnd As XYZ
