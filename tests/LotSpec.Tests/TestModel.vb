@@ -2,6 +2,10 @@ Imports System.IO
 Imports System.Runtime.CompilerServices
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
+Imports Xunit
+
+' One Revit session at a time: UIApplication.Current and the add-ins' .dll.config files are shared.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' A model saved as Plan.rvt in a fresh temp folder, with the example lotspec.xml (and its linked option
