@@ -29,6 +29,36 @@ Public Class EditIntAutoDimLineHandler
             ExtApp.thisApp.EditIntAutoDimLine.WaitingForRevit = False
             ExtApp.thisApp.EditIntAutoDimLine.Close()
 
+        ElseIf request = EditIntAutoDimLineRequest.SelectDimensionLine Then
+            Dim picked As Element = PickLine(uidoc, New SelIntDimRefLineFilter, "Select Detail Line")
+            If picked IsNot Nothing Then
+                ' Loaded as ShowEditIntAutoDimLineDialog loads the first picked line.
+                Dim V As Views.EditIntAutoDimLine = ExtApp.thisApp.EditIntAutoDimLine
+                V.IntAutoDimLine = AutoDimTools.GetIntAutoDimLine(picked, True)
+                V.OriginalIntAutoDimLine = AutoDimTools.GetIntAutoDimLine(doc.GetElement(V.IntAutoDimLine.DimensionLineId), False)
+                V.SelExteriorOrientation = V.ExteriorOrientations.First(Function(o) o.Value = V.IntAutoDimLine.ExteriorOrientation)
+                RefreshLabels(doc)
+            End If
+
+        ElseIf request = EditIntAutoDimLineRequest.SelectOffsetLine Then
+            Dim picked As Element = PickLine(uidoc, New SelDetailLineFilter, "Select Offset Line")
+            If picked IsNot Nothing Then ExtApp.thisApp.EditIntAutoDimLine.IntAutoDimLine.OffsetLineId = picked.Id
+
+        ElseIf request = EditIntAutoDimLineRequest.RemoveOffsetLine Then
+            ExtApp.thisApp.EditIntAutoDimLine.IntAutoDimLine.OffsetLineId = ElementId.InvalidElementId
+
+        ElseIf request = EditIntAutoDimLineRequest.RemoveAll Then
+            AutoDimTools.SaveIntAutoDimLine(doc, ExtApp.thisApp.EditIntAutoDimLine.IntAutoDimLine, Nothing, True)
+            Using t As New Transaction(doc, "Remove Interior Auto Dimension Labels")
+                t.Start()
+                OptionLabelTools.DeleteOptionLabels(doc, MySchemas.IntAutoDimLineLabelsSchema, doc.ActiveView)
+                t.Commit()
+            End Using
+            ' Closed without the save prompt, which would write the removed data back.
+            ExtApp.thisApp.EditIntAutoDimLine.RedXClose = False
+            ExtApp.thisApp.EditIntAutoDimLine.WaitingForRevit = False
+            ExtApp.thisApp.EditIntAutoDimLine.Close()
+
         End If
 
         ' Runs after every request, including one that matches no branch, so the window stops
@@ -53,6 +83,21 @@ Public Class EditIntAutoDimLineHandler
         If _RefreshLabels Then RefreshLabels(doc)
 
     End Sub
+
+    ''' <summary>
+    ''' Hides the window while the user picks a line. Escape cancels the pick, which throws; the
+    ''' window is then shown as it was and Nothing is returned.
+    ''' </summary>
+    Private Function PickLine(ByVal uidoc As UIDocument, ByVal filter As Selection.ISelectionFilter, ByVal prompt As String) As Element
+        Dim V As Views.EditIntAutoDimLine = ExtApp.thisApp.EditIntAutoDimLine
+        V.Visibility = System.Windows.Visibility.Collapsed
+        PickLine = Nothing
+        Try
+            PickLine = uidoc.Document.GetElement(uidoc.Selection.PickObject(Selection.ObjectType.Element, filter, prompt))
+        Catch ex As Exception
+        End Try
+        V.Visibility = System.Windows.Visibility.Visible
+    End Function
 
     Private Sub RefreshLabels(ByVal doc As Document)
         Dim V As Views.EditIntAutoDimLine = ExtApp.thisApp.EditIntAutoDimLine

@@ -23,6 +23,7 @@ Namespace Autodesk.Revit.DB
             _create = New Creation.Document(Me)
             _app.Documents.Insert(Me)
             Dim info As New ProjectInfo(Me)
+            _settings.Categories.NewSubcategory(Category.GetCategory(Me, BuiltInCategory.OST_Lines), "<Thin Lines>")
         End Sub
 
         Public ReadOnly Property Application As Application

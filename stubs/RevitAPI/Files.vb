@@ -271,6 +271,7 @@ Namespace Autodesk.Revit.DB
             If root.Name <> "RevitStandInDocument" Then Throw New Autodesk.Revit.Exceptions.FileArgumentNotFoundException("The file " & path & " is not a model.")
             Dim doc As New Document(app)
             doc._elements.Clear()
+            doc.Settings.Categories._items.Clear()
             doc.PathName = path
             doc.IsWorkshared = CBool(Attr(root, "workshared"))
             doc.IsModelInCloud = CBool(Attr(root, "cloud"))

@@ -415,6 +415,11 @@ Public Class SolveTests
         Assert.Equal(Orientation.Front, iadl.ExteriorOrientation)
         Assert.Equal(refStyle, dl.LineStyle.Id)
         Assert.Single(AutoDimTools.GetIntAutoDimLines(m.Doc, m.Plan))
+        ' As the window saves a line whose offset line was removed: the old offset goes back to <Thin Lines>.
+        Dim cleared = AutoDimTools.GetIntAutoDimLine(dl)
+        cleared.OffsetLineId = ElementId.InvalidElementId
+        AutoDimTools.SaveIntAutoDimLine(m.Doc, cleared, iadl)
+        Assert.Equal("<Thin Lines>", off.LineStyle.Name)
         AutoDimTools.SaveIntAutoDimLine(m.Doc, iadl, Nothing, True)
         Assert.Empty(AutoDimTools.GetIntAutoDimLines(m.Doc, m.Plan))
     End Sub
