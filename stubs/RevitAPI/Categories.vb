@@ -146,7 +146,9 @@ Namespace Autodesk.Revit.DB
 
         Public Function NewSubcategory(parent As Category, name As String) As Category
             If parent.SubCategories.Contains(name) Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The name is already in use.")
-            Dim c As New Category(_doc, _doc.NextId().IntegerValue, name, parent)
+            ' As in Revit, the subcategory's id is an element's: GetElement of it gives an element carrying its name.
+            Dim elem As New Element(_doc) With {.Name = name}
+            Dim c As New Category(_doc, elem.Id.IntegerValue, name, parent)
             _items(c.Id.IntegerValue) = c
             Dim projection As New GraphicsStyle(_doc, c, GraphicsStyleType.Projection)
             Return c

@@ -325,9 +325,10 @@ Namespace Autodesk.Revit.DB
 
         Public MustOverride Function CreateTransformed(t As Transform) As Curve
 
-        ''' <summary>Intersects the two curves as straight lines through their end points (in plan when they do not meet in 3D).</summary>
+        ''' <summary>Intersects the two curves as straight lines through their end points (in plan when they do not meet in 3D).
+        ''' As in Revit, results is left Nothing when the curves do not meet.</summary>
         Public Function Intersect(other As Curve, ByRef results As IntersectionResultArray) As SetComparisonResult
-            results = New IntersectionResultArray()
+            results = Nothing
             Dim p = _p0, r = _p1.Subtract(_p0), q = other._p0, s = other._p1.Subtract(other._p0)
             Dim denom = r.X * s.Y - r.Y * s.X
             If Math.Abs(denom) < 0.000000001 Then Return SetComparisonResult.Disjoint
@@ -335,7 +336,7 @@ Namespace Autodesk.Revit.DB
             Dim u = ((q.X - p.X) * r.Y - (q.Y - p.Y) * r.X) / denom
             Dim eps = 0.000000001
             If (_bound AndAlso (t < -eps OrElse t > 1 + eps)) OrElse (other._bound AndAlso (u < -eps OrElse u > 1 + eps)) Then Return SetComparisonResult.Disjoint
-            results.Add(New IntersectionResult With {.XYZPoint = p.Add(r.Multiply(t))})
+            results = New IntersectionResultArray From {New IntersectionResult With {.XYZPoint = p.Add(r.Multiply(t))}}
             Return SetComparisonResult.Overlap
         End Function
 

@@ -284,6 +284,15 @@ Public Class ServerAndStartTests
             Dim t = app.Item2.GetType(addIn.Element("FullClassName").Value)
             Assert.Contains(GetType(IExternalApplication), t.GetInterfaces())
         Next
+        ' J28: the link-path commands that no ribbon button names are offered as external commands.
+        Dim cmds = XDocument.Load(SrcFile("002_LotSpecRevit/src/LotSpecRevit.addin")).Root.Elements("AddIn").Where(Function(a) a.@Type = "Command").ToList
+        Assert.Equal({"LotSpec.Revit.Commands.UpdateRealtiveLinkPaths", "LotSpec.Revit.Commands.UpdateCADLinkPaths"}, cmds.Select(Function(a) a.<FullClassName>.Value))
+        For Each c In cmds
+            Dim asm = GetType(Commands.LotSpecAvailability).Assembly
+            Assert.Equal(Path.GetFileName(asm.Location), c.<Assembly>.Value)
+            Assert.Contains(GetType(IExternalCommand), asm.GetType(c.<FullClassName>.Value).GetInterfaces())
+            Assert.Contains(GetType(IExternalCommandAvailability), asm.GetType(c.<AvailabilityClassName>.Value).GetInterfaces())
+        Next
     End Sub
 
     <Fact>

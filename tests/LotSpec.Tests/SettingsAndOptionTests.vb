@@ -275,7 +275,8 @@ Public Class SettingsAndOptionTests
         sbo.Conditions(0).FromPlane2 = f2
         sbo.Conditions(0).ToPlane1 = t1
         sbo.Conditions(0).ToPlane2 = t2
-        sbo.Conditions.Add(New ScopeBoxOptCond(sbo, "B"))
+        ' Parallel "from" planes do not meet: the pair is cleared when the option is read for editing.
+        sbo.Conditions.Add(New ScopeBoxOptCond(sbo, "B") With {.FromPlane1 = f1, .FromPlane2 = t1})
         Dim err = ""
         OptionTools.SaveScopeBoxOption(m.Doc, sbo, err)
         Assert.Equal("", err)
@@ -286,6 +287,7 @@ Public Class SettingsAndOptionTests
         Assert.Equal(10.0, edit.Conditions(0).xyzTo.X, 6)
         Assert.Equal(4.0, edit.Conditions(0).xyzTo.Y, 6)
         Assert.False(edit.Conditions(1).FromPlanesSet)
+        Assert.Null(edit.Conditions(1).FromPlane1)
         Dim sels = New List(Of OptSel) From {New OptSel("C", "")}
         Assert.Empty(OptionTools.GetScopeBoxOptions(m.Doc, Nothing, sels, True))
         Assert.Single(OptionTools.GetScopeBoxOptions(m.Doc, Nothing, sels, False, True))
