@@ -116,9 +116,9 @@ dryRunDir:
 			Dim MstvMapSchema As ExtensibleStorage.Schema = MySchemas.MasterSetViewMapSchema()
 			Dim colMstv As New FilteredElementCollector(doc)
 
-			colMstv.OfCategory(BuiltInCategory.OST_MasterSetViews)
-			' The first master set views element. Its ViewMaps entity drives the parameter
-			' updates further down.
+			colMstv.OfCategory(BuiltInCategory.OST_ProjectInformation)
+			' The Project Information element, where SettingTools.SaveMasterSetViewMapping stores
+			' the ViewMaps entity that drives the parameter updates further down.
 			Dim elemMstv As Autodesk.Revit.DB.Element = colMstv.ElementAtOrDefault(0)
 			' All element edits share one transaction. Reloading links is done after the
 			' commit, outside it.

@@ -22,7 +22,6 @@ Namespace Autodesk.Revit.DB
         OST_Sheets = -2003100
         OST_ProjectInformation = -2003101
         OST_VolumeOfInterest = -2006000
-        OST_MasterSetViews = -2099001
     End Enum
 
     Public Enum BuiltInParameter
