@@ -143,7 +143,7 @@ Public Module MasterSetTools
                     Dim GroupResults = From vgTmp As ViewGroup In SolvedOptionSet.ViewGroups Where vgTmp.Name.ToLower = vView.Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).AsString.ToLower
                     Dim ViewGroup As ViewGroup = Nothing
                     If GroupResults.Count < 1 Then
-                        ViewGroup = New ViewGroup(vView)
+                        ViewGroup = New ViewGroup(vView) With {.Name = vView.Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).AsString}
                         SolvedOptionSet.ViewGroups.Add(ViewGroup)
                         ' A new set enters the list together with its first group. An existing set
                         ' is already in the list and must not be added twice.

@@ -142,7 +142,7 @@ Public Class QuickSheetsHandler
                         If vGroups.Count > 0 Then
                             vGroup = vGroups(0)
                         Else
-                            vGroup = New Models.ViewGroup(currView)
+                            vGroup = New Models.ViewGroup(currView) With {.Name = currView.Parameter(BuiltInParameter.VIEW_DESCRIPTION).AsString}
                             vGroup.IsExpanded = True
                             solved.ViewGroups.Add(vGroup)
                         End If
@@ -164,7 +164,7 @@ Public Class QuickSheetsHandler
                                 vGroupSrc.Views.Add(vmSource)
                             End If
                         Else
-                            Dim vGroupSrc As New Models.ViewGroup(currView)
+                            Dim vGroupSrc As New Models.ViewGroup(currView) With {.Name = currView.Parameter(BuiltInParameter.VIEW_DESCRIPTION).AsString}
                             vGroupSrc.IsExpanded = True
                             vGroupSrc.IsChecked = True
                             Dim vmSource As New Models.ViewModel

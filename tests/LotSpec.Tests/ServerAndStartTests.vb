@@ -240,13 +240,15 @@ Public Class ServerAndStartTests
         TagView(views(0), "B.3CF")
         TagView(views(1), "A.2CF")
         TagView(views(2), "a.2cf")
+        views(1).Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).Set("Plans")
+        views(2).Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).Set("Plans")
         Dim sheet As New ViewSheet(m.Doc, "A101", "Plans")
         Viewport.Create(m.Doc, sheet.Id, views(0).Id, XYZ.Zero)
 
         Dim all = MasterSetTools.GetSolvedSetViews(m.Doc)
         Assert.Equal({"A.2CF", "B.3CF"}, all.Select(Function(s) s.OptionSet.Code))
-        ' A group is named after the first view in it (ViewModel's WPF metadata keeps the views' own models out here).
-        Assert.Equal({"Level 1-A.2CF", "Roof-a.2cf"}, all(0).ViewGroups.Select(Function(g) g.Name))
+        ' Views sharing a Sheet View Group Name share one group named by it (ViewModel's WPF metadata keeps the views' own models out here).
+        Assert.Equal({"Plans"}, all(0).ViewGroups.Select(Function(g) g.Name))
         ' The purge lists only the master-set views that are on no sheet.
         Dim unused = MasterSetTools.GetSolvedSetViews(m.Doc, True)
         Assert.Equal("A.2CF", unused.Single.OptionSet.Code)
