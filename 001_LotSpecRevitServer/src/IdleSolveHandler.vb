@@ -16,6 +16,16 @@ Imports LotSpec.Revit.Models
 Public Class IdleSolveHandler
     Implements IExternalEventHandler
 
+    ''' <summary>
+    ''' SolveTools records what it meets in LotSpec for Revit's solve log, as that add-in's own solve
+    ''' paths set it. With LotSpec Server loaded alone, that add-in's application object is made here,
+    ''' not started: its licence state stays unset.
+    ''' </summary>
+    Private Shared Sub StartSolveLog(ByVal request As SolveRequest)
+        If Global.LotSpec.Revit.ExtApp.thisApp Is Nothing Then Global.LotSpec.Revit.ExtApp.thisApp = New Global.LotSpec.Revit.ExtApp
+        Global.LotSpec.Revit.ExtApp.thisApp.sl = New SolveLog(request)
+    End Sub
+
     Public Sub Execute(ByVal app As UIApplication) Implements IExternalEventHandler.Execute
 
         ' Later steps switch back to this document by its saved path before closing each solved
@@ -282,6 +292,7 @@ Public Class IdleSolveHandler
 
                                 uiapp.ActiveUIDocument.ActiveView = docLotSet.GetElement(eiViewId)
 
+                                StartSolveLog(SolveRequest.SolveMultipleProjects)
                                 SolveTools.SolveProject(docLotSet, sProjectFile, olOptions, bMirror, True, Nothing, Nothing, Nothing, False)
 
                                 If bJobDWF OrElse bJobDWFx Then
@@ -624,6 +635,7 @@ Public Class IdleSolveHandler
 
                         ' Unlike the project branch, the option set, project file and export views
                         ' are passed to the solver.
+                        StartSolveLog(SolveRequest.SolveOptionSets)
                         SolveTools.SolveProject(docSolved, sProjFile, olProjOpts, bMirror, bExecuteRoutines, osSet, pfTmp, vmToSolve, False)
 
                         Try

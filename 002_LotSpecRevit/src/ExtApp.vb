@@ -17,6 +17,9 @@ Imports LotSpec.Common.Models
 Imports System.Windows
 Imports System.ComponentModel
 
+' LotSpec Server solves through this add-in's SolveTools, which log to thisApp.sl (see its IdleSolveHandler).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("LotSpec-Revit-Server_2022")>
+
 ''' <summary>
 ''' Add-in entry point. It builds the ribbon, registers the palettes and document events at
 ''' startup, and opens the modeless option, auto dimension and solve windows, each wired to its
