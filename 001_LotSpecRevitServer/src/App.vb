@@ -258,13 +258,16 @@ Public Class ExtApp
         Return Result.Succeeded
     End Function
 
+    Private m_IdleSolverEvent As ExternalEvent = Nothing
     ''' <summary>
-    ''' Creates a new handler and event on every call. Raise only queues the request, and Revit runs
+    ''' Creates the handler and event on the first call and reuses them afterwards. Raise only queues the request, and Revit runs
     ''' IdleSolveHandler when it can.
     ''' </summary>
     Sub ExecuteIdleSolve()
-        Dim m_IdleSolver As New IdleSolveHandler 'create handler instance
-        Dim m_IdleSolverEvent As ExternalEvent = ExternalEvent.Create(m_IdleSolver) 'external event that uses the handler
+        If m_IdleSolverEvent Is Nothing Then
+            Dim m_IdleSolver As New IdleSolveHandler 'create handler instance
+            m_IdleSolverEvent = ExternalEvent.Create(m_IdleSolver) 'external event that uses the handler
+        End If
         m_IdleSolverEvent.Raise()
 
     End Sub
@@ -285,7 +288,7 @@ Public Class ServerPanelHandler
         If request = ServerPanelRequest.StartServer Then
 
             ' PathName is empty for a project that has never been saved.
-            If String.IsNullOrEmpty(app.ActiveUIDocument.Document.PathName) Then
+            If app.ActiveUIDocument Is Nothing OrElse String.IsNullOrEmpty(app.ActiveUIDocument.Document.PathName) Then
                 MessageBox.Show("Active project must be a saved file in order to start server.", "LotSpec", MessageBoxButton.OK, MessageBoxImage.Warning)
             Else
                 ' The panel is marked on before the Idling subscription, so OnIdle runs with IsOn

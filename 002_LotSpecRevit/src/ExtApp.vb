@@ -381,9 +381,12 @@ Public Class ExtApp
     ''' A new handler and external event are made on every call. Raise only queues the handler,
     ''' which runs later when Revit can accept API calls.
     ''' </summary>
+    Private eeIdleSolve As ExternalEvent = Nothing
     Public Sub ExecuteIdleSolve()
-        Dim idleSolveHandler As New IdleSolveHandler
-        Dim eeIdleSolve As ExternalEvent = ExternalEvent.Create(idleSolveHandler)
+        If eeIdleSolve Is Nothing Then
+            Dim idleSolveHandler As New IdleSolveHandler
+            eeIdleSolve = ExternalEvent.Create(idleSolveHandler)
+        End If
 
         eeIdleSolve.Raise()
     End Sub
