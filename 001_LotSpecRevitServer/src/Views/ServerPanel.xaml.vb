@@ -194,15 +194,19 @@ Namespace Views
             If serverSessionDispatchDir.Exists Then
                 ' Files go back to the queue root so the next session retries them; a move throws
                 ' if that name already exists there.
+                Dim allMoved As Boolean = True
                 For Each fileInfo As FileInfo In serverSessionDispatchDir.GetFiles()
                     Try
                         'Move the file back to the root of tthe dispatch q so that it retries any pending request if we bail.
                         fileInfo.MoveTo(dispatchQueueDir.FullName & "\" & fileInfo.Name)
                     Catch ex As System.Exception
+                        allMoved = False
                     End Try
                 Next
-                ' Recursive: also removes any file whose move back failed.
-                serverSessionDispatchDir.Delete(True)
+                ' Recursive; skipped when any file could not be moved back, so it is kept.
+                If allMoved Then
+                    serverSessionDispatchDir.Delete(True)
+                End If
             End If
         Catch ex As System.Exception
         End Try
@@ -245,7 +249,7 @@ Namespace Views
             m_ExEvent.Raise()
 
         Catch ex As System.Exception
-
+            System.Windows.Forms.MessageBox.Show(ex.Message, "LotSpec", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
