@@ -20,8 +20,8 @@ Partial Public Module AutoDimTools
     ''' only when its own relocate option in vm is on.
     ''' </summary>
     Private Sub RelocateExtAutoDims(doc As Document, vm As ViewModel, dmOverall As DimensionModel, dmJogs As DimensionModel, dmOpgs As List(Of DimensionModel), dmIntWalls As List(Of DimensionModel), ornt As Orientation)
-        ' Any exception ends all three passes without a message, and segments already moved
-        ' keep their new text positions.
+        ' Any exception ends all three passes and is recorded in the solve log, and segments
+        ' already moved keep their new text positions.
         Try
 
             'get spacing
@@ -288,6 +288,7 @@ Partial Public Module AutoDimTools
                 Next
             End If
         Catch ex As Exception
+            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error relocating auto dimensions : " & ex.Message))
         End Try
 
     End Sub
