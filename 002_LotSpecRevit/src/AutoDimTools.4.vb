@@ -358,7 +358,11 @@ SkipDetailLine:
 
                             End Try
                         Catch ex As Exception
-
+                            Try
+                                doc.Delete(curveElem1.Id)
+                            Catch
+                            End Try
+                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.StackTrace, "Error adding interior auto dimension : " & ex.Message))
                         End Try
 
                     Next
