@@ -54,7 +54,7 @@ Public Class BatchOptionBrowserHandler
                 RemoveExcludeInclude(uidoc, MySchemas.IncludeBatchOptionsSchema, "inclusion")
 
             ElseIf request = BatchOptionBrowserRequest.AddPropertyOption Then
-                ' This inner Try swallows every error, including a cancelled pick. In that case
+                ' This inner Try swallows only a cancelled pick. In that case
                 ' nothing is added, no refresh runs, and no message appears.
                 Try
                     'Create a object sample
@@ -88,7 +88,7 @@ Public Class BatchOptionBrowserHandler
                         End Using
                     End If
                     RefreshAll(doc)
-                Catch ex As Exception
+                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
                 End Try
 
             ElseIf request = BatchOptionBrowserRequest.EditPropertyOption Then
