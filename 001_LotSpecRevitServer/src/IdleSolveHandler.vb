@@ -224,7 +224,7 @@ Public Class IdleSolveHandler
 
                             Dim fcLinks As New FilteredElementCollector(docLotSet)
                             fcLinks.OfClass(GetType(RevitLinkType))
-                            For Each lk As RevitLinkType In fcLinks
+                            For Each lk As RevitLinkType In fcLinks.ToElements()
                                 If Not lk.IsExternalFileReference() OrElse lk.IsNestedLink Then
                                     Continue For
                                 End If
@@ -558,7 +558,7 @@ Public Class IdleSolveHandler
 
                         Dim fcLinks As New FilteredElementCollector(docSolved)
                         fcLinks.OfClass(GetType(RevitLinkType))
-                        For Each lk As RevitLinkType In fcLinks
+                        For Each lk As RevitLinkType In fcLinks.ToElements()
                             If Not lk.IsExternalFileReference() OrElse lk.IsNestedLink Then
                                 Continue For
                             End If

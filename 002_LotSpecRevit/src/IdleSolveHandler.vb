@@ -197,7 +197,7 @@ Public Class IdleSolveHandler
                             rvtLinkInstanceCollector.OfClass(GetType(Autodesk.Revit.DB.RevitLinkType))
 
                             'loop each linked rvt and reload if solved version exist
-                            For Each rli As Autodesk.Revit.DB.RevitLinkType In rvtLinkInstanceCollector
+                            For Each rli As Autodesk.Revit.DB.RevitLinkType In rvtLinkInstanceCollector.ToElements()
                                 If rli.IsExternalFileReference AndAlso Not rli.IsNestedLink Then
                                     Dim efr As ExternalFileReference = rli.GetExternalFileReference()
                                     If efr.PathType = PathType.Relative Then
@@ -547,7 +547,7 @@ Public Class IdleSolveHandler
                         rvtLinkInstanceCollector.OfClass(GetType(Autodesk.Revit.DB.RevitLinkType))
 
                         'loop each linked rvt and reload if solved version exist
-                        For Each rli As Autodesk.Revit.DB.RevitLinkType In rvtLinkInstanceCollector
+                        For Each rli As Autodesk.Revit.DB.RevitLinkType In rvtLinkInstanceCollector.ToElements()
                             If rli.IsExternalFileReference AndAlso Not rli.IsNestedLink Then
                                 Dim efr As ExternalFileReference = rli.GetExternalFileReference()
                                 If efr.PathType = PathType.Relative Then

@@ -262,7 +262,7 @@ Public Class SolveHandler
                 If tmpDoc.IsValidObject = False OrElse tmpDoc.IsLinked Then Continue For
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
-                For Each tmpElem As RevitLinkType In fcLinks
+                For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
                         Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
                         ' The match is on the link's file name without extension,
@@ -321,7 +321,7 @@ Public Class SolveHandler
             'Update Solve Doc link Paths as necessary
             Dim fcsLinks As New FilteredElementCollector(docSolve)
             fcsLinks.OfClass(GetType(RevitLinkType))
-            For Each tmpLinkType As RevitLinkType In fcsLinks
+            For Each tmpLinkType As RevitLinkType In fcsLinks.ToElements()
                 ' Non-file references and nested links are skipped; only links made directly in
                 ' this model are redirected.
                 If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
@@ -435,7 +435,7 @@ Public Class SolveHandler
                 If tmpDoc.IsValidObject = False OrElse tmpDoc.IsLinked Then Continue For
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
-                For Each tmpElem As RevitLinkType In fcLinks
+                For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     ' Only links that are currently loaded are reloaded, so they read the file
                     ' saved above.
                     If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso CType(tmpElem, Element).GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
@@ -518,7 +518,7 @@ Public Class SolveHandler
                 If tmpDoc.IsValidObject = False OrElse tmpDoc.IsLinked Then Continue For
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
-                For Each tmpElem As RevitLinkType In fcLinks
+                For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
                         Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
@@ -566,7 +566,7 @@ Public Class SolveHandler
                     'Update Solve Doc link Paths as necessary
                     Dim fcsLinks As New FilteredElementCollector(docSolve)
                     fcsLinks.OfClass(GetType(RevitLinkType))
-                    For Each tmpLinkType As RevitLinkType In fcsLinks
+                    For Each tmpLinkType As RevitLinkType In fcsLinks.ToElements()
                         If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
                         Dim extRef As ExternalFileReference = CType(tmpLinkType, Element).GetExternalFileReference()
                         If extRef.PathType = PathType.Absolute Then
@@ -675,7 +675,7 @@ Public Class SolveHandler
                 If tmpDoc.IsValidObject = False OrElse tmpDoc.IsLinked Then Continue For
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
-                For Each tmpElem As RevitLinkType In fcLinks
+                For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso CType(tmpElem, Element).GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
                         Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
@@ -732,7 +732,7 @@ Public Class SolveHandler
                 If tmpDoc.IsValidObject = False OrElse tmpDoc.IsLinked Then Continue For
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
-                For Each tmpElem As RevitLinkType In fcLinks
+                For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
                         Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
@@ -825,7 +825,7 @@ Public Class SolveHandler
                     'Ensure relevant links are set to absolute path
                     Dim fcLinks As New FilteredElementCollector(docSolve)
                     fcLinks.OfClass(GetType(RevitLinkType))
-                    For Each tmpLinkType As RevitLinkType In fcLinks
+                    For Each tmpLinkType As RevitLinkType In fcLinks.ToElements()
                         If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
                         Dim extRef As ExternalFileReference = CType(tmpLinkType, Element).GetExternalFileReference()
                         If extRef.PathType = PathType.Absolute Then

@@ -447,7 +447,7 @@ Partial Public Module SolveTools
                             t.Start()
                             Dim dwgColl As New FilteredElementCollector(lDoc)
                             dwgColl.OfClass(GetType(CADLinkType))
-                            For Each cad As CADLinkType In dwgColl
+                            For Each cad As CADLinkType In dwgColl.ToElements()
                                 If Not cad.IsExternalFileReference Then Continue For
 
                                 For Each sf As FileModel In SolveFiles

@@ -459,7 +459,7 @@ Namespace Commands
             Dim collector As New FilteredElementCollector(doc)
             collector.OfClass(GetType(Autodesk.Revit.DB.RevitLinkType))
 
-            For Each rlt As RevitLinkType In collector
+            For Each rlt As RevitLinkType In collector.ToElements()
                 ' Nested links are skipped; reloading the top-level link brings its nested links
                 ' with it.
                 If rlt.IsExternalFileReference AndAlso Not rlt.IsNestedLink Then

@@ -102,7 +102,7 @@ Namespace Views
 
                     Dim collector As New FilteredElementCollector(doc)
                     collector.OfClass(GetType(CADLinkType))
-                    For Each link As CADLinkType In collector
+                    For Each link As CADLinkType In collector.ToElements()
                         If Not link.IsExternalFileReference() Then Continue For
                         Dim ext = link.GetExternalFileReference()
                         Dim path = ModelPathUtils.ConvertModelPathToUserVisiblePath(ext.GetAbsolutePath)
@@ -185,7 +185,7 @@ Namespace Views
 
                     Dim collector As New FilteredElementCollector(doc)
                     collector.OfClass(GetType(CADLinkType))
-                    For Each link As CADLinkType In collector
+                    For Each link As CADLinkType In collector.ToElements()
                         If Not link.IsExternalFileReference() Then Continue For
                         Dim ext = link.GetExternalFileReference()
                         Dim path = ModelPathUtils.ConvertModelPathToUserVisiblePath(ext.GetAbsolutePath)
