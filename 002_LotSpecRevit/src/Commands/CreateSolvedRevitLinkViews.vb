@@ -91,7 +91,7 @@ Namespace Commands
 
                 '----
                 Dim fecViewPlans = New FilteredElementCollector(doc)
-                fecViewPlans.OfClass(GetType(ViewPlan))
+                fecViewPlans.OfClass(GetType(View))
 
                 '----
                 Dim fecLinks = New FilteredElementCollector(doc)
@@ -113,8 +113,8 @@ Namespace Commands
 
                                         ' Existing copies are found by type and name, e.g. "Level
                                         ' 1" with code "A2" gives "Level 1-A2". The collector
-                                        ' holds only ViewPlan elements, so schedules, sections and
-                                        ' elevations never match and are made again on each run.
+                                        ' holds all views, so plans, schedules, sections and
+                                        ' elevations are all matched.
                                         Dim viewsFiltered As List(Of View) = fecViewPlans.Select(Function(vpTmp As Element) CType(vpTmp, View)).Where(Function(vpTmp As View) vpTmp.ViewType = solRevitViewvm.View.ViewType AndAlso vpTmp.Name = solRevitViewvm.View.Name & "-" & solVs.OptionSet.Code).ToList
 
                                         ' When a copy exists nothing is created, so the view
@@ -257,7 +257,7 @@ Namespace Commands
                                             ' Duplicated sections and elevations keep the host
                                             ' view's hidden elements, so the matching link is
                                             ' unhidden again; new plans start with nothing hidden.
-                                            If solVPlan_Tmp.ViewType = ViewType.Section OrElse solVPlan_Tmp.ViewType = ViewType.Elevation Then
+                                            If elementIdUnHideList.Count > 0 AndAlso (solVPlan_Tmp.ViewType = ViewType.Section OrElse solVPlan_Tmp.ViewType = ViewType.Elevation) Then
                                                 solVPlan_Tmp.UnhideElements(elementIdUnHideList)
                                             End If
 
