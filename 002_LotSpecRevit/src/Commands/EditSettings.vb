@@ -246,7 +246,7 @@ Namespace Commands
                 Dim raddSubCat As Element = doc.GetElement(raddSubId)
 
                 For Each model In win.RefPlaneSubCats
-                    If model IsNot Nothing Then
+                    If model IsNot Nothing AndAlso raddSubCat IsNot Nothing Then
                         ' The stored subcategory is matched to a list entry by name, not by id.
                         If model.Name = raddSubCat.Name Then
                             win.SelRefPlaneSubCat = model
