@@ -335,12 +335,13 @@ Namespace Commands
                                                     Dim destinateParam As Parameter = solVPlan_Tmp.get_Parameter(CType(TargetParamId_Tmp, BuiltInParameter))
                                                     If destinateParam IsNot Nothing AndAlso Not destinateParam.IsReadOnly Then
                                                         ' Numeric targets need a parsable value; an empty or
-                                                        ' non-numeric string throws and rolls back the
-                                                        ' transaction.
+                                                        ' non-numeric string leaves them unchanged.
                                                         If destinateParam.StorageType = StorageType.Double Then
-                                                            destinateParam.Set(Convert.ToDouble(valueFuture_Tmp))
+                                                            Dim dblValue As Double
+                                                            If Double.TryParse(valueFuture_Tmp, dblValue) Then destinateParam.Set(dblValue)
                                                         ElseIf destinateParam.StorageType = StorageType.Integer Then
-                                                            destinateParam.Set(Convert.ToInt32(valueFuture_Tmp))
+                                                            Dim intValue As Integer
+                                                            If Integer.TryParse(valueFuture_Tmp, intValue) Then destinateParam.Set(intValue)
                                                         ElseIf destinateParam.StorageType = StorageType.String Then
                                                             destinateParam.Set(valueFuture_Tmp)
                                                         End If

@@ -243,10 +243,16 @@ Namespace Commands
                                                         ' Text is parsed with the current culture, the same
                                                         ' culture AsDouble.ToString used above. Doubles are
                                                         ' set in Revit internal units.
-                                                        targetParam.Set(Convert.ToDouble(Value))
+                                                        Dim dblValue As Double
+                                                        If Double.TryParse(Value, dblValue) Then
+                                                            targetParam.Set(dblValue)
+                                                        End If
                                                     Else
                                                         If targetParam.StorageType = StorageType.Integer Then
-                                                            targetParam.Set(Convert.ToInt32(Value))
+                                                            Dim intValue As Integer
+                                                            If Integer.TryParse(Value, intValue) Then
+                                                                targetParam.Set(intValue)
+                                                            End If
                                                         Else
                                                             If targetParam.StorageType = StorageType.String Then
                                                                 targetParam.Set(Value)
@@ -259,23 +265,9 @@ Namespace Commands
 
                                         '***************** Add CAD Link ****************
 
-                                        Dim cadCollector As New FilteredElementCollector(doc)
-                                        cadCollector.OfClass(GetType(CADLinkType))
-                                        Dim existingCADLink As CADLinkType = Nothing
-                                        For Each elem As Element In cadCollector
-                                            If elem.IsExternalFileReference = True AndAlso _
-                                                ModelPathUtils.ConvertModelPathToUserVisiblePath(elem.GetExternalFileReference.GetAbsolutePath) = exportedView.DrawingFilePath Then
-                                                existingCADLink = CType(elem, CADLinkType)
-                                                Exit For
-                                            End If
-                                        Next
-                                        If existingCADLink IsNot Nothing Then
-                                            ' This Continue For moves on to the next exported
-                                            ' view, not the next CAD link type. A view whose
-                                            ' drawing is already linked is created and tagged, but
-                                            ' is not counted, linked or cleared of Revit links.
-                                            Continue For
-                                        End If
+                                        ' A view whose drawing is already linked is still
+                                        ' counted, gets its own link instance and is cleared
+                                        ' of Revit links below.
 
                                         'Create a new linked file instance
                                         ImportedViewCount += 1
@@ -336,9 +328,9 @@ Namespace Commands
 
                 End Using
                 Dim dlg = New Autodesk.Revit.UI.TaskDialog("Create Solved CAD Link Views")
-                ' For example, with 5 views checked, 1 blocked by an existing view and 1 by an
-                ' existing link, and 1 of the rest a sheet, this reads "3 of 5 selected Views
-                ' Created" and "2 of 5 CAD Links Imported".
+                ' For example, with 5 views checked, 1 blocked by an existing view, and 1 of the
+                ' rest a sheet, this reads "4 of 5 selected Views Created" and "3 of 5 CAD Links
+                ' Imported".
                 dlg.MainInstruction = CStr(ImportedViewCount) & " of " & CStr(viewsToCreateCount) & " selected Views Created" & vbCrLf & CStr(LinkedViewCount) & " of " & CStr(viewsToCreateCount) & " CAD Links Imported"
                 dlg.MainContent = "Note: CAD Links for Sheet based Views (i.e., Schedules) must be imported manually."
                 dlg.MainIcon = Autodesk.Revit.UI.TaskDialogIcon.TaskDialogIconInformation
