@@ -97,8 +97,12 @@ Public Class SolvePartial
 
             'Select elements
             uidoc.Selection.SetElementIds(selFiltElemIds)
-        Catch ex As Exception
+        Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
             'do nothing if picking no elements
+        Catch ex As Exception
+            message = ex.Message
+            Execute = Result.Failed
+            Exit Function
         End Try
 
         'Check if any scope box options for partial solve
