@@ -17,6 +17,7 @@ Public Class ElemsToTextNoteTextConverter
             Return ""
         Else
             Dim elems As List(Of Element) = TryCast(value, ObservableCollection(Of Element)).ToList
+            If elems.Count = 0 Then Return ""
             Dim firstElem As TextNote = TryCast(elems(0), TextNote)
             ' If everything is empty and/or same we show the value else we conisder everything is different
             Dim firstElemText As String = firstElem.Text.Trim
