@@ -15,7 +15,7 @@ Public Class GlobalParameterToOptionLabelConverter
         Dim retVal = ""
         Try
             If value Is Nothing Then
-                Return False
+                Return retVal
             End If
             If TypeOf value Is GlobalParameter Then
                 Dim paramElem As GlobalParameter = value
