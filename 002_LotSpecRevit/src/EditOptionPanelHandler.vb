@@ -17,6 +17,7 @@ Public Class EditOptionPanelHandler
 
 	Public Sub Execute(app As Autodesk.Revit.UI.UIApplication) Implements Autodesk.Revit.UI.IExternalEventHandler.Execute
 
+		Try
 		Dim uiDoc As Autodesk.Revit.UI.UIDocument = app.ActiveUIDocument
 		Dim doc As Autodesk.Revit.DB.Document = uiDoc.Document
 
@@ -93,7 +94,15 @@ dryRunDir:
 									' The folder is moved only after its files, so the file
 									' paths used above stay valid. The new folder takes
 									' NewOptSet.Code exactly as typed.
-									System.IO.Directory.Move(ldir.FullName, optSetDirectoryInfo.FullName & "\" & NewOptSet.Code)
+									' A case-only change moves through a temporary name first.
+									Dim newDirPath As String = optSetDirectoryInfo.FullName & "\" & NewOptSet.Code
+									If String.Equals(ldir.FullName, newDirPath, StringComparison.OrdinalIgnoreCase) Then
+										Dim tempDirPath As String = newDirPath & "_" & Guid.NewGuid().ToString("N")
+										System.IO.Directory.Move(ldir.FullName, tempDirPath)
+										System.IO.Directory.Move(tempDirPath, newDirPath)
+									Else
+										System.IO.Directory.Move(ldir.FullName, newDirPath)
+									End If
 								End If
 							Catch ex As Exception
 								If System.Windows.MessageBox.Show(ex.Message & " (" & ldir.FullName & ")" & vbCrLf & vbCrLf & "Try again?", "Unable to rename directory.", System.Windows.MessageBoxButton.YesNo, System.Windows.MessageBoxImage.Question) = System.Windows.MessageBoxResult.Yes Then
@@ -125,7 +134,7 @@ dryRunDir:
 			Using Trx As New Autodesk.Revit.DB.Transaction(doc, "Rename Option Set Views")
 				Trx.Start()
 
-				Dim MstvDataEnt As ExtensibleStorage.Entity = elemMstv.GetEntity(MstvMapsSchema)
+				Dim MstvDataEnt As ExtensibleStorage.Entity = If(elemMstv IsNot Nothing, elemMstv.GetEntity(MstvMapsSchema), New ExtensibleStorage.Entity())
 
 				' Rename option set code in any exported drawings
 				If OldOptSet.Code <> NewOptSet.Code Then
@@ -261,12 +270,14 @@ dryRunDir:
 										Dim targetParameter As Autodesk.Revit.DB.Parameter = mstvView.Parameter(trgParamId)
 										If targetParameter IsNot Nothing Then
 											If Not targetParameter.IsReadOnly Then
-												' Numeric parameters need numeric text. Convert
-												' throws for a value like "A1".
+												' Numeric parameters need numeric text. A value
+												' like "A1" leaves them as they are.
 												If targetParameter.StorageType = StorageType.Double Then
-													targetParameter.Set(Convert.ToDouble(trgNewValue))
+													Dim dblValue As Double
+													If Double.TryParse(trgNewValue, dblValue) Then targetParameter.Set(dblValue)
 												ElseIf targetParameter.StorageType = StorageType.Integer Then
-													targetParameter.Set(Convert.ToInt32(trgNewValue))
+													Dim intValue As Integer
+													If Integer.TryParse(trgNewValue, intValue) Then targetParameter.Set(intValue)
 												ElseIf targetParameter.StorageType = StorageType.String Then
 													targetParameter.Set(trgNewValue)
 												End If
@@ -323,12 +334,12 @@ dryRunDir:
 							Try
 								If System.IO.File.Exists(revitFilePathNew) Then
 									' A link is reloaded only when the renamed file exists.
-									' Load errors are swallowed, so the link stays on its old
-									' path.
+									' Load errors are reported, and the link then stays on its
+									' old path.
 									rlt.LoadFrom(Autodesk.Revit.DB.ModelPathUtils.ConvertUserVisiblePathToModelPath(revitFilePathNew), Nothing)
 								End If
 							Catch ex As Exception
-
+								System.Windows.MessageBox.Show(ex.Message & " (" & revitFilePathNew & ")", "Unable to reload link.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Warning)
 							End Try
 						End If
 					End If
@@ -337,7 +348,9 @@ dryRunDir:
 
 		End If
 
-		dpEditOptions.WaitingForRevit = False
+		Finally
+			dpEditOptions.WaitingForRevit = False
+		End Try
 	End Sub
 
 	Public Function GetName() As String Implements Autodesk.Revit.UI.IExternalEventHandler.GetName
