@@ -165,11 +165,16 @@ OutSel:
                 t.Start()
                 Dim errMsg As String = ""
                 OptionTools.SaveScopeBoxOption(doc, sbo, errMsg)
-                Dim selIds As New List(Of ElementId)
-                selIds.Add(sbo.ScopeBox.Id)
-                uiDoc.Selection.SetElementIds(selIds)
-                RefreshLabels(doc)
-                t.Assimilate()
+                If errMsg <> "" Then
+                    TaskDialog.Show("Save Scope Box Option", errMsg)
+                    t.RollBack()
+                Else
+                    Dim selIds As New List(Of ElementId)
+                    selIds.Add(sbo.ScopeBox.Id)
+                    uiDoc.Selection.SetElementIds(selIds)
+                    RefreshLabels(doc)
+                    t.Assimilate()
+                End If
             End Using
 
         ElseIf request = EditScopeBoxOptRequest.RefreshLabels Then
@@ -181,7 +186,12 @@ OutSel:
         ElseIf request = EditScopeBoxOptRequest.SaveAndClose Then
             Dim errMsg As String = ""
             OptionTools.SaveScopeBoxOption(doc, sbo, errMsg)
-            CloseScopeBoxDialog(doc)
+            If errMsg <> "" Then
+                TaskDialog.Show("Save Scope Box Option", errMsg)
+                ExtApp.thisApp.EditScopeBoxOpt.RedXClose = True
+            Else
+                CloseScopeBoxDialog(doc)
+            End If
 
         ElseIf request = EditScopeBoxOptRequest.PickAnotherScopeBox Then
             ' The handler and external event are read before ScopeBoxOpt is replaced. They are put
@@ -198,6 +208,7 @@ OutSel:
                     If ans = MessageBoxResult.Yes Then
                         Dim errMsg As String = ""
                         OptionTools.SaveScopeBoxOption(doc, sbo, errMsg)
+                        If errMsg <> "" Then TaskDialog.Show("Save Scope Box Option", errMsg) : proceed = False
                     End If
                 Else
                     Dim ans = MessageBox.Show("Discard changes to Scope Box Option?", "Discard?", MessageBoxButton.YesNo, MessageBoxImage.Question)
@@ -229,6 +240,8 @@ OutSel:
                         view.ScopeBoxOpt = sbo
                         ' The original is loaded by its own call rather than assigned from sbo.
                         view.OriginalScopeBoxOpt = OptionTools.GetScopeBoxOptionForEdit(doc, element)
+                    Else
+                        sbo = view.ScopeBoxOpt
                     End If
                     view.ScopeBoxOpt.m_Handler = handler
                     view.ScopeBoxOpt.m_ExEvent = exEvent

@@ -193,7 +193,9 @@ Public Class OptionBrowserHandler
                         Dim uihelper As New Interop.WindowInteropHelper(vEditScopeBoxOpt)
                         uihelper.Owner = uiapp.MainWindowHandle
                         If vEditScopeBoxOpt.ShowDialog = True Then
-                            OptionTools.SaveScopeBoxOption(activeDoc, vScopeBoxOpt, "")
+                            Dim errMsg As String = ""
+                            OptionTools.SaveScopeBoxOption(activeDoc, vScopeBoxOpt, errMsg)
+                            If errMsg <> "" Then MessageBox.Show(errMsg, "LotSpec", MessageBoxButton.OK, MessageBoxImage.Error)
                             Me.RefreshOptionBrowser(activeDoc)
                         End If
                     Else
