@@ -66,8 +66,10 @@ Public Class ExtApp
 
         Dim i As Integer = 0
         For Each fma As Autodesk.Revit.DB.FailureMessageAccessor In fmas
-            fa.ResolveFailure(fma)
-            i += 1
+            If fma.HasResolutions AndAlso fa.IsFailureResolutionPermitted(fma) Then
+                fa.ResolveFailure(fma)
+                i += 1
+            End If
         Next
 
         ' The result is changed only when at least one failure was resolved. With none, Revit's

@@ -131,7 +131,7 @@ Public Class ExtApp
                 ' solve the failure, calling fa.ResolveFailure(elm) will 
                 ' then throw an exception
 
-                If True Then
+                If elm.HasResolutions AndAlso fa.IsFailureResolutionPermitted(elm) Then
                     fa.ResolveFailure(elm)
                     num += 1
                 End If

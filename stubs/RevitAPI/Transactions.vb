@@ -283,6 +283,11 @@ Namespace Autodesk.Revit.DB
             _failures.Remove(failure.Message)
         End Sub
 
+        ''' <summary>A failure can be resolved while it is still pending.</summary>
+        Public Function IsFailureResolutionPermitted(failure As FailureMessageAccessor) As Boolean
+            Return _failures.Contains(failure.Message)
+        End Function
+
         Public Function GetFailureHandlingOptions() As FailureHandlingOptions
             Return _options
         End Function
