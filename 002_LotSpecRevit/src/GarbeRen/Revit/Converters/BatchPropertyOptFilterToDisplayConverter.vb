@@ -22,17 +22,17 @@ Public Class BatchPropertyOptFilterToDisplayConverter
                 Dim RetVal As String = ""
 
                 For Each Cond In Filter.Conditions
-                    ' The first condition gets WHERE and each later one gets AND.
-                    If String.IsNullOrEmpty(RetVal) Then
-                        RetVal = "WHERE "
-                    Else
-                        RetVal &= " AND "
-                    End If
                     If Cond.ParameterId IsNot Nothing AndAlso Cond.ParameterId <> ElementId.InvalidElementId Then
+                        ' The first condition gets WHERE and each later one gets AND.
+                        If String.IsNullOrEmpty(RetVal) Then
+                            RetVal = "WHERE "
+                        Else
+                            RetVal &= " AND "
+                        End If
 
                         ' The parameter comes from the element of the filter's parent property
-                        ' option, using the id as a built-in parameter.
-                        Dim Param As Parameter = Cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.Parameter(CType(Cond.ParameterId.IntegerValue, BuiltInParameter))
+                        ' option, matched by its id among the element's parameters.
+                        Dim Param As Parameter = FindParameter(Cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem, Cond.ParameterId)
                         RetVal &= Param.Definition.Name
                         ' IsEqual chooses between = and <>.
                         If Cond.IsEqual Then
@@ -56,6 +56,15 @@ Public Class BatchPropertyOptFilterToDisplayConverter
         ' Any exception discards the text built so far and returns an empty string.
         Return ""
 
+    End Function
+
+    Private Shared Function FindParameter(ByVal Elem As Element, ByVal Id As ElementId) As Parameter
+        For Each P As Parameter In Elem.Parameters
+            If P.Id = Id Then
+                Return P
+            End If
+        Next
+        Return Nothing
     End Function
 
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
