@@ -9,6 +9,7 @@ Public Class DimensionTypeToMinAutoDimSpacingConverter
 
         ' The value must be a DimensionType, or CType throws.
         Dim dt As DimensionType = CType(value, DimensionType)
+        If dt Is Nothing Then Return Nothing
 
         ' Feet become 48ths of an inch. For example, 0.25 ft * 12 * 48 = 144.
         Dim mult As Integer = 48 '12 #/ft * 4 for 48ths
