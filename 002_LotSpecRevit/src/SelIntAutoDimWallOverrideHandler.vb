@@ -27,11 +27,8 @@ Public Class SelIntAutoDimWallOverrideHandler
             Using tg As New TransactionGroup(doc, "Select Interior Auto Dimension Wall Override")
                 tg.Start()
 
-                Dim SelOpt As LotSpec.Revit.Models.IntAutoDimWallOverride
-                SelOpt = ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt
-
                 If RefreshSelection(uidoc) Then
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt)
                 End If
 
                 tg.Assimilate()

@@ -26,12 +26,12 @@ Public Class SelTransOptHandler
         If request = SelTransOptRequest.SelChanged Then
             Using t As New TransactionGroup(doc, "Select Transform Option")
                 t.Start()
-                ' The selected option is read before RefreshSelection, which may replace
-                ' pad.SelOpt. Labels are drawn for the option read here.
-                curOpt = ExtApp.thisApp.SelTransformOpt.SelOpt
+                ' The selected option is read after RefreshSelection, which may replace
+                ' pad.SelOpt. Labels are drawn for the option read there.
                 ' RefreshSelection returns False after closing the pad when no options remain, so
                 ' the labels are left as they are.
                 If RefreshSelection(uidoc) Then
+                    curOpt = ExtApp.thisApp.SelTransformOpt.SelOpt
                     RefreshLabels(doc, curOpt)
                 End If
                 t.Assimilate()
@@ -53,10 +53,10 @@ Public Class SelTransOptHandler
                 End Using
 
                 Dim opts = ExtApp.thisApp.SelTransformOpt.Opts
-                ' An option whose first condition has an empty rule takes the removed option's
+                ' Another option whose first condition has an empty rule takes the removed option's
                 ' elements. The first such option is used. If there is none, a new option is
                 ' created for them.
-                Dim NewOpts = opts.Where(Function(TmpOpt) TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList
+                Dim NewOpts = opts.Where(Function(TmpOpt) TmpOpt IsNot delOpt AndAlso TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList
                 Dim NewOpt As TransformOpt
                 If NewOpts.Count > 0 Then
                     NewOpt = NewOpts.Item(0)
