@@ -6,9 +6,9 @@ Namespace Global.LotSpec.Revit.Views
         ''' <summary>
         ''' Closes itself three seconds after loading through the OK path, so DialogResult is True.
         ''' </summary>
-        Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-            System.Threading.Thread.Sleep(3000)
-            Button_Click(Nothing, Nothing)
+        Private Async Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+            Await System.Threading.Tasks.Task.Delay(3000)
+            If Me.IsVisible Then Button_Click(Nothing, Nothing)
         End Sub
 
         Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
