@@ -257,10 +257,10 @@ Namespace Global.LotSpec.Revit.Views
                     ' them again.
                     sboc.FromPlane1 = Nothing : sboc.FromPlane2 = Nothing : sboc.FromPlanesSet = False : sboc.xyzFrom = Nothing
                     sboc.ToPlane1 = Nothing : sboc.ToPlane2 = Nothing : sboc.ToPlanesSet = False : sboc.xyzTo = Nothing
-                    planesUpdated = True
+                    planesUpdated = True : FromXYZ = Nothing : ToXYZ = Nothing
                 End If
-                If FromXYZ IsNot Nothing AndAlso FromXYZ.ToString <> sboc.xyzFrom.ToString Then sboc.xyzFrom = FromXYZ : planesUpdated = True
-                If ToXYZ IsNot Nothing AndAlso ToXYZ.ToString <> sboc.xyzTo.ToString Then sboc.xyzTo = ToXYZ : planesUpdated = True
+                If FromXYZ IsNot Nothing AndAlso (sboc.xyzFrom Is Nothing OrElse FromXYZ.ToString <> sboc.xyzFrom.ToString) Then sboc.xyzFrom = FromXYZ : planesUpdated = True
+                If ToXYZ IsNot Nothing AndAlso (sboc.xyzTo Is Nothing OrElse ToXYZ.ToString <> sboc.xyzTo.ToString) Then sboc.xyzTo = ToXYZ : planesUpdated = True
             Next
             ' Labels are refreshed once after the loop, and only when some plane or point changed
             ' above.
@@ -405,6 +405,7 @@ Namespace Global.LotSpec.Revit.Views
                 Me.Close()
                 Return
             End If
+            If WaitingForRevit Then Return
             CloseViaHandler()
         End Sub
 
