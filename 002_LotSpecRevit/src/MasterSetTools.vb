@@ -140,7 +140,7 @@ Public Module MasterSetTools
                         UseExisting = True
                     End If
 
-                    Dim GroupResults = From vgTmp As ViewGroup In SolvedOptionSet.ViewGroups Where vgTmp.Name.ToLower = vView.Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).AsString.ToLower
+                    Dim GroupResults = From vgTmp As ViewGroup In SolvedOptionSet.ViewGroups Where If(vgTmp.Name, "").ToLower = If(vView.Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).AsString, "").ToLower
                     Dim ViewGroup As ViewGroup = Nothing
                     If GroupResults.Count < 1 Then
                         ViewGroup = New ViewGroup(vView) With {.Name = vView.Parameter(BuiltInParameter.VIEWER_AS_SHEET_VIEW_GROUP_NAME).AsString}
