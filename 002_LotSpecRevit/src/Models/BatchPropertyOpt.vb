@@ -227,11 +227,23 @@ Public Class BatchPropertyOpt
                 For Each filter As BatchPropertyOptFilter In Filters
                     Dim c As Boolean = True
                     For Each c_ In filter.Conditions
-                        ' ParameterId is cast to BuiltInParameter, so only built-in parameters are
-                        ' looked up. Every element in the category is expected to have this
-                        ' parameter. Parameters with a storage type not handled below pass the
+                        ' ParameterId is first looked up as a BuiltInParameter, then among the
+                        ' element's own parameters. A condition on a parameter the element lacks
+                        ' fails. Parameters with a storage type not handled below pass the
                         ' condition.
                         Dim para As Parameter = Elem.Parameter(CType(c_.ParameterId.IntegerValue, BuiltInParameter))
+                        If para Is Nothing Then
+                            For Each p As Parameter In Elem.Parameters
+                                If p.Id.IntegerValue = c_.ParameterId.IntegerValue Then
+                                    para = p
+                                    Exit For
+                                End If
+                            Next
+                        End If
+                        If para Is Nothing Then
+                            c = False
+                            Exit For
+                        End If
                         If para.StorageType = StorageType.ElementId Then
                             ' An ElementId condition with no chosen element fails for both equal
                             ' and not-equal.
@@ -312,7 +324,7 @@ Public Class BatchPropertyOpt
     End Sub
 
     Public Sub New()
-        Id = New Guid()
+        Id = Guid.NewGuid()
         Name = ""
 
         Filters = New ObservableCollection(Of BatchPropertyOptFilter)
