@@ -94,21 +94,22 @@ Public Class BatchPropertyOptFilter
     End Sub
     ''' <summary>
     ''' Builds text such as "WHERE Mark = A1 AND Comments &lt;&gt; x". A condition with no usable
-    ''' ParameterId still adds its WHERE or AND but no text.
+    ''' ParameterId adds no text.
     ''' </summary>
     Public Sub UpdateFilterDisplay(Optional doc As Autodesk.Revit.DB.Document = Nothing)
         Dim filter As String = ""
         For Each cond As BatchPropertyOptFilterCond In Conditions
-            If String.IsNullOrEmpty(filter) Then
-                filter = "WHERE "
-            Else
-                filter &= " AND "
-            End If
             If Not cond.ParameterId Is Nothing Then
                 If cond.ParameterId <> Autodesk.Revit.DB.ElementId.InvalidElementId Then
-                    ' The id is cast to BuiltInParameter, so the lookup goes through the built-in
-                    ' parameter enum.
+                    If String.IsNullOrEmpty(filter) Then
+                        filter = "WHERE "
+                    Else
+                        filter &= " AND "
+                    End If
+                    ' The id is cast to BuiltInParameter; a shared or project parameter is found
+                    ' among the element's parameters.
                     Dim param As Autodesk.Revit.DB.Parameter = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter(CType(cond.ParameterId.IntegerValue, Autodesk.Revit.DB.BuiltInParameter))
+                    If param Is Nothing Then param = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.Parameters.Cast(Of Autodesk.Revit.DB.Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = cond.ParameterId.IntegerValue)
                     filter &= param.Definition.Name
                     If cond.IsEqual Then filter &= " = " Else filter &= " <> "
                     If param.StorageType = StorageType.ElementId Then
@@ -127,8 +128,10 @@ Public Class BatchPropertyOptFilter
                                 ' their name only.
                                 If Not elemType Is Nothing Then
                                     filter &= elemType.FamilyName & ": " & elemType.Name
-                                Else
+                                ElseIf Not elem Is Nothing Then
                                     filter &= elem.Name
+                                Else
+                                    filter &= "?"
                                 End If
                             Else
                                 ' Shown when the condition's element id is missing or invalid.
