@@ -7,7 +7,7 @@ Namespace Models
 Public Class BuildingUnit
     Inherits DependencyObject
     Public Shared ReadOnly LotSpecFileProperty As DependencyProperty =
-                                          DependencyProperty.Register("LotSpecFile", GetType(String), GetType(BuildingModel))
+                                          DependencyProperty.Register("LotSpecFile", GetType(String), GetType(BuildingUnit))
     Public Property LotSpecFile() As String
         Get
             Return CStr(GetValue(LotSpecFileProperty))
@@ -17,7 +17,7 @@ Public Class BuildingUnit
         End Set
     End Property
     Public Shared ReadOnly NameProperty As DependencyProperty =
-                                          DependencyProperty.Register("Name", GetType(String), GetType(BuildingModel))
+                                          DependencyProperty.Register("Name", GetType(String), GetType(BuildingUnit))
     Public Property Name() As String
         Get
             Return CStr(GetValue(NameProperty))
