@@ -15,7 +15,7 @@ Namespace Models
         Inherits DependencyObject
 
         Public Shared DrawingFileNameProperty As DependencyProperty = _
-        DependencyProperty.Register("FileName", GetType(String), GetType(ExportedView))
+        DependencyProperty.Register("DrawingFileName", GetType(String), GetType(ExportedView))
         Public Shared DrawingFilePathProperty As DependencyProperty = _
         DependencyProperty.Register("DrawingFilePath", GetType(String), GetType(ExportedView))
         Public Shared RevitFilePathProperty As DependencyProperty = _

@@ -592,7 +592,7 @@ Namespace Models
                 SetValue(ElementNameProperty, value)
             End Set
         End Property
-        Public Shared ElementNameProperty As DependencyProperty = DependencyProperty.Register("Name", GetType(String), GetType(ElementModel))
+        Public Shared ElementNameProperty As DependencyProperty = DependencyProperty.Register("ElementName", GetType(String), GetType(ElementModel))
         Public Sub New(e As Element)
             Element = e
             ' ElementId and ElementName are copied once at construction. Assigning Element later
