@@ -207,6 +207,7 @@ Public Module OptionLabelTools
                         ' we have a valid rule and parameter id
                         ' so we need to chaek the oeparameter itself as well
                         Dim p As Parameter = o1.Elem.Parameter(CType(pc.ParameterId.IntegerValue, BuiltInParameter))
+                        If IsNothing(p) Then p = o1.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = pc.ParameterId.IntegerValue)
                         If IsNothing(p) Then
                             HasErrors = True
                             Exit For
@@ -637,6 +638,7 @@ Public Module OptionLabelTools
                 txt = txt & "If " & opc.Rule & " Then"
                 If Not IsNothing(opc.ParameterId) AndAlso opc.ParameterId <> ElementId.InvalidElementId Then
                     Dim p As Parameter = oo.Elem.Parameter(CType(opc.ParameterId.IntegerValue, BuiltInParameter))
+                    If IsNothing(p) Then p = oo.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = opc.ParameterId.IntegerValue)
                     If Not IsNothing(p) Then
                         txt = txt & vbCrLf & p.Definition.Name & " = "
                         If p.StorageType = StorageType.ElementId Then
@@ -646,8 +648,10 @@ Public Module OptionLabelTools
                                 Dim et = TryCast(e, ElementType)
                                 If Not IsNothing(et) Then
                                     txt = txt & et.FamilyName & ": " & et.Name
-                                Else
+                                ElseIf Not IsNothing(e) Then
                                     txt = txt & e.Name
+                                Else
+                                    txt = txt & "**MISSING TARGET FAMILY OR TYPE**"
                                 End If
                             Else
                                 ' the element id is missing, so this opion refers to a family and or type that doesn't exist.

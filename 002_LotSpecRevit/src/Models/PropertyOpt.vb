@@ -180,9 +180,12 @@ Namespace Models
                             ElseIf cond.SelProperty.EnumValues.Count > 0 Then
                                 ' For enum parameters OptValue holds the enum's integer as text.
                                 ' For example, "3" selects the EnumModel whose Value is 3.
-                                Dim selValues = cond.SelProperty.EnumValues.Where(Function(tmpEnum) tmpEnum.Value = Convert.ToInt32(cond.OptValue))
-                                If selValues.Count > 0 Then
-                                    cond.SelEnumValue = selValues(0)
+                                Dim enumInt As Integer
+                                If Integer.TryParse(cond.OptValue, enumInt) Then
+                                    Dim selValues = cond.SelProperty.EnumValues.Where(Function(tmpEnum) tmpEnum.Value = enumInt)
+                                    If selValues.Count > 0 Then
+                                        cond.SelEnumValue = selValues(0)
+                                    End If
                                 End If
                             ElseIf cond.SelProperty.Parameter.Definition.GetDataType = SpecTypeId.Boolean.YesNo Then
                                 ' For Yes/No parameters OptValue is "1" or "0", and the implicit
@@ -191,10 +194,12 @@ Namespace Models
                             End If
                         Else
                             ' A saved parameter that is no longer offered falls back to the first
-                            ' property. ParameterId is set by hand because the change callback is
-                            ' suppressed while loading.
+                            ' property. ParameterId, ElementId and OptValue are set by hand because
+                            ' the change callback is suppressed while loading.
                             cond.SelProperty = Properties(0)
                             cond.ParameterId = Properties(0).Parameter.Id
+                            cond.ElementId = Nothing
+                            cond.OptValue = If(Properties(0).Parameter.Definition.GetDataType = SpecTypeId.Boolean.YesNo, "0", "")
                         End If
                     Else
                         cond.SelProperty = Properties(0)
@@ -417,7 +422,7 @@ Namespace Models
                         Dim type = TryCast(paramValue, ElementType)
                         If type IsNot Nothing Then
                             conDisp &= $"{type.FamilyName}: {type.Name}"
-                        Else
+                        ElseIf paramValue IsNot Nothing Then
                             conDisp &= $"{paramValue.Name}"
                         End If
                     End If
