@@ -801,7 +801,7 @@ Namespace Models
                 AsInteger = xParam.Attribute("AsInteger").Value
                 AsString = xParam.Attribute("AsString").Value
             Catch ex As Exception
-                MsgBox(ex.Message)
+                Throw
             End Try
 
         End Sub
