@@ -473,6 +473,11 @@ Public Class OptionBrowserHandler
                             Exit For
                         End If
                         Dim eType As Element = doc.GetElement(vCond.ElementId)
+                        If eType Is Nothing Then
+                            Rule_Display &= "**MISSING TARGET FAMILY OR TYPE**"
+                            hasTargetObjects = True
+                            Exit For
+                        End If
                         Dim fType As Autodesk.Revit.DB.ElementType = TryCast(eType, Autodesk.Revit.DB.ElementType)
                         If fType IsNot Nothing Then
                             Rule_Display &= fType.FamilyName & ": " & fType.Name
@@ -793,10 +798,16 @@ Public Class OptionBrowserHandler
                 Dim dimElem As New List(Of Element)
                 dimElem.Add(doc.GetElement(intAutoDimLine.DimensionLineId))
                 If Not intAutoDimLine.OffsetLineId Is Nothing AndAlso intAutoDimLine.OffsetLineId <> ElementId.InvalidElementId Then
-                    ' Any exception while fetching the offset line marks the entry as an error,
-                    ' and the refresh carries on.
+                    ' A missing offset line, or any exception while fetching it, marks the entry
+                    ' as an error, and the refresh carries on.
                     Try
-                        dimElem.Add(doc.GetElement(intAutoDimLine.OffsetLineId))
+                        Dim offsetLine As Element = doc.GetElement(intAutoDimLine.OffsetLineId)
+                        If offsetLine Is Nothing Then
+                            isError = True
+                            Rule_Display &= vbNewLine & "**MISSING OFFSET LINE**"
+                        Else
+                            dimElem.Add(offsetLine)
+                        End If
                     Catch ex As Exception
                         isError = True
                         Rule_Display &= vbNewLine & "**MISSING OFFSET LINE**"
