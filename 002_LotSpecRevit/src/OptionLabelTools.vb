@@ -1063,7 +1063,12 @@ Public Module OptionLabelTools
                         End If
                         txt = txt & "RIGHT"
                     End If
-                    txt = txt & " In " & vw.Name
+                    If IsNothing(vw) Then
+                        ' the view no longer exists in the model
+                        txt = txt & " In **MISSING VIEW**"
+                    Else
+                        txt = txt & " In " & vw.Name
+                    End If
 
                 End If
                 If Not String.IsNullOrEmpty(opc.Rule) Then
