@@ -510,7 +510,7 @@ Public Module OptionTools
                         Dim tmpElemType As ElementType = TryCast(tmpElem, ElementType)
                         If tmpElemType IsNot Nothing Then
                             ConditionsObj.InitialOptValue = tmpElemType.FamilyName & ": " & tmpElemType.Name
-                        Else
+                        ElseIf tmpElem IsNot Nothing Then
                             ConditionsObj.InitialOptValue = tmpElem.Name
                         End If
                     End If
