@@ -818,11 +818,12 @@ Public Module OptionTools
                         cond.Set(Of String)("Rule", con.Rule.Trim)
 
                         cond.Set(Of ElementId)("ParameterId", con.ParameterId)
-                        ' ParameterId is turned back into a BuiltInParameter, so it must hold a
-                        ' built-in parameter id. The parameter's storage type decides whether the
+                        ' ParameterId is turned back into a BuiltInParameter, or else found among the
+                        ' element's parameters. The parameter's storage type decides whether the
                         ' value goes to AsElementId or AsString. Only one of the two fields is
                         ' written.
                         Dim tp As Parameter = opt.Elem.Parameter(CType(con.ParameterId.IntegerValue, BuiltInParameter))
+                        If tp Is Nothing Then tp = opt.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = con.ParameterId.IntegerValue)
                         If tp.StorageType = StorageType.ElementId Then
                             cond.Set(Of ElementId)("AsElementId", con.ElementId)
                         Else

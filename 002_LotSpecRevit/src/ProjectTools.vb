@@ -123,7 +123,7 @@ Public Module ProjectTools
                 ct.Commit()
             End Using
         Catch ex As Exception
-
+            Throw
         End Try
 
         ' Callers get the projection GraphicsStyle id, which is what a curve's line style refers
@@ -473,7 +473,7 @@ Public Module ProjectTools
             For Each p As Autodesk.Revit.DB.Parameter In elem.GetOrderedParameters()
 
                 'Only get parameters that are not read only and have a storage type
-                If p.IsReadOnly = False AndAlso p.StorageType <> 0 Then
+                If p.IsReadOnly = False AndAlso p.StorageType <> 0 AndAlso p.Id.IntegerValue <> -1002052 Then
                     Properties.Add(New Models.PropertyModel(doc, p))
                 End If
             Next
@@ -497,7 +497,7 @@ Public Module ProjectTools
             Dim ElemId As Autodesk.Revit.DB.ElementId = param.AsElementId
             If ElemId IsNot Nothing AndAlso ElemId <> Autodesk.Revit.DB.ElementId.InvalidElementId Then
                 Dim elem As Autodesk.Revit.DB.Element = doc.GetElement(ElemId)
-                If doc.GetElement(ElemId).GetType = GetType(Autodesk.Revit.DB.NestedFamilyTypeReference) Then
+                If elem IsNot Nothing AndAlso elem.GetType = GetType(Autodesk.Revit.DB.NestedFamilyTypeReference) Then
 
                     'Nested Family Types
                     Dim famSymbol = DirectCast(param.Element, Autodesk.Revit.DB.FamilyInstance)
@@ -526,7 +526,7 @@ Public Module ProjectTools
                 Dim elemFilter As Autodesk.Revit.DB.ElementParameterFilter = New Autodesk.Revit.DB.ElementParameterFilter(rule)
                 Dim elems = New Autodesk.Revit.DB.FilteredElementCollector(doc).WherePasses(elemFilter)
                 If elems.Count > 0 Then
-                    Dim _elem As Autodesk.Revit.DB.Element = doc.GetElement(elems.ElementAtOrDefault(0).Parameter(CType(param.Id.IntegerValue, Autodesk.Revit.DB.BuiltInParameter)).AsElementId)
+                    Dim _elem As Autodesk.Revit.DB.Element = doc.GetElement(elems.ElementAtOrDefault(0).Parameter(param.Definition).AsElementId)
                     If Not _elem Is Nothing Then GetParameterElementValues = GetSimilarValues(doc, _elem, True)
                 Else
 
@@ -850,6 +850,7 @@ Public Module ProjectTools
 
                     'Check if parameter is valid
                     Dim _param = prop.Elem.Parameter(CType(pp.ParameterId.IntegerValue, Autodesk.Revit.DB.BuiltInParameter))
+                    If _param Is Nothing Then _param = prop.Elem.Parameters.Cast(Of Autodesk.Revit.DB.Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = pp.ParameterId.IntegerValue)
                     If _param Is Nothing Then
                         totalcount += 1
                     Else

@@ -669,6 +669,7 @@ Partial Public Module SolveTools
                         If OptionRule.SolveRule(OptSels, poc.Rule) Then
                             If Not poc.ParameterId Is Nothing AndAlso poc.ParameterId <> ElementId.InvalidElementId Then
                                 Dim prm As Parameter = prpo.Elem.Parameter(poc.ParameterId.IntegerValue)
+                                If prm Is Nothing Then prm = prpo.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = poc.ParameterId.IntegerValue)
                                 If Not prm Is Nothing Then
                                     ' A read-only parameter skips only this condition; later
                                     ' conditions are still tried.
@@ -676,7 +677,7 @@ Partial Public Module SolveTools
 
                                     If prm.StorageType = StorageType.ElementId Then
                                         If Not poc.ElementId Is Nothing AndAlso poc.ElementId <> ElementId.InvalidElementId Then
-                                            prpo.Elem.Parameter(poc.ParameterId.IntegerValue).Set(poc.ElementId)
+                                            prm.Set(poc.ElementId)
                                         Else
                                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage("", "Error solving property option for Element with Id = " & prpo.Elem.Id.IntegerValue & " : Missing target Family or Type."))
                                         End If
@@ -684,7 +685,7 @@ Partial Public Module SolveTools
                                     ElseIf prm.StorageType = StorageType.Integer Then
                                         ' A non-numeric value throws here, and the catch below
                                         ' records it.
-                                        prpo.Elem.Parameter(poc.ParameterId.IntegerValue).Set(Convert.ToInt32(poc.OptValue))
+                                        prm.Set(Convert.ToInt32(poc.OptValue))
 
                                     ElseIf prm.StorageType = StorageType.Double Then
                                         ' A leading "@" adds the value to the current one
@@ -695,18 +696,18 @@ Partial Public Module SolveTools
                                         ' the catch below records it.
                                         If poc.OptValue.Substring(0, 1) = "@" Then
                                             'if number begins with "@" then assume incremental value
-                                            Dim startIncVal As Double = prpo.Elem.Parameter(poc.ParameterId.IntegerValue).AsDouble
-                                            Dim incchk As Boolean = prpo.Elem.Parameter(poc.ParameterId.IntegerValue).SetValueString(poc.OptValue.Substring(1))
+                                            Dim startIncVal As Double = prm.AsDouble
+                                            Dim incchk As Boolean = prm.SetValueString(poc.OptValue.Substring(1))
                                             ' Regenerate before reading back the parsed
                                             ' increment, so that the value read is the one just
                                             ' set.
                                             doc.Regenerate()
-                                            Dim endIncVal As Double = prpo.Elem.Parameter(poc.ParameterId.IntegerValue).AsDouble
+                                            Dim endIncVal As Double = prm.AsDouble
                                             Dim newTotal As Double = startIncVal + endIncVal
 
-                                            prpo.Elem.Parameter(poc.ParameterId.IntegerValue).Set(newTotal)
+                                            prm.Set(newTotal)
                                         Else
-                                            prpo.Elem.Parameter(poc.ParameterId.IntegerValue).SetValueString(poc.OptValue)
+                                            prm.SetValueString(poc.OptValue)
                                         End If
 
                                     ElseIf prm.StorageType = StorageType.String Then
@@ -721,7 +722,7 @@ Partial Public Module SolveTools
                                             Dim tgtLevel As Level = prpo.Elem
                                             tgtLevel.Name = poc.OptValue
                                         Else
-                                            prpo.Elem.Parameter(poc.ParameterId.IntegerValue).Set(poc.OptValue)
+                                            prm.Set(poc.OptValue)
                                         End If
 
                                     End If
@@ -816,26 +817,27 @@ Partial Public Module SolveTools
     Private Sub ApplyPropertyOptionCondition(ByVal elem As Element, ByVal cond As PropertyOptCond)
 
         Dim param As Parameter = elem.Parameter(cond.ParameterId.IntegerValue)
+        If param Is Nothing Then param = elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = cond.ParameterId.IntegerValue)
         If (param.StorageType = StorageType.ElementId) AndAlso Not cond.ElementId Is Nothing Then
             If cond.ElementId <> ElementId.InvalidElementId Then
-                elem.Parameter(cond.ParameterId.IntegerValue).Set(cond.ElementId)
+                param.Set(cond.ElementId)
             End If
         Else
             If (param.StorageType = StorageType.Integer) Then
-                elem.Parameter(cond.ParameterId.IntegerValue).Set(Convert.ToInt32(cond.OptValue))
+                param.Set(Convert.ToInt32(cond.OptValue))
             Else
                 If (param.StorageType = StorageType.[Double]) Then
                     ' A leading "@" adds the parsed value to the current value. For example,
                     ' 10 ft with "@2'" gives 12 ft.
                     If cond.OptValue.Substring(0, 1) = "@" Then
                         'if number begins with "@" then assume incremental value
-                        Dim startIncVal As Double = elem.Parameter(cond.ParameterId.IntegerValue).AsDouble
-                        Dim incchk As Boolean = elem.Parameter(cond.ParameterId.IntegerValue).SetValueString(cond.OptValue.Substring(1))
-                        Dim endIncVal As Double = elem.Parameter(cond.ParameterId.IntegerValue).AsDouble
+                        Dim startIncVal As Double = param.AsDouble
+                        Dim incchk As Boolean = param.SetValueString(cond.OptValue.Substring(1))
+                        Dim endIncVal As Double = param.AsDouble
                         Dim newTotal As Double = startIncVal + endIncVal
-                        elem.Parameter(cond.ParameterId.IntegerValue).Set(newTotal)
+                        param.Set(newTotal)
                     Else
-                        elem.Parameter(cond.ParameterId.IntegerValue).SetValueString(cond.OptValue)
+                        param.SetValueString(cond.OptValue)
                     End If
                 Else
                     If (param.StorageType = StorageType.[String]) Then
@@ -846,7 +848,7 @@ Partial Public Module SolveTools
                             Dim tgtLevel As Level = elem
                             tgtLevel.Name = cond.OptValue
                         Else
-                            elem.Parameter(cond.ParameterId.IntegerValue).[Set](cond.OptValue)
+                            param.[Set](cond.OptValue)
                         End If
                     End If
                 End If

@@ -214,6 +214,12 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        Public ReadOnly Property Parameter(definition As Definition) As Parameter
+            Get
+                Return _params.Values.FirstOrDefault(Function(p) p.Definition.Name = definition.Name)
+            End Get
+        End Property
+
         Public ReadOnly Property Parameters As ParameterSet
             Get
                 Return New ParameterSet(_params.Values)

@@ -206,6 +206,16 @@ Public Class SettingsAndOptionTests
     End Sub
 
     <Fact>
+    Public Sub PropertyOption_ListsFamilyAndTypeOnce_AndAValueNamingNoElementOffersNoChoices()
+        Dim m As New TestModel()
+        Dim w = AddWall(m, 0)
+        w.AddParameter(-1002052, "Family and Type", StorageType.ElementId, w.GetTypeId)
+        Assert.Single(ProjectTools.GetElementProperties(m.Doc, w), Function(pm) pm.Parameter.Id.IntegerValue = -1002052)
+        Dim p = w.AddParameter(900002, "Ref", StorageType.ElementId, New ElementId(BuiltInCategory.OST_Walls))
+        Assert.Empty(ProjectTools.GetParameterElementValues(m.Doc, p))
+    End Sub
+
+    <Fact>
     Public Sub TextOption_SavedOnNotes_ReadBackAndGrouped()
         Dim m As New TestModel
         AddDefaultTypes(m)
