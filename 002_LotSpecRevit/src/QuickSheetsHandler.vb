@@ -529,7 +529,7 @@ Public Class QuickSheetsHandler
                             End Try
 
                         Catch ex As Exception
-
+                            Throw
                         End Try
 
                         t.Commit()
@@ -667,7 +667,7 @@ Public Class QuickSheetsHandler
                             Dim colSchedules As New FilteredElementCollector(doc, vsm.ViewSheet.Id)
                             colSchedules.OfClass(GetType(ScheduleSheetInstance))
                             For Each schedule As ScheduleSheetInstance In colSchedules
-                                Dim vmsNew = (From vm In cloneSheet.Sheet.Views Where vm.View.Id = schedule.ScheduleId AndAlso Not vm.IsChecked)
+                                Dim vmsNew = (From vm In cloneSheet.Sheet.Views Where vm.View.Id = schedule.ScheduleId AndAlso Not vm.IsChecked AndAlso vm.NewView IsNot Nothing)
                                 If vmsNew.Count > 0 Then
                                     Dim vmNew As Models.ViewModel = vmsNew(0)
                                     ' The new instance is created before the old one is deleted
