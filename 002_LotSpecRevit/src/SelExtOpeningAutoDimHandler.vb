@@ -28,11 +28,9 @@ Public Class SelExtOpeningAutoDimHandler
                 SelChangedTG.Start()
 
 
-                ' Taken before RefreshSelection may change the window's selection. Labels are
-                ' drawn for this captured entry.
-                Dim SelOpt As ExtOpeningAutoDim = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt
+                ' Labels are drawn for the entry selected after RefreshSelection, which may change it.
                 If RefreshSelection(uidoc) = True Then
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt)
                 End If
 
                 SelChangedTG.Assimilate()
@@ -55,11 +53,11 @@ Public Class SelExtOpeningAutoDimHandler
                     t.Commit()
                 End Using
 
-                ' The default entry is the first one whose first condition has no ViewId. Entries
+                ' The default entry is the first other entry whose first condition has no ViewId. Entries
                 ' without conditions are skipped. The removed entry's elements move to this
                 ' default.
                 Dim TmpOpts As List(Of ExtOpeningAutoDim) =
-                    ExtApp.thisApp.SelExtOpeningAutoDim.Opts.Where(Function(TmpOpt) TmpOpt.Conditions.Count > 0 AndAlso TmpOpt.Conditions(0).ViewId Is Nothing).ToList()
+                    ExtApp.thisApp.SelExtOpeningAutoDim.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelExtOpeningAutoDim AndAlso TmpOpt.Conditions.Count > 0 AndAlso TmpOpt.Conditions(0).ViewId Is Nothing).ToList()
 
                 Dim OptToAdd As ExtOpeningAutoDim
                 If TmpOpts.Count > 0 Then
