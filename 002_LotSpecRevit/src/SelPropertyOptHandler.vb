@@ -29,11 +29,9 @@ Public Class SelPropertyOptHandler
                 SelChangedTG.Start()
 
 
-                ' Captured before RefreshSelection can swap the window's selection. Labels
-                ' follow this captured option.
-                Dim SelOpt As PropertyOpt = ExtApp.thisApp.SelPropertyOpt.SelOpt
+                ' Labels follow the option selected after RefreshSelection, which can swap it.
                 If RefreshSelection(uidoc) = True Then
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelPropertyOpt.SelOpt)
                 End If
 
                 SelChangedTG.Assimilate()
@@ -64,7 +62,7 @@ Public Class SelPropertyOptHandler
                 ' option takes the elements, so elements never move to a default of another
                 ' element type.
                 Dim TmpOpts As List(Of PropertyOpt) =
-                ExtApp.thisApp.SelPropertyOpt.Opts.Where(Function(TmpOpt) TmpOpt.Elem.GetType.Equals(SelPropertyOpt.Elem.GetType) AndAlso TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList()
+                ExtApp.thisApp.SelPropertyOpt.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelPropertyOpt AndAlso TmpOpt.Elem.GetType.Equals(SelPropertyOpt.Elem.GetType) AndAlso TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList()
 
                 Dim OptToAdd As PropertyOpt
                 If TmpOpts.Count > 0 Then
