@@ -29,10 +29,10 @@ Public Class SelTextOptHandler
                 SelChangedTG.Start()
 
 
-                ' Read before RefreshSelection, which may replace the window's selection. Labels
-                ' are drawn for this captured value.
-                Dim SelOpt As TextOpt = ExtApp.thisApp.SelTextOpt.SelOpt
+                ' Read after RefreshSelection, which may replace the window's selection. Labels
+                ' are drawn for this value.
                 If RefreshSelection(uidoc) = True Then
+                    Dim SelOpt As TextOpt = ExtApp.thisApp.SelTextOpt.SelOpt
                     RefreshLabels(doc, SelOpt)
                 End If
 
@@ -56,9 +56,10 @@ Public Class SelTextOptHandler
                 End Using
 
                 ' A default option is one whose first condition has a null or empty rule. Options
-                ' with no conditions are skipped, and the first match receives the elements.
+                ' with no conditions and the option being removed are skipped, and the first match
+                ' receives the elements.
                 Dim TmpOpts As List(Of TextOpt) =
-                    ExtApp.thisApp.SelTextOpt.Opts.Where(Function(TmpOpt) TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList()
+                    ExtApp.thisApp.SelTextOpt.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelTextOpt AndAlso TmpOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList()
 
                 Dim OptToAdd As TextOpt
                 If TmpOpts.Count > 0 Then
