@@ -13,6 +13,7 @@ Public Class SelDoorWindowFilter
     Public Function AllowElement(element As Element) As Boolean Implements ISelectionFilter.AllowElement
         Dim elemCategory As Category
         elemCategory = element.Category
+        If elemCategory Is Nothing Then Return False
         ' The category id is compared as an integer against BuiltInCategory values, so only an
         ' exact category match passes.
         Select Case elemCategory.Id.IntegerValue
@@ -55,6 +56,7 @@ Public Class SelTextOptionFilter
     Public Function AllowElement(element As Element) As Boolean Implements ISelectionFilter.AllowElement
         Dim elemCategory As Category
         elemCategory = element.Category
+        If elemCategory Is Nothing Then Return False
         Select Case elemCategory.Id.IntegerValue
             Case BuiltInCategory.OST_TextNotes
                 Return True
@@ -79,6 +81,7 @@ Public Class SelScopeBoxFilter
     Public Function AllowElement(element As Element) As Boolean Implements ISelectionFilter.AllowElement
         Dim elemCategory As Category
         elemCategory = element.Category
+        If elemCategory Is Nothing Then Return False
         Select Case elemCategory.Id.IntegerValue
             Case BuiltInCategory.OST_VolumeOfInterest
                 Return True
@@ -102,6 +105,7 @@ Public Class SelReferencePlaneFilter
     Public Function AllowElement(element As Element) As Boolean Implements ISelectionFilter.AllowElement
         Dim elemCategory As Category
         elemCategory = element.Category
+        If elemCategory Is Nothing Then Return False
         Select Case elemCategory.Id.IntegerValue
             Case BuiltInCategory.OST_CLines
                 Return True
@@ -162,6 +166,7 @@ Public Class SelWallFilter
     Public Function AllowElement(element As Element) As Boolean Implements ISelectionFilter.AllowElement
         Dim elemCategory As Category
         elemCategory = element.Category
+        If elemCategory Is Nothing Then Return False
         Select Case elemCategory.Id.IntegerValue
             Case BuiltInCategory.OST_Walls
                 Return True

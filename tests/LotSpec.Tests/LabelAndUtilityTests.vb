@@ -200,8 +200,11 @@ Public Class LabelAndUtilityTests
         Dim p2 = New ReferencePlane(m.Doc, New XYZ(5, 0, 0), New XYZ(5, 20, 0), XYZ.BasisZ)
         Dim box = AddScopeBox(m, New XYZ(0, 0, 0), New XYZ(20, 20, 10))
         Dim sel = m.UiApp.ActiveUIDocument.Selection
-        ' A wall offered for the plane is refused by the filter; the picks then end after p2's plane pick.
-        For Each pick As Element In {AddWall(m, 0, 2), p1, box, p2}
+        ' An element without a category and a wall offered for the plane, and the same element offered
+        ' for the box, are refused by the filters; the picks then end after p2's plane pick.
+        Dim noCategory As New ViewFamilyType(m.Doc, ViewFamily.FloorPlan, "Floor Plan")
+        Assert.DoesNotContain(New Autodesk.Revit.UI.Selection.ISelectionFilter() {New SelDoorWindowFilter, New SelTextOptionFilter, New SelWallFilter}, Function(f) f.AllowElement(noCategory))
+        For Each pick As Element In {noCategory, AddWall(m, 0, 2), p1, noCategory, box, p2}
             sel.Queued.Enqueue(pick)
         Next
 
