@@ -11,7 +11,7 @@ Public Class ServerPanelHandler
         If request = ServerPanelRequest.StartServer Then
 
             ' An unsaved project has an empty PathName.
-            If String.IsNullOrEmpty(app.ActiveUIDocument.Document.PathName) Then
+            If app.ActiveUIDocument Is Nothing OrElse String.IsNullOrEmpty(app.ActiveUIDocument.Document.PathName) Then
                 System.Windows.MessageBox.Show("Active project must be a saved file in order to start server.", "LotSpec", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation)
                 Exit Sub
             End If
