@@ -71,7 +71,7 @@ Public Module SettingTools
             'Save Document
             LotSpecXml.SaveXdoc(xDoc, path, True)
         Catch ex As Exception
-            ' Adding reports errors to the user, while edit and delete fail silently.
+            ' Adding, editing and deleting all report errors to the user.
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -83,7 +83,7 @@ Public Module SettingTools
             Dim xDoc As XDocument = XDocument.Load(path)
 
             ' The lookup goes by the id argument, not pf.GUID. If GUIDs are duplicated, only the
-            ' first match is changed. Any failure is swallowed, and the file is left unsaved.
+            ' first match is changed. Any failure is reported, and the file is left unsaved.
             Dim curProjFileElems = xDoc.Root.Element("ProjectFiles").Elements.Where(Function(xelem) xelem.Attribute("GUID").Value = id)
             If curProjFileElems.Count < 1 Then
                 Exit Sub
@@ -98,6 +98,7 @@ Public Module SettingTools
 
             LotSpecXml.SaveXdoc(xDoc, path, True)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -118,7 +119,7 @@ Public Module SettingTools
 
             LotSpecXml.SaveXdoc(xDoc, path, True)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -150,8 +151,8 @@ Public Module SettingTools
                 Dim sr As New RevitSolveRoutine(CDbl(srElem.Attribute("SortOrder").Value), CInt(srElem.Attribute("SolvePhase").Value), CInt(srElem.Attribute("RoutineType").Value), srElem.Attribute("RoutinePath").Value, srElem.Attribute("Rule").Value, CBool(srElem.Attribute("IsEnabled").Value), srElem.Attribute("GUID").Value)
                 ' Relative paths are only recognised for Dynamo scripts whose path starts with
                 ' ".", as in ".\scripts\a.dyn". The flag is not stored and is worked out again on
-                ' each read. An empty path throws here, and the whole list comes back empty.
-                If sr.RoutineType = RevitSolveRoutine.SolveRoutineType.DynamoScript AndAlso sr.RoutinePath(0) = "." Then sr.IsRelativePath = True
+                ' each read. An empty path is not treated as relative.
+                If sr.RoutineType = RevitSolveRoutine.SolveRoutineType.DynamoScript AndAlso Not String.IsNullOrEmpty(sr.RoutinePath) AndAlso sr.RoutinePath(0) = "." Then sr.IsRelativePath = True
 
                 SolveRoutines.Add(sr)
             Next
@@ -213,6 +214,7 @@ Public Module SettingTools
 
             LotSpecXml.SaveXdoc(xDoc, path, True)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -232,7 +234,7 @@ Public Module SettingTools
 
             LotSpecXml.SaveXdoc(xDoc, path, True)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
