@@ -205,6 +205,7 @@ Public Class IdleSolveHandler
                             Continue For
                         End Try
 
+                        Dim docLotSet As Document = Nothing
                         Try
                             Dim oopTemp As New OpenOptions
                             ' The copy opens detached from its central model. A detached
@@ -212,7 +213,7 @@ Public Class IdleSolveHandler
                             ' central at the same path, which lets the later Save calls work.
                             oopTemp.DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets
                             Dim mpLotSet As ModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(fiSolvedProject.FullName)
-                            Dim docLotSet As Document = app.OpenAndActivateDocument(mpLotSet, oopTemp, False).Document
+                            docLotSet = app.OpenAndActivateDocument(mpLotSet, oopTemp, False).Document
                             If docLotSet.IsWorkshared AndAlso docLotSet.IsDetached Then
                                 Dim svAo As New SaveAsOptions
                                 svAo.OverwriteExistingFile = True
@@ -351,7 +352,13 @@ Public Class IdleSolveHandler
                                 docLotSet.Close(False)
                             End If
                         Catch ex As Exception
-
+                            If docLotSet IsNot Nothing AndAlso docLotSet.IsValidObject Then
+                                Try
+                                    app.OpenAndActivateDocument(doc.PathName)
+                                    docLotSet.Close(False)
+                                Catch
+                                End Try
+                            End If
                         End Try
                     Next
 

@@ -172,6 +172,7 @@ Public Class IdleSolveHandler
                         End Try
 
                         'Try to open and solve file
+                        Dim doc As Document = Nothing
                         Try
                             Dim oOptOpen As New OpenOptions()
                             ' The copy is opened detached, so the solve never synchronises with
@@ -182,7 +183,7 @@ Public Class IdleSolveHandler
                             ' The opened copy becomes the active UI document, so
                             ' uiApp.ActiveUIDocument below refers to it rather than to the
                             ' original.
-                            Dim doc As Document = app.OpenAndActivateDocument(mpLocal, oOptOpen, False).Document
+                            doc = app.OpenAndActivateDocument(mpLocal, oOptOpen, False).Document
                             'save file and detach from central
                             If doc.IsWorkshared AndAlso doc.IsDetached Then
                                 Dim saOpt As New SaveAsOptions()
@@ -344,6 +345,13 @@ Public Class IdleSolveHandler
                         Catch ex As Exception
                             ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.Message, "Unexpected failure."))
+                            If doc IsNot Nothing AndAlso doc.IsValidObject Then
+                                Try
+                                    app.OpenAndActivateDocument(docOriginal.PathName)
+                                    doc.Close(False)
+                                Catch
+                                End Try
+                            End If
                         End Try
 
                         'update solve history
