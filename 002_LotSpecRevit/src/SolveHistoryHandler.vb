@@ -1,4 +1,5 @@
 Imports System.Collections.ObjectModel
+Imports System.Globalization
 Imports System.IO
 Imports System.Windows
 Imports Autodesk.Revit.DB
@@ -78,6 +79,14 @@ Public Class SolveHistoryHandler
         Return Nothing
     End Function
 
+    Private Function ReadLogTime(value As String) As Date
+        Dim parsed As Date
+        If Date.TryParseExact(value, "M/dd/yy HH:mm:ss", CultureInfo.CurrentCulture, DateTimeStyles.None, parsed) Then
+            Return parsed
+        End If
+        Return CDate(value)
+    End Function
+
     Private Sub RefreshSolveHistory(doc As Document)
         Dim LotSpecXML As String = GetLotSpecXML(doc)
 
@@ -101,12 +110,12 @@ Public Class SolveHistoryHandler
                 Dim SolveLog As New SolveLog(CInt(SolvedProject.Attribute("SolveType").Value))
                 SolveLog.Failed = CBool(SolvedProject.Attribute("Failed").Value)
                 SolveLog.User = SolvedProject.Attribute("User").Value
-                ' Times are written as "M/dd/yy HH:mm:ss" and read back with CDate, which parses
-                ' using the current culture. Fractional seconds do not survive a purge rewrite.
-                SolveLog.StartTime = CDate(SolvedProject.Attribute("StartTime").Value)
-                SolveLog.FinishTime = CDate(SolvedProject.Attribute("FinishTime").Value)
+                ' Times are written as "M/dd/yy HH:mm:ss" in the current culture and read back in that
+                ' exact form, falling back to CDate. Fractional seconds do not survive a purge rewrite.
+                SolveLog.StartTime = ReadLogTime(SolvedProject.Attribute("StartTime").Value)
+                SolveLog.FinishTime = ReadLogTime(SolvedProject.Attribute("FinishTime").Value)
                 ' For example, 12.3456 is shown as 12.35.
-                SolveLog.SolveTime = Math.Round(Convert.ToDouble(SolvedProject.Attribute("SolveTime").Value), 2)
+                SolveLog.SolveTime = Math.Round(Convert.ToDouble(SolvedProject.Attribute("SolveTime").Value, CultureInfo.InvariantCulture), 2)
                 ' These optional attributes keep the SolveLog defaults when absent.
                 If Not SolvedProject.Attribute("ProjectFileName") Is Nothing Then
                     SolveLog.ProjectFileName = SolvedProject.Attribute("ProjectFileName").Value
@@ -252,6 +261,14 @@ Public Class SolveHistoryHandler
                 XSolveLog.Add(New XAttribute("Mirror", SolveLog.Mirror))
                 XSolveLog.Add(New XAttribute("ExportXRAY", SolveLog.ExportXray))
                 XSolveLog.Add(New XAttribute("ExportIFC", SolveLog.ExportIFC))
+                XSolveLog.Add(New XAttribute("ExportFBX", SolveLog.ExportFBX))
+                XSolveLog.Add(New XAttribute("ExecuteSolveRoutines", SolveLog.ExecuteRoutines))
+                If SolveLog.ProjectFileName IsNot Nothing Then
+                    XSolveLog.Add(New XAttribute("ProjectFileName", SolveLog.ProjectFileName))
+                End If
+                If SolveLog.SolvedFilePath IsNot Nothing Then
+                    XSolveLog.Add(New XAttribute("SolvedFilePath", SolveLog.SolvedFilePath))
+                End If
                 If String.IsNullOrEmpty(SolveLog.OptionSet) = False Then
                     XSolveLog.Add(New XAttribute("OptSet", SolveLog.OptionSet))
                 End If
