@@ -256,12 +256,12 @@ Partial Public Module SolveTools
                             Dim reslt As Integer = ProjectTools.ExecuteDynamo(uidoc.Application, sr.RoutinePath)
                             ' Any nonzero result from the Dynamo run is treated as a failure.
                             If reslt <> 0 Then
-                                ExtApp.thisApp.sl.Failed = False
+                                ExtApp.thisApp.sl.Failed = True
                                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage("", "Error executing post-solve Dynamo Solve Routine '" + sr.RoutinePath + "'"))
                             End If
 
                         Catch ex As Exception
-                            ExtApp.thisApp.sl.Failed = False
+                            ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error executing post-solve Dynamo Solve Routine '" + sr.RoutinePath + "' : " + ex.Message))
                         End Try
 
@@ -295,7 +295,7 @@ Partial Public Module SolveTools
                             Next
 
                         Catch ex As Exception
-                            ExtApp.thisApp.sl.Failed = False
+                            ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error executing post-solve Macro Solve Routine '" + sr.RoutinePath + "' : " + ex.Message))
 
                         End Try
@@ -328,10 +328,9 @@ Partial Public Module SolveTools
 
         Dim schEV As Schema = MySchemas.ExportViewSchema
         For Each vw As View In New FilteredElementCollector(doc).WherePasses(New LogicalOrFilter(New ElementCategoryFilter(BuiltInCategory.OST_Views), New ElementCategoryFilter(BuiltInCategory.OST_Sheets))).Select(Of View)(Function(v) v).Where(Function(v) Not v.IsTemplate And v.GetEntity(schEV).IsValid)
-            ' ExportViews is dereferenced here, so the caller must pass a list. An empty list
-            ' exports every marked view. A non-empty list keeps only views whose name and
-            ' option set code match, compared case-insensitively.
-            If ExportViews.Count > 0 Then
+            ' A missing or empty list exports every marked view. A non-empty list keeps only
+            ' views whose name and option set code match, compared case-insensitively.
+            If Not ExportViews Is Nothing AndAlso ExportViews.Count > 0 Then
                 If ExportViews.Where(Function(vmTmp) vmTmp.OptSetCode.ToLower = ost.Code.ToLower AndAlso vmTmp.SourceViewName.ToLower = vw.Name.ToLower).Count < 1 Then Continue For
             End If
 
@@ -425,7 +424,7 @@ Partial Public Module SolveTools
                 End If
 
             Catch ex As Exception
-                ExtApp.thisApp.sl.Failed = False
+                ExtApp.thisApp.sl.Failed = True
                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error exporting view DWG : " + ex.Message))
             End Try
 
@@ -792,7 +791,7 @@ Partial Public Module SolveTools
             For Each ee As Element In bpo.ExcludedElems
                 Dim excElem = From tmpElem As Element In bpo.AffectedElems Where tmpElem.Id.IntegerValue = ee.Id.IntegerValue
                 If excElem.Count > 0 Then
-                    bpo.AffectedElems.Remove(ee)
+                    bpo.AffectedElems.Remove(excElem.First())
                 End If
             Next
 
@@ -1034,7 +1033,7 @@ Partial Public Module SolveTools
                     doc.Delete(elem.Id)
                 Next
             Catch ex As Exception
-                ExtApp.thisApp.sl.Failed = False
+                ExtApp.thisApp.sl.Failed = True
                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.Message, "Deletion of Element Id: " & delelem.Id.IntegerValue & " within Scope Box with Id: " & sbo.ScopeBox.Id.IntegerValue & " failed. Remaining elements inside scope box may not have been deleted."))
             End Try
 
