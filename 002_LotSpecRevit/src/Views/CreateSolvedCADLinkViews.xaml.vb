@@ -336,7 +336,7 @@ Namespace Views
                 ' Each solved set folder is <project>\<OptionSetsCategory>\<code>. An XML file
                 ' counts only if its root is ExportedView and <DrawingFileName>.dwg sits beside
                 ' it; for example, "A1" needs A1.dwg. A missing attribute or unreadable XML
-                ' throws, and the empty Catch skips that file silently.
+                ' throws, and the Catch reports that file to the user and skips it.
                 Dim viewFiles = diOptSet.GetFiles("*.xml")
                 For Each vf In viewFiles
                     Try
@@ -382,7 +382,7 @@ Namespace Views
                             End If
                         End If
                     Catch ex As Exception
-
+                        MessageBox.Show(vf.FullName & vbCrLf & ex.Message)
                     End Try
                 Next
                 ' A set is added even when no file qualified. Its empty groups make the refresh
