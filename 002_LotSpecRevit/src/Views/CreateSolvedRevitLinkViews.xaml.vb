@@ -530,7 +530,7 @@ Namespace Views
                 Dim vgc = ViewGroups.Where(Function(vg) vg.Name = vs.Parameter(BuiltInParameter.VIEW_GROUP_NAME).AsString)
                 If vgc.Count > 0 Then
                     Dim vgx = vgc(0)
-                    Dim vm = vgx.Views.Where(Function(x) x.View.Name = vs.Parameter(BuiltInParameter.VIEW_GROUP_NAME).AsString)
+                    Dim vm = vgx.Views.Where(Function(x) x.View.Name = vs.Name)
                     If vm.Count < 1 Then
                         vgx.Views.Add(New ViewModel(vs))
                     End If
