@@ -35,8 +35,8 @@ Partial Public Class Dynomite
             Dim di As New DirectoryInfo(f.SelectedPath)
             SelFolder = New FolderModel(di.Name)
             SelFolder.DirInfo = New DirectoryInfo(f.SelectedPath)
+            RefreshAll()
         End If
-        RefreshAll()
     End Sub
     Public Sub RefreshAll()
         GetRecursiveFiles(SelFolder)
