@@ -302,7 +302,8 @@ Namespace Views
                     Dim orig = OriginalOpt.Conditions(i)
                     ' Views are matched by element id value. Rules are matched ignoring case and
                     ' surrounding spaces, so "A = 1 " equals "a = 1".
-                    If edit.SelView.Id.IntegerValue <> orig.SelView.Id.IntegerValue OrElse
+                    If orig.SelView Is Nothing OrElse
+                            edit.SelView.Id.IntegerValue <> orig.SelView.Id.IntegerValue OrElse
                             edit.IsFront <> orig.IsFront OrElse
                             edit.IsBack <> orig.IsBack OrElse
                             edit.IsLeft <> orig.IsLeft OrElse
@@ -363,6 +364,7 @@ Namespace Views
                 DialogResult = False
                 Close()
             Else
+                If WaitingForRevit Then Return
                 SaveAndClose()
             End If
         End Sub
