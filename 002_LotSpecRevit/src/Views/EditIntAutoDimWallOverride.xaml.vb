@@ -360,6 +360,7 @@ Public Class EditIntAutoDimWallOverride
       Return
     End If
 
+    If WaitingForRevit Then Return
     SaveAndClose()
   End Sub
 #End Region

@@ -371,6 +371,10 @@ Partial Public Class EditObjectOpt
             Close()
         Else
 
+            If WaitingForRevit Then
+                Return
+            End If
+
             SaveAndClose()
 
         End If

@@ -322,6 +322,7 @@ Partial Public Class EditPropertyOpt
             Return
         End If
 
+        If WaitingForRevit Then Return
         SaveAndClose()
     End Sub
 #End Region

@@ -326,6 +326,7 @@ Partial Public Class EditTextOpt
 			DialogResult = False
 			Me.Close()
 		Else
+			If WaitingForRevit Then Return
 			SaveAndClose()
 		End If
 	End Sub

@@ -462,6 +462,7 @@ Public Class EditTransformOpt
             Me.DialogResult = False
             Me.Close()
         Else
+            If WaitingForRevit Then Return
             SaveAndClose()
         End If
     End Sub

@@ -297,6 +297,7 @@ Namespace Global.LotSpec.Revit.Views
                 Me.DialogResult = False
                 Me.Close()
             Else
+                If WaitingForRevit Then Return
                 SaveAndClose()
             End If
         End Sub
