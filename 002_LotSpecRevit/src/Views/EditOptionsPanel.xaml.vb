@@ -327,8 +327,7 @@ Public Class EditOptionsPanel
                         m_ExEvent.Raise()
                     End If
                 Catch ex As Exception
-
-
+                    MsgBox(ex.Message)
                 End Try
             End If
             optSetDialog.DataContext = Nothing
