@@ -15,11 +15,11 @@ Public Class FailureMessageLog
     End Property
 
     Public Shared ReadOnly SelRevitFailureProperty As DependencyProperty = DependencyProperty.Register("SelRevitFailure", GetType(FailureMessageModel), GetType(FailureMessageLog))
-    Public Property SelRevitFailure As SolveLog
+    Public Property SelRevitFailure As FailureMessageModel
         Get
             Return GetValue(SelRevitFailureProperty)
         End Get
-        Set(value As SolveLog)
+        Set(value As FailureMessageModel)
             SetValue(SelRevitFailureProperty, value)
         End Set
     End Property
