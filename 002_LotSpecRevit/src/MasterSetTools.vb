@@ -222,7 +222,7 @@ Public Module MasterSetTools
                     Dim Result As RevitLinkType = Nothing
                     For Each vTmp In vResults
                         If Not vTmp.IsExternalFileReference Then Continue For
-                        If ModelPathUtils.ConvertModelPathToUserVisiblePath(vTmp.GetExternalFileReference.GetAbsolutePath) = fa.FileInfo.FullName Then
+                        If String.Equals(ModelPathUtils.ConvertModelPathToUserVisiblePath(vTmp.GetExternalFileReference.GetAbsolutePath), fa.FileInfo.FullName, System.StringComparison.OrdinalIgnoreCase) Then
                             Result = vTmp
                             Exit For
                         End If

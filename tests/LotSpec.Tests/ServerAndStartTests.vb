@@ -221,6 +221,9 @@ Public Class ServerAndStartTests
         sos.SolvedRevitFiles.Add(New Revit.Models.SolvedRevitFile(rvt) With {.IsChecked = True})
         MasterSetTools.InsertSolvedRevitLinks(m.Doc, {sos}.ToList)
         MasterSetTools.InsertSolvedRevitLinks(m.Doc, {sos}.ToList)
+        ' The same path in other letter case names the model already linked.
+        sos.SolvedRevitFiles(0).FileInfo = New FileInfo(rvt.FullName.ToUpperInvariant)
+        MasterSetTools.InsertSolvedRevitLinks(m.Doc, {sos}.ToList)
 
         Dim link = New FilteredElementCollector(m.Doc).OfClass(GetType(RevitLinkType)).Cast(Of RevitLinkType).Single
         Assert.Equal(rvt.FullName, ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetExternalFileReference.GetAbsolutePath))

@@ -76,9 +76,9 @@ Public Class InsertSolvedRevitLinks
                             Dim link As RevitLinkType = Nothing
                             For Each l In links
                                 If l.IsExternalFileReference = False Then Continue For
-                                ' A file whose full path equals an existing link's absolute path
-                                ' is still listed, but disabled. The first match is enough.
-                                If ModelPathUtils.ConvertModelPathToUserVisiblePath(l.GetExternalFileReference.GetAbsolutePath) = fi.FullName Then
+                                ' A file whose full path equals an existing link's absolute path,
+                                ' ignoring case, is still listed, but disabled. The first match is enough.
+                                If String.Equals(ModelPathUtils.ConvertModelPathToUserVisiblePath(l.GetExternalFileReference.GetAbsolutePath), fi.FullName, System.StringComparison.OrdinalIgnoreCase) Then
                                     srf.IsEnabled = False
                                     Exit For
                                 End If
