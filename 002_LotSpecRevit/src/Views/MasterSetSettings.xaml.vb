@@ -14,6 +14,7 @@ Namespace Views
 Public Class MasterSetSettings
     Public lspecFile As String
     Private doc As Document
+    Private optSetBaseline As List(Of Boolean?)
 
     Public Shared ReadOnly IsProjectInfoEditableProperty As DependencyProperty = DependencyProperty.Register("IsProjectInfoEditable", GetType(Boolean), GetType(MasterSetSettings))
     Public Property IsProjectInfoEditable() As Boolean
@@ -288,6 +289,7 @@ Public Class MasterSetSettings
             ExtApp.thisApp.sl = New Models.SolveLog(SolveRequest.None)
         End If
         ' The group merges every save into a single undo entry on Assimilate.
+        Try
         Using tg As New TransactionGroup(doc, "Save View Settings")
             tg.Start()
             'save and export view groups
@@ -316,8 +318,13 @@ Public Class MasterSetSettings
             End If
             tg.Assimilate()
         End Using
+        Catch When ShowErrors
+            ExtApp.thisApp.RollBackFailures = False
+            ExtApp.thisApp.sl = Nothing
+            Throw
+        End Try
 
-        ' The failure routing is turned off and the log cleared only on this path, after the group
+        ' On success, the failure routing is turned off and the log cleared here, after the group
         ' is done. Duplicates are removed first so each failure is listed once.
         If ShowErrors Then
             ExtApp.thisApp.RollBackFailures = False
@@ -384,6 +391,7 @@ Public Class MasterSetSettings
         If OptionSetSettings.Count > 0 Then
             SelOptSet = OptionSetSettings(0)
         End If
+        optSetBaseline = GetOptSetCheckStates()
 
         'get all export dwg setups
         Dim exportDwgSetupFilter As New ElementClassFilter(GetType(ExportDWGSettings))
@@ -469,7 +477,12 @@ Public Class MasterSetSettings
                 End If
             Next
         Next
+        If optSetBaseline IsNot Nothing AndAlso Not optSetBaseline.SequenceEqual(GetOptSetCheckStates()) Then Return True
         Return False
+    End Function
+
+    Private Function GetOptSetCheckStates() As List(Of Boolean?)
+        Return (From os In OptionSetSettings From vg In os.ExportViewGroups From vm In vg.Views Select vm.IsChecked).ToList()
     End Function
 
     Private Sub ApplyViewSettingChangesCommand_Execute(obj As Object)

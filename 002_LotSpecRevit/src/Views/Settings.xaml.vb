@@ -508,6 +508,7 @@ Partial Public Class Settings
             ExtApp.thisApp.sl = New SolveLog(SolveRequest.None)
         End If
 
+        Try
         Using tg = New TransactionGroup(Me.doc, "Save View Settings")
             tg.Start()
 
@@ -525,6 +526,11 @@ Partial Public Class Settings
             ' name.
             tg.Assimilate()
         End Using
+        Catch When ShowErrors
+            ExtApp.thisApp.RollBackFailures = False
+            ExtApp.thisApp.sl = Nothing
+            Throw
+        End Try
 
         If ShowErrors Then
             ExtApp.thisApp.RollBackFailures = False
