@@ -151,6 +151,7 @@ Partial Public Class SelExtOpeningAutoDim
 
     Private Function DeleteCommand_CanExecute(ByVal obj As Object) As Boolean
         'Option must be used at least once
+        If SelOpt Is Nothing Then Return False
         If SelOpt.Conditions.Count < 1 OrElse SelOpt.Conditions(0).ViewId Is Nothing Then Return False
 
         Return True
