@@ -148,10 +148,13 @@ Public Class SelIntAutoDimWallOverride
     End Get
   End Property
   ''' <summary>
-  ''' REMOVE is enabled only when the selected override has at least one checked view. SelOpt must
-  ''' not be Nothing here.
+  ''' REMOVE is enabled only when the selected override has at least one checked view. It is
+  ''' disabled while SelOpt is Nothing.
   ''' </summary>
   Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
+    If SelOpt Is Nothing Then
+      Return False
+    End If
     For Each vm As ViewModel In SelOpt.Views
       If vm.IsChecked = True Then
         Return True
