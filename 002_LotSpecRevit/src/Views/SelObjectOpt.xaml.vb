@@ -27,7 +27,7 @@ Namespace Views
                 SetValue(WaitingForRevitProperty, value)
             End Set
         End Property
-        Public Shared SelElemCountProperty As DependencyProperty = DependencyProperty.Register("SelEntCount", GetType(Integer), GetType(SelObjectOpt))
+        Public Shared SelElemCountProperty As DependencyProperty = DependencyProperty.Register("SelElemCount", GetType(Integer), GetType(SelObjectOpt))
         Public Property SelElemCount() As Integer
             Get
                 Return CInt(GetValue(SelElemCountProperty))
@@ -143,7 +143,7 @@ Namespace Views
         ''' Remove is offered only when the selected option carries a rule.
         ''' </summary>
         Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
-            If String.IsNullOrEmpty(SelOpt.Rule) Then Return False
+            If SelOpt Is Nothing OrElse String.IsNullOrEmpty(SelOpt.Rule) Then Return False
             Return True
         End Function
         Private Sub DeleteCommand_Execute(obj As Object)

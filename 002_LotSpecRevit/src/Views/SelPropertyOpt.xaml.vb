@@ -153,6 +153,7 @@ Partial Public Class SelPropertyOpt
     End Property
 
     Private Function DeleteCommand_CanExecute(ByVal obj As Object) As Boolean
+        If SelOpt Is Nothing Then Return False
         'Option must be used at least once
         If SelOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(SelOpt.Conditions(0).Rule) Then
             Return False

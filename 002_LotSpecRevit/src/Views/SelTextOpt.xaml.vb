@@ -143,6 +143,7 @@ Public Class SelTextOpt
     ''' Removal is disabled when the first condition has an empty rule.
     ''' </summary>
     Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
+        If SelOpt Is Nothing Then Return False
         If SelOpt.Conditions.Count > 0 AndAlso String.IsNullOrEmpty(SelOpt.Conditions(0).Rule) Then
             Return False
         End If

@@ -137,6 +137,7 @@ Public Class SelTransformOpt
     ''' with no conditions can always be removed.
     ''' </summary>
     Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
+        If SelOpt Is Nothing Then Return False
         If SelOpt.Conditions.Count > 0 Then
             If String.IsNullOrEmpty(SelOpt.Conditions(0).Rule) Then
                 Return False
