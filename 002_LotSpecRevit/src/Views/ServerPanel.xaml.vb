@@ -172,24 +172,31 @@ Partial Public Class ServerPanel
             ' runs.
             m_Handler.request = ServerPanelRequest.StopServer
             m_ExEvent.Raise()
-            ' With a blank DispatchQueue this line throws. The outer catch then ends the method
-            ' silently, after the stop request has already been raised.
+            ' With a blank DispatchQueue this line throws. The outer catch then shows the error,
+            ' after the stop request has already been raised.
             Dim folder As New DirectoryInfo(DispatchQueue)
             ' Start passes True for this argument and Stop passes False.
             Dim serverSessionFolder As DirectoryInfo = DispatchTools.GetServerSessionDispatchDir(folder, False)
             If serverSessionFolder.Exists Then
                 ' Files in the session folder are moved back to the queue root. Any single move
                 ' that fails is skipped so the rest still move.
+                Dim allMoved As Boolean = True
                 For Each file As FileInfo In serverSessionFolder.GetFiles()
                     Try
                         file.MoveTo(folder.FullName & "\" & file.Name)
                     Catch ex As Exception
-
+                        allMoved = False
                     End Try
                 Next
-                serverSessionFolder.Delete(True)
+                If allMoved Then
+                    serverSessionFolder.Delete(True)
+                Else
+                    Forms.MessageBox.Show("Some jobs could not be moved back to the Dispatch Queue and remain in:" & vbCrLf & serverSessionFolder.FullName,
+                        "LotSpec", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End If
             End If
         Catch ex As Exception
+            Forms.MessageBox.Show(ex.Message, "LotSpec", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -223,12 +230,12 @@ Partial Public Class ServerPanel
         Try
             Dim folder As New DirectoryInfo(DispatchQueue)
             ' The session folder is prepared before the start request is raised. Any exception
-            ' here skips the request entirely with no message.
+            ' here skips the request entirely and the error is shown.
             DispatchTools.GetServerSessionDispatchDir(folder, True)
             m_Handler.request = ServerPanelRequest.StartServer
             m_ExEvent.Raise()
         Catch ex As Exception
-
+            Forms.MessageBox.Show(ex.Message, "LotSpec", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
