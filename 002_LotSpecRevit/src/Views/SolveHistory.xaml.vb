@@ -84,11 +84,11 @@ Partial Public Class SolveHistory
 
     Public Shared ReadOnly SelRevitFailureProperty As DependencyProperty = DependencyProperty.Register("SelRevitFailure", GetType(FailureMessageModel), GetType(SolveHistory))
 
-    Public Property SelRevitFailure As SolveLog
+    Public Property SelRevitFailure As FailureMessageModel
         Get
             Return GetValue(SelRevitFailureProperty)
         End Get
-        Set(value As SolveLog)
+        Set(value As FailureMessageModel)
             SetValue(SelRevitFailureProperty, value)
         End Set
     End Property
