@@ -40,7 +40,7 @@ Namespace Views
         End Property
 
         ''' <summary>
-        ''' Lists the stored path of each external CAD link as a pick list for the Find text.
+        ''' Lists the absolute path of each external CAD link as a pick list for the Find text.
         ''' </summary>
         Private Sub SelectFindLinkPath_Click(sender As Object, e As Windows.RoutedEventArgs)
             Dim myFoundLink = New List(Of String)
@@ -55,7 +55,7 @@ Namespace Views
                     ' are skipped.
                     If Not link.IsExternalFileReference() Then Continue For
                     Dim ext = link.GetExternalFileReference()
-                    Dim path = ModelPathUtils.ConvertModelPathToUserVisiblePath(ext.GetPath)
+                    Dim path = ModelPathUtils.ConvertModelPathToUserVisiblePath(ext.GetAbsolutePath)
                     myFoundLink.Add(path)
                 Next
 
