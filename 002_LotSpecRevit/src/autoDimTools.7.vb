@@ -94,7 +94,7 @@ Partial Public Module AutoDimTools
                                 Exit For
                             End If
                         Next
-                        If anyRemaining = False Then
+                        If anyRemaining = False AndAlso cvOff_Orig IsNot Nothing AndAlso gsThinLines IsNot Nothing Then
                             cvOff_Orig.LineStyle = gsThinLines
                         End If
                     End If
@@ -173,9 +173,7 @@ Partial Public Module AutoDimTools
                         iadl.DimensionLineId = ce.Id
                         iadl.OffsetLineId = elem.Id
                         iadl.ExteriorOrientation = entity.Get(Of Integer)("ExteriorOrientation")
-                        If TypeOf ce Is DetailNurbSpline Then
-                            iadl.IsSpline = True
-                        End If
+                        iadl.IsSpline = TypeOf ce Is DetailNurbSpline
 
                         LookSuccess = True
                         Exit For

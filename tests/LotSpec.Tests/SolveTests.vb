@@ -420,6 +420,23 @@ Public Class SolveTests
         cleared.OffsetLineId = ElementId.InvalidElementId
         AutoDimTools.SaveIntAutoDimLine(m.Doc, cleared, iadl)
         Assert.Equal("<Thin Lines>", off.LineStyle.Name)
+        ' The offset line given again, deleted, and replaced; then a spline made the offset reads back as a straight line's.
+        AutoDimTools.SaveIntAutoDimLine(m.Doc, iadl, cleared)
+        Dim off2 As DetailLine = Nothing, spline As DetailNurbSpline = Nothing
+        Solve(m.Doc, Sub()
+                         m.Doc.Delete(off.Id)
+                         off2 = New DetailLine(m.Plan, Line.CreateBound(New XYZ(0, -11, 0), New XYZ(10, -11, 0)))
+                         spline = New DetailNurbSpline(m.Plan, Line.CreateBound(New XYZ(0, -14, 0), New XYZ(10, -14, 0)))
+                     End Sub)
+        Dim moved = AutoDimTools.GetIntAutoDimLine(dl)
+        moved.OffsetLineId = off2.Id
+        AutoDimTools.SaveIntAutoDimLine(m.Doc, moved, iadl)
+        Assert.Equal(off2.Id, AutoDimTools.GetIntAutoDimLine(dl).OffsetLineId)
+        moved.OffsetLineId = spline.Id
+        AutoDimTools.SaveIntAutoDimLine(m.Doc, moved, Nothing)
+        Dim fromSpline = AutoDimTools.GetIntAutoDimLine(spline)
+        Assert.Equal(dl.Id, fromSpline.DimensionLineId)
+        Assert.False(fromSpline.IsSpline)
         AutoDimTools.SaveIntAutoDimLine(m.Doc, iadl, Nothing, True)
         Assert.Empty(AutoDimTools.GetIntAutoDimLines(m.Doc, m.Plan))
     End Sub
