@@ -29,11 +29,10 @@ Public Class SelObjectOptHandler
           tg.Start()
           'even though the select was done from the control inside the view, 
           'that controls code will raise the mainview events and pass this here
-          Dim tmpOpt As ObjectOpt = ExtApp.thisApp.SelObjectOpt.SelOpt
           ' Labels are redrawn only while some option still has elements; otherwise the dialog has
           ' already been closed.
           If RefreshSelection(uidoc) Then
-            RefreshLabels(doc, tmpOpt)
+            RefreshLabels(doc, ExtApp.thisApp.SelObjectOpt.SelOpt)
           End If
           tg.Assimilate()
         End Using
@@ -55,10 +54,10 @@ Public Class SelObjectOptHandler
 
           'next find another opt with same options (no name)
           Dim tmpNewOpt As ObjectOpt = Nothing
-          ' Elements of the removed option move to the first option with an empty Rule, or to a
+          ' Elements of the removed option move to the first other option with an empty Rule, or to a
           ' new option if there is none.
           Dim tmpNameOpts = ExtApp.thisApp.SelObjectOpt.Opts.Where(
-                          Function(TmpOpt) String.IsNullOrEmpty(TmpOpt.Rule)).ToList
+                          Function(TmpOpt) TmpOpt IsNot removedOpt AndAlso String.IsNullOrEmpty(TmpOpt.Rule)).ToList
           If tmpNameOpts.Count > 0 Then
             tmpNewOpt = tmpNameOpts(0)
             For Each tmpElem In removedOpt.Elems
