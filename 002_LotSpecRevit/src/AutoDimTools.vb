@@ -14,7 +14,7 @@ Imports PRIDEREL.Tools.Extensions
 
 Partial Public Module AutoDimTools
 
-#Region "Text/Dimension Layout (1)"
+#Region "Text/Dimension Layout"
 
     ''' <summary>
     ''' Only Front and Back count as horizontal; every other orientation is treated as vertical.
