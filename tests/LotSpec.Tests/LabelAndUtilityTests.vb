@@ -6,7 +6,7 @@ Imports LotSpec.Revit.Commands
 Imports LotSpec.Revit.Models
 Imports Xunit
 
-''' <summary>Option labels (J18, J19) and the model utilities (J23-J27), run from their commands on the stand-in.</summary>
+''' <summary>Option labels and the model utilities, run from their commands on the stand-in.</summary>
 Public Class LabelAndUtilityTests
 
     ''' <summary>A TestModel whose project has default text note and floor plan types, as every Revit project does.</summary>

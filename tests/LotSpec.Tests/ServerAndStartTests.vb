@@ -14,7 +14,7 @@ Imports LotSpec.Revit
 Imports Xunit
 
 ''' <summary>
-''' Server queue (J34-J36, S2-S3), master set (J38-J41) and the starts (J1-J2, S1, S4, J42-J43).
+''' Server queue, master set and the starts.
 ''' IdleSolveHandler.Execute, the palettes, ExtApp and every availability class reach ExtApp (fields of
 ''' WPF view types), so they cannot run here: the tests drive the code they end in, in their order.
 ''' </summary>
@@ -89,7 +89,7 @@ Public Class ServerAndStartTests
                         End Function)
     End Function
 
-    ' ---- J34, J35/S3, S2: the note SolveOptionSets writes, read as IdleSolveHandler reads it ----
+    ' ---- the note SolveOptionSets writes, read as IdleSolveHandler reads it ----
 
     <Fact>
     Public Sub OptionSetNote_AsSolveOptionSetsWritesIt_IsTakenAsAnOptionSetJob()
@@ -154,7 +154,7 @@ Public Class ServerAndStartTests
         Assert.Equal(ex.Message, DispatchTools.GetFailedJobs(queue).Single.FailMessage)
     End Sub
 
-    ' ---- J35/S3: the job-complete mail through the configured server ----
+    ' ---- the job-complete mail through the configured server ----
 
     <Fact>
     Public Sub SendMail_DeliversTheJobCompleteMailWithItsExistingOutputs()
@@ -184,7 +184,7 @@ Public Class ServerAndStartTests
         Assert.DoesNotContain(".dwfx", text)
     End Sub
 
-    ' ---- J39, J41: solved option-set files and views of the master set ----
+    ' ---- solved option-set files and views of the master set ----
 
     ''' <summary>OptionSets\&lt;code&gt;\ beside the model with a solved model and its SolvedProject note, as the option-set solve leaves them.</summary>
     Private Shared Function SolvedModel(m As TestModel, code As String) As FileInfo
@@ -257,7 +257,7 @@ Public Class ServerAndStartTests
         Assert.Equal("A.2CF", unused.Single.OptionSet.Code)
     End Sub
 
-    ' ---- J1-J2, S1, S4: the starts, read where they cannot run ----
+    ' ---- the starts, read where they cannot run ----
 
     <Fact>
     Public Sub Ribbons_NameCommandAndAvailabilityClassesThatExist()
@@ -289,7 +289,7 @@ Public Class ServerAndStartTests
             Dim t = app.Item2.GetType(addIn.Element("FullClassName").Value)
             Assert.Contains(GetType(IExternalApplication), t.GetInterfaces())
         Next
-        ' J28: the link-path commands that no ribbon button names are offered as external commands.
+        ' The link-path commands that no ribbon button names are offered as external commands.
         Dim cmds = XDocument.Load(SrcFile("002_LotSpecRevit/src/LotSpecRevit.addin")).Root.Elements("AddIn").Where(Function(a) a.@Type = "Command").ToList
         Assert.Equal({"LotSpec.Revit.Commands.UpdateRealtiveLinkPaths", "LotSpec.Revit.Commands.UpdateCADLinkPaths"}, cmds.Select(Function(a) a.<FullClassName>.Value))
         For Each c In cmds

@@ -7,7 +7,7 @@ Imports LotSpec.Revit
 Imports LotSpec.Revit.Models
 Imports Xunit
 
-''' <summary>Settings (J3-J6) and option authoring (J7-J17): the cores the settings windows and option editors end in.</summary>
+''' <summary>Settings and option authoring: the cores the settings windows and option editors end in.</summary>
 Public Class SettingsAndOptionTests
 
     Private Shared Function AddWall(m As TestModel, x As Double) As Wall

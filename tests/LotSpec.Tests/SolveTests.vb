@@ -393,7 +393,7 @@ Public Class SolveTests
                          off = New DetailLine(m.Plan, Line.CreateBound(New XYZ(0, -8, 0), New XYZ(10, -8, 0)))
                          m.Doc.SetDefaultElementTypeId(ElementTypeGroup.ViewTypePlan, New ViewFamilyType(m.Doc, ViewFamily.FloorPlan, "Floor Plan").Id)
                      End Sub)
-        ' J20: as the exterior opening window saves its option.
+        ' As the exterior opening window saves its option.
         Dim eoad As New ExtOpeningAutoDim
         eoad.Elems.Add(win)
         With eoad.Conditions(0)
@@ -406,7 +406,7 @@ Public Class SolveTests
         AutoDimTools.SaveExtOpeningAutoDims(m.Doc, eoad)
         Assert.Empty(AutoDimTools.GetExtOpeningAutoDims(m.Doc))
 
-        ' J21: as AddEditInteriorAutoDimension: line styles first, then the line's data.
+        ' As AddEditInteriorAutoDimension does: line styles first, then the line's data.
         Dim refStyle = ProjectTools.CreateLineStyle(m.Doc, "LotSpec Int Auto Dim Reference")
         SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, refStyle)
         AutoDimTools.SaveIntAutoDimLine(m.Doc, New IntAutoDimLine With {.DimensionLineId = dl.Id, .OffsetLineId = off.Id, .ExteriorOrientation = Orientation.Front})
