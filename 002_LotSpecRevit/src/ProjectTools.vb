@@ -469,11 +469,11 @@ Public Module ProjectTools
                 Properties.Add(New Models.PropertyModel(doc, showAutoDimPropColl.ElementAtOrDefault(0)))
             End If
 
-            ' StorageType 0 is StorageType.None, a parameter with no stored value to edit.
+            ' StorageType.None is a parameter with no stored value to edit.
             For Each p As Autodesk.Revit.DB.Parameter In elem.GetOrderedParameters()
 
                 'Only get parameters that are not read only and have a storage type
-                If p.IsReadOnly = False AndAlso p.StorageType <> 0 AndAlso p.Id.IntegerValue <> -1002052 Then
+                If p.IsReadOnly = False AndAlso p.StorageType <> Autodesk.Revit.DB.StorageType.None AndAlso p.Id.IntegerValue <> -1002052 Then
                     Properties.Add(New Models.PropertyModel(doc, p))
                 End If
             Next

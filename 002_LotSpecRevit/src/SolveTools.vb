@@ -714,7 +714,7 @@ Partial Public Module SolveTools
                                         ' applied through View.Name. For a level with the id
                                         ' below, it goes through Level.Name. All other strings
                                         ' go through Parameter.Set.
-                                        If TypeOf prpo.Elem Is View AndAlso prm.Id.IntegerValue = -1005112 Then
+                                        If TypeOf prpo.Elem Is View AndAlso prm.Id.IntegerValue = BuiltInParameter.VIEW_NAME Then
                                             Dim tgtView As View = prpo.Elem
                                             tgtView.Name = poc.OptValue
                                         ElseIf TypeOf prpo.Elem Is Level And prm.Id.IntegerValue = -1008000 Then
@@ -840,7 +840,7 @@ Partial Public Module SolveTools
                     End If
                 Else
                     If (param.StorageType = StorageType.[String]) Then
-                        If TypeOf elem Is View AndAlso param.Id.IntegerValue = -1005112 Then
+                        If TypeOf elem Is View AndAlso param.Id.IntegerValue = BuiltInParameter.VIEW_NAME Then
                             Dim tgtView As View = elem
                             tgtView.Name = cond.OptValue
                         ElseIf TypeOf elem Is Level And param.Id.IntegerValue = -1008000 Then
@@ -930,7 +930,7 @@ Partial Public Module SolveTools
             TypeOf (elem) Is ReferencePoint OrElse
             TypeOf (elem) Is BasePoint OrElse
             (TypeOf (elem) Is Wall AndAlso (TryCast(elem, Wall)).IsStackedWallMember) OrElse
-            (Not elem.Category Is Nothing AndAlso elem.Category.Id.IntegerValue = -2000500) OrElse
+            (Not elem.Category Is Nothing AndAlso elem.Category.Id.IntegerValue = BuiltInCategory.OST_Cameras) OrElse
             (Not elem.GroupId = ElementId.InvalidElementId) Then
                 Continue For
             End If

@@ -82,9 +82,8 @@ Public Class SelectObjectsByScopeBox
 
                         For Each elem As Element In cl
                             ' Skips nested components, group members, MEP systems, reference
-                            ' points, stacked wall members, base points, and elements in category
-                            ' id -2000500.
-                            If ProjectTools.GetSuperComponent(elem) Is Nothing AndAlso (elem.Category Is Nothing OrElse Not elem.Category.Id.IntegerValue = -2000500) AndAlso elem.GroupId = ElementId.InvalidElementId AndAlso Not TypeOf elem Is MechanicalSystem AndAlso Not TypeOf elem Is PipingSystem AndAlso Not TypeOf elem Is ElectricalSystem AndAlso Not TypeOf elem Is ReferencePoint AndAlso Not (TypeOf elem Is Wall AndAlso CType(elem, Wall).IsStackedWallMember) AndAlso Not TypeOf elem Is BasePoint Then
+                            ' points, stacked wall members, base points, and cameras.
+                            If ProjectTools.GetSuperComponent(elem) Is Nothing AndAlso (elem.Category Is Nothing OrElse Not elem.Category.Id.IntegerValue = BuiltInCategory.OST_Cameras) AndAlso elem.GroupId = ElementId.InvalidElementId AndAlso Not TypeOf elem Is MechanicalSystem AndAlso Not TypeOf elem Is PipingSystem AndAlso Not TypeOf elem Is ElectricalSystem AndAlso Not TypeOf elem Is ReferencePoint AndAlso Not (TypeOf elem Is Wall AndAlso CType(elem, Wall).IsStackedWallMember) AndAlso Not TypeOf elem Is BasePoint Then
                                 Dim elemBB As BoundingBoxXYZ = elem.BoundingBox(setView)
 
                                 If Not elemBB Is Nothing Then

@@ -247,7 +247,7 @@ Namespace Global.LotSpec.Revit.Views
             End If
 
             ' A line with a nonzero exterior orientation may not also have an offset line.
-            If IntAutoDimLine.OffsetLineId IsNot Nothing AndAlso Not IntAutoDimLine.OffsetLineId = ElementId.InvalidElementId AndAlso Not IntAutoDimLine.ExteriorOrientation = 0 Then
+            If IntAutoDimLine.OffsetLineId IsNot Nothing AndAlso Not IntAutoDimLine.OffsetLineId = ElementId.InvalidElementId AndAlso Not IntAutoDimLine.ExteriorOrientation = Orientation.None Then
                 Me.ErrorMessage = "Interior Dimesnions assigned to Exterior cannot have an Offset Line."
                 Return False
             ElseIf IntAutoDimLine.IsSpline AndAlso
