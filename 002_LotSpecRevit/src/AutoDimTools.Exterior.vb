@@ -174,7 +174,7 @@ Partial Public Module AutoDimTools
             ' The collector is limited to generic annotation family instances, and only those from
             ' the AutoDim(GarbeRen) family are kept.
             Dim annosymmodels = fec.Select(Function(AnnoSym) DirectCast(AnnoSym, AnnotationSymbol)).
-                Where(Function(AnnoSym) DirectCast(AnnoSym.AnnotationSymbolType, FamilySymbol).Family.Name = "AutoDim(GarbeRen)")
+                Where(Function(AnnoSym) AnnoSym.AnnotationSymbolType.Family.Name = "AutoDim(GarbeRen)")
 
             Dim idtodel As New List(Of ElementId)
 

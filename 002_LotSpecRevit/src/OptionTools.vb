@@ -1095,8 +1095,8 @@ Public Module OptionTools
 
     ''' <summary>
     ''' Rebuilds the whole workset option list on the project information element each time. Models
-    ''' with an empty rule are dropped, and if none have a rule, no entity remains. Each Workset
-    ''' must be a WorksetPreview; anything else fails the cast and is reported through ErrorMsg.
+    ''' with an empty rule are dropped, and if none have a rule, no entity remains. Errors are
+    ''' reported through ErrorMsg.
     ''' </summary>
     Public Sub SaveWorksetOptions(doc As Document, WorksetModels As List(Of WorksetModel), ByRef ErrorMsg As String)
         Try
@@ -1123,7 +1123,7 @@ Public Module OptionTools
                     For Each oWorksetModel As WorksetModel In oWorksetModelsWithRules
                         Dim oentOpt As New Entity(oschema2)
                         ' The workset is stored by its integer id, not as an ElementId.
-                        oentOpt.Set(Of Integer)("WorksetId", DirectCast(oWorksetModel.Workset, WorksetPreview).Id.IntegerValue)
+                        oentOpt.Set(Of Integer)("WorksetId", oWorksetModel.Workset.Id.IntegerValue)
                         oentOpt.Set(Of String)("Rule", oWorksetModel.Rule)
                         ListentOpts.Add(New Entity(oentOpt))
 

@@ -954,7 +954,7 @@ Public Module SettingTools
                         For Each wtm As WallTypeModel In vm.IntAutoDimWallTypes
                             ' Ids are compared by integer value because each side holds a separate
                             ' ElementId instance.
-                            If CType(wtm.WallType, Element).Id.IntegerValue = WallTypeId.IntegerValue Then
+                            If wtm.WallType.Id.IntegerValue = WallTypeId.IntegerValue Then
                                 wtm.IsCheckedViewLevel = True
                                 wtm.IntAutoDimWallMode = New EnumModel("", wmValue)
                                 Exit For
@@ -1027,7 +1027,7 @@ Public Module SettingTools
                         For Each wtm As WallTypeModel In vm.IntAutoDimWallTypes
                             If wtm.IsCheckedViewLevel Then
                                 Dim AutoDimWallTypeOverrideEntity As New Entity(AutoDimWallTypeOverrideSchem)
-                                AutoDimWallTypeOverrideEntity.Set("WallTypeId", CType(wtm.WallType, Element).Id)
+                                AutoDimWallTypeOverrideEntity.Set("WallTypeId", wtm.WallType.Id)
                                 ' Every wall type ticked at view level must carry a wall mode. A
                                 ' Nothing mode here throws and rolls back the whole save.
                                 AutoDimWallTypeOverrideEntity.Set("Value", wtm.IntAutoDimWallMode.Value)
@@ -1139,7 +1139,7 @@ Public Module SettingTools
         Next
 
         'Sort By Name
-        WallTypeModels = WallTypeModels.OrderBy(Function(wt) CType(wt.WallType, Element).Name).ToList
+        WallTypeModels = WallTypeModels.OrderBy(Function(wt) wt.WallType.Name).ToList
 
         Return WallTypeModels
     End Function
@@ -1153,7 +1153,7 @@ Public Module SettingTools
             For Each wtm As WallTypeModel In wts
                 ' The wall type is fetched again from doc by id, so the entity is set on the
                 ' element in this document.
-                Dim curWallType As WallType = doc.GetElement(CType(wtm.WallType, Element).Id)
+                Dim curWallType As WallType = doc.GetElement(wtm.WallType.Id)
                 If curWallType.GetEntity(AutoDimWallModeSchem).IsValid Then curWallType.DeleteEntity(AutoDimWallModeSchem)
 
                 ' A negative mode value means "no mode", so the entity is cleared. The mode is
@@ -1357,14 +1357,14 @@ Public Module SettingTools
                 If ViewSheetSet.GetEntity(LotViewSheetSetSchem).IsValid Then          'Check for Attached Property
                     ' The selected set keeps its existing marker. Every other marked set loses it,
                     ' so at most one set stays marked, and selecting Nothing clears all.
-                    If Not SelViewSheetSet.ViewSheetSet Is Nothing AndAlso ViewSheetSet.Id.IntegerValue = CType(SelViewSheetSet.ViewSheetSet, Element).Id.IntegerValue Then
+                    If Not SelViewSheetSet.ViewSheetSet Is Nothing AndAlso ViewSheetSet.Id.IntegerValue = SelViewSheetSet.ViewSheetSet.Id.IntegerValue Then
 
                     Else
                         'ViewSheetSet Should not be Selected, remove Attached Property
                         ViewSheetSet.DeleteEntity(LotViewSheetSetSchem)
                     End If
                 Else
-                    If Not SelViewSheetSet.ViewSheetSet Is Nothing AndAlso ViewSheetSet.Id.IntegerValue = CType(SelViewSheetSet.ViewSheetSet, Element).Id.IntegerValue Then
+                    If Not SelViewSheetSet.ViewSheetSet Is Nothing AndAlso ViewSheetSet.Id.IntegerValue = SelViewSheetSet.ViewSheetSet.Id.IntegerValue Then
                         'ViewSheetSet should be selected, attach Lot View Sheet Set Attached Property
                         Dim LotViewSheetSetEntity As New Entity(LotViewSheetSetSchem)
                         ViewSheetSet.SetEntity(LotViewSheetSetEntity)

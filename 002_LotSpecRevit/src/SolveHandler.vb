@@ -265,8 +265,8 @@ Public Class SolveHandler
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
                 For Each tmpElem As RevitLinkType In fcLinks.ToElements()
-                    If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
-                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
+                    If tmpElem.IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
+                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(tmpElem.GetExternalFileReference.GetAbsolutePath())
                         ' The match is on the link's file name without extension,
                         ' case-insensitive. A link to "...\house" & SolvedExtension & ".rvt"
                         ' matches a project whose SolvedFileName is "House".
@@ -330,8 +330,8 @@ Public Class SolveHandler
             For Each tmpLinkType As RevitLinkType In fcsLinks.ToElements()
                 ' Non-file references and nested links are skipped; only links made directly in
                 ' this model are redirected.
-                If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
-                Dim extRef As ExternalFileReference = CType(tmpLinkType, Element).GetExternalFileReference()
+                If tmpLinkType.IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
+                Dim extRef As ExternalFileReference = tmpLinkType.GetExternalFileReference()
                 ' Only absolute-path links are redirected; relative links are left as they are.
                 If extRef.PathType = PathType.Absolute Then
                     Dim absoluteLinkPath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(extRef.GetAbsolutePath)
@@ -346,9 +346,9 @@ Public Class SolveHandler
                         Dim newPath As String = ""
                         'Check if Revit file is solved file type
                         If absoluteLinkPath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
-                            newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name
+                            newPath = diSolveDir.FullName & "\" & tmpLinkType.Name
                         Else
-                            newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
+                            newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
                         End If
                         Try
                             ' If newPath cannot be loaded, the exception is ignored and the link
@@ -449,8 +449,8 @@ Public Class SolveHandler
                 For Each tmpElem As RevitLinkType In fcLinks.ToElements()
                     ' Only links that are currently loaded are reloaded, so they read the file
                     ' saved above.
-                    If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso CType(tmpElem, Element).GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
-                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
+                    If tmpElem.IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso tmpElem.GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
+                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(tmpElem.GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
                         If fProjs.Count > 0 Then
                             Try
@@ -532,8 +532,8 @@ Public Class SolveHandler
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
                 For Each tmpElem As RevitLinkType In fcLinks.ToElements()
-                    If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
-                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
+                    If tmpElem.IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
+                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(tmpElem.GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
                         If fProjs.Count > 0 Then
                             tmpElem.Unload(Nothing)
@@ -581,8 +581,8 @@ Public Class SolveHandler
                     Dim fcsLinks As New FilteredElementCollector(docSolve)
                     fcsLinks.OfClass(GetType(RevitLinkType))
                     For Each tmpLinkType As RevitLinkType In fcsLinks.ToElements()
-                        If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
-                        Dim extRef As ExternalFileReference = CType(tmpLinkType, Element).GetExternalFileReference()
+                        If tmpLinkType.IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
+                        Dim extRef As ExternalFileReference = tmpLinkType.GetExternalFileReference()
                         If extRef.PathType = PathType.Absolute Then
                             Dim absoluteLinkPath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(extRef.GetAbsolutePath)
                             Dim modelLinkName As String = Path.GetFileNameWithoutExtension(absoluteLinkPath)
@@ -594,9 +594,9 @@ Public Class SolveHandler
                                 Dim newPath As String = ""
                                 'Check if Revit file is solved file type
                                 If absoluteLinkPath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
-                                    newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name
+                                    newPath = diSolveDir.FullName & "\" & tmpLinkType.Name
                                 Else
-                                    newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
+                                    newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(".rvt", Common.LotSpecDefaults.SolvedExtension & ".rvt")
                                 End If
                                 Try
                                     tmpLinkType.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(newPath), Nothing)
@@ -701,8 +701,8 @@ Public Class SolveHandler
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
                 For Each tmpElem As RevitLinkType In fcLinks.ToElements()
-                    If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso CType(tmpElem, Element).GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
-                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
+                    If tmpElem.IsExternalFileReference AndAlso tmpElem.IsNestedLink = False AndAlso tmpElem.GetExternalFileReference.GetLinkedFileStatus() = LinkedFileStatus.Loaded Then
+                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(tmpElem.GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
                         If fProjs.Count > 0 Then
                             Try
@@ -758,8 +758,8 @@ Public Class SolveHandler
                 Dim fcLinks As New FilteredElementCollector(tmpDoc)
                 fcLinks.OfClass(GetType(RevitLinkType))
                 For Each tmpElem As RevitLinkType In fcLinks.ToElements()
-                    If CType(tmpElem, Element).IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
-                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(CType(tmpElem, Element).GetExternalFileReference.GetAbsolutePath())
+                    If tmpElem.IsExternalFileReference AndAlso tmpElem.IsNestedLink = False Then
+                        Dim linkedFilePath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(tmpElem.GetExternalFileReference.GetAbsolutePath())
                         Dim fProjs As IEnumerable(Of ProjectFile) = From pfTmp As ProjectFile In projectFiles Where (pfTmp.SolvedFileName & Common.LotSpecDefaults.SolvedExtension).ToLower = Path.GetFileNameWithoutExtension(linkedFilePath).ToLower
                         If fProjs.Count > 0 Then
                             tmpElem.Unload(Nothing)
@@ -851,8 +851,8 @@ Public Class SolveHandler
                     Dim fcLinks As New FilteredElementCollector(docSolve)
                     fcLinks.OfClass(GetType(RevitLinkType))
                     For Each tmpLinkType As RevitLinkType In fcLinks.ToElements()
-                        If CType(tmpLinkType, Element).IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
-                        Dim extRef As ExternalFileReference = CType(tmpLinkType, Element).GetExternalFileReference()
+                        If tmpLinkType.IsExternalFileReference = False OrElse tmpLinkType.IsNestedLink Then Continue For
+                        Dim extRef As ExternalFileReference = tmpLinkType.GetExternalFileReference()
                         If extRef.PathType = PathType.Absolute Then
                             Dim absoluteLinkPath As String = ModelPathUtils.ConvertModelPathToUserVisiblePath(extRef.GetAbsolutePath)
                             Dim modelLinkName As String = Path.GetFileNameWithoutExtension(absoluteLinkPath)
@@ -865,15 +865,15 @@ Public Class SolveHandler
                                 'Check if Revit file is solved file type
                                 If absoluteLinkPath.Contains(Common.LotSpecDefaults.SolvedExtension & ".rvt") Then
                                     If Me.Mirror Then
-                                        newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & optSet.Code & ".rvt")
+                                        newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-M-" & optSet.Code & ".rvt")
                                     Else
-                                        newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-" & optSet.Code & ".rvt")
+                                        newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(Common.LotSpecDefaults.SolvedExtension & ".rvt", "-" & optSet.Code & ".rvt")
                                     End If
                                 Else
                                     If Me.Mirror Then
-                                        newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(".rvt", "-M-" & optSet.Code & ".rvt")
+                                        newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(".rvt", "-M-" & optSet.Code & ".rvt")
                                     Else
-                                        newPath = diSolveDir.FullName & "\" & CType(tmpLinkType, Element).Name.Replace(".rvt", "-" & optSet.Code & ".rvt")
+                                        newPath = diSolveDir.FullName & "\" & tmpLinkType.Name.Replace(".rvt", "-" & optSet.Code & ".rvt")
                                     End If
                                 End If
                                 Try

@@ -153,7 +153,7 @@ Namespace Commands
 
             Dim conditions As New FilteredElementCollector(doc)
             'get the element, there's only one element in the project
-            conditions.OfCategory(CType(BuiltInCategory.OST_ProjectInformation, BuiltInCategory))
+            conditions.OfCategory(BuiltInCategory.OST_ProjectInformation)
             Dim info As ProjectInfo = CType(conditions(0), ProjectInfo)
 
             'global auto dimension spacing

@@ -243,7 +243,7 @@ Namespace Commands
         If vSheet.Views.Count > 0 Then
           ' Sort parameters are read only for sheets that hold option views. Sheets without them
           ' are dropped when groups are built.
-          Dim sheetSortInfo As IList(Of Parameter) = CType(vSheet.ViewSheet, Element).GetOrderedParameters
+          Dim sheetSortInfo As IList(Of Parameter) = vSheet.ViewSheet.GetOrderedParameters
           For Each p As Parameter In sheetSortInfo
             If p.Definition.Name = "Sheet Sort" Then
               vSheet.SheetSort = p.AsString

@@ -774,7 +774,7 @@ Public Class ViewModel
                     ' Ids are compared by IntegerValue, not by ElementId reference.
                     If wt.WallType.Id.IntegerValue = wtId.IntegerValue Then
                         wt.IsCheckedViewLevel = True
-                        wt.IntAutoDimWallMode = New EnumModel("", CInt(wMode))
+                        wt.IntAutoDimWallMode = New EnumModel("", wMode)
                         Exit For
                     End If
                 Next
