@@ -450,18 +450,18 @@ SkipDetailLine:
             End If
 
             If lstOpgs.Count > 0 Or ExtOpgs.Count > 0 Then
-                Dim crvjog1 As New List(Of DetailCurve)
+                Dim wallTicks As New List(Of DetailCurve)
                 For Each ref1 As Reference In refArr_Wall
                     Dim detailCrv As DetailCurve = doc.GetElement(ref1)
-                    crvjog1.Add(detailCrv)
+                    wallTicks.Add(detailCrv)
                 Next
-                Dim crvjog2 As List(Of DetailCurve) = Nothing
+                Dim sortedWallTicks As List(Of DetailCurve) = Nothing
                 If ornt = Orientation.Front Or ornt = Orientation.Back Then
-                    crvjog2 = crvjog1.OrderBy(Function(crv) crv.GeometryCurve.GetEndPoint(0).X).ToList
+                    sortedWallTicks = wallTicks.OrderBy(Function(crv) crv.GeometryCurve.GetEndPoint(0).X).ToList
                 ElseIf ornt = Orientation.Left Or ornt = Orientation.Right Then
-                    crvjog2 = crvjog1.OrderBy(Function(crv) crv.GeometryCurve.GetEndPoint(0).Y).ToList
+                    sortedWallTicks = wallTicks.OrderBy(Function(crv) crv.GeometryCurve.GetEndPoint(0).Y).ToList
                 End If
-                Dim crvjog3 As New List(Of DetailCurve)
+                Dim openingTicks As New List(Of DetailCurve)
                 ' Each opening point gets one tick, OffsetFt long, pointing the same way as the
                 ' wall ticks.
                 For Each adm As AutoDimModel In lstOpgs
@@ -478,7 +478,7 @@ SkipDetailLine:
                     Dim ldr As Line = Line.CreateBound(xyzBegin, xyzEnd)
                     Dim crvLn2 As DetailCurve = doc.Create.NewDetailCurve(vm.View, ldr)
                     If Not crvTL Is Nothing Then crvLn2.LineStyle = crvTL
-                    crvjog3.Add(crvLn2)
+                    openingTicks.Add(crvLn2)
                 Next
 
                 '' CREATE DIM REFS FOR WALLS / JOGS
@@ -495,14 +495,14 @@ SkipDetailLine:
                 While True
                     Dim refArr_JogsCalcd As New ReferenceArray 'This refArr groups coincident (bounded) wall dims  
                     While True
-                        Dim dimCrvs As New dh 'This is the class for identifying overlaps in the walls
-                        dimCrvs.crv1 = crvjog2(ij)
-                        dimCrvs.crv2 = crvjog2(ij + 1)
-                        Dim crvjogJogs As List(Of DetailCurve) = Nothing
+                        Dim bay As New WallBay 'the bay between this wall tick and the next
+                        bay.StartTick = sortedWallTicks(ij)
+                        bay.EndTick = sortedWallTicks(ij + 1)
+                        Dim openingTicksInBay As List(Of DetailCurve) = Nothing
                         If ornt = Orientation.Front Or ornt = Orientation.Back Then
-                            crvjogJogs = crvjog3.Where(AddressOf dimCrvs.isOldWall).ToList
+                            openingTicksInBay = openingTicks.Where(AddressOf bay.ContainsAlongX).ToList
                         ElseIf ornt = Orientation.Left Or ornt = Orientation.Right Then
-                            crvjogJogs = crvjog3.Where(AddressOf dimCrvs.isOldWall_LH).ToList
+                            openingTicksInBay = openingTicks.Where(AddressOf bay.ContainsAlongY).ToList
                         End If
                         Dim lstOpgs2 As New List(Of ExtOpeningAutoDimCond)
                         For Each eOpgs As ExtOpeningAutoDimCond In ExtOpgs
@@ -510,24 +510,24 @@ SkipDetailLine:
                             If ornt = Orientation.Front Or ornt = Orientation.Back Then
                                 ' The test is strict, so an opening exactly on a wall tick joins
                                 ' neither bay.
-                                If eoLP.Point.X > dimCrvs.crv1.GeometryCurve.GetEndPoint(0).X _
-                                    And eoLP.Point.X < dimCrvs.crv2.GeometryCurve.GetEndPoint(0).X Then
+                                If eoLP.Point.X > bay.StartTick.GeometryCurve.GetEndPoint(0).X _
+                                    And eoLP.Point.X < bay.EndTick.GeometryCurve.GetEndPoint(0).X Then
                                     lstOpgs2.Add(eOpgs)
                                 End If
                             ElseIf ornt = Orientation.Left Or ornt = Orientation.Right Then
-                                If eoLP.Point.Y > dimCrvs.crv1.GeometryCurve.GetEndPoint(0).Y _
-                                    And eoLP.Point.Y < dimCrvs.crv2.GeometryCurve.GetEndPoint(0).Y Then
+                                If eoLP.Point.Y > bay.StartTick.GeometryCurve.GetEndPoint(0).Y _
+                                    And eoLP.Point.Y < bay.EndTick.GeometryCurve.GetEndPoint(0).Y Then
                                     lstOpgs2.Add(eOpgs)
                                 End If
                             End If
                         Next
-                        If (crvjogJogs.Count > 0 Or lstOpgs2.Count > 0) Then
+                        If (openingTicksInBay.Count > 0 Or lstOpgs2.Count > 0) Then
                             ' Append the bay's starting tick only when a new run begins. In a
                             ' chained run it was already added as the previous bay's end tick.
                             If refArr_JogsCalcd.Size < 1 Then
-                                refArr_JogsCalcd.Append(dimCrvs.crv1.GeometryCurve.Reference)
+                                refArr_JogsCalcd.Append(bay.StartTick.GeometryCurve.Reference)
                             End If
-                            For Each dc As DetailCurve In crvjogJogs
+                            For Each dc As DetailCurve In openingTicksInBay
                                 refArr_JogsCalcd.Append(dc.GeometryCurve.Reference)
                             Next
 
@@ -577,14 +577,14 @@ SkipDetailLine:
                                     refArr_JogsCalcd.Append(Reference.ParseFromStableRepresentation(doc, strRef))
                                 End If
                             Next
-                            refArr_JogsCalcd.Append(dimCrvs.crv2.GeometryCurve.Reference)
+                            refArr_JogsCalcd.Append(bay.EndTick.GeometryCurve.Reference)
                             ij = ij + 1
-                            If ij = crvjog2.Count - 1 Then
+                            If ij = sortedWallTicks.Count - 1 Then
                                 Exit While
                             End If
                         Else
                             ij = ij + 1
-                            If ij = crvjog2.Count - 1 Then
+                            If ij = sortedWallTicks.Count - 1 Then
                                 Exit While
                             Else
                                 Exit While
@@ -596,7 +596,7 @@ SkipDetailLine:
                     If refArr_JogsCalcd.Size > 1 Then
                         refArr_WallJogs1.Add(refArr_JogsCalcd)
                     End If
-                    If ij = crvjog2.Count - 1 Then
+                    If ij = sortedWallTicks.Count - 1 Then
                         Exit While
                     End If
                 End While
@@ -635,19 +635,19 @@ SkipDetailLine:
 #End Region
 
     ' One bay between two consecutive wall ticks: tells which opening ticks fall strictly inside it,
-    ' along X for front/back sides and along Y (_LH) for left/right sides.
-    Private Class dh
-        Public crv1 As DetailCurve
-        Public crv2 As DetailCurve
+    ' along X for front/back sides and along Y for left/right sides.
+    Private Class WallBay
+        Public StartTick As DetailCurve
+        Public EndTick As DetailCurve
 
-        Public Function isOldWall(c As DetailCurve) As Boolean
+        Public Function ContainsAlongX(c As DetailCurve) As Boolean
             Dim x = c.GeometryCurve.GetEndPoint(0).X
-            Return x > crv1.GeometryCurve.GetEndPoint(0).X AndAlso x < crv2.GeometryCurve.GetEndPoint(0).X
+            Return x > StartTick.GeometryCurve.GetEndPoint(0).X AndAlso x < EndTick.GeometryCurve.GetEndPoint(0).X
         End Function
 
-        Public Function isOldWall_LH(c As DetailCurve) As Boolean
+        Public Function ContainsAlongY(c As DetailCurve) As Boolean
             Dim y = c.GeometryCurve.GetEndPoint(0).Y
-            Return y > crv1.GeometryCurve.GetEndPoint(0).Y AndAlso y < crv2.GeometryCurve.GetEndPoint(0).Y
+            Return y > StartTick.GeometryCurve.GetEndPoint(0).Y AndAlso y < EndTick.GeometryCurve.GetEndPoint(0).Y
         End Function
     End Class
 End Module

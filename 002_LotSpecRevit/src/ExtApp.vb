@@ -1133,23 +1133,23 @@ Public Class ExtApp
         Dim doc As Document = uidoc.Document
         Dim lspecFile As String = LotSpecDefaults.GetLotSpecXML(doc)
 
-        Dim bob As New Views.BatchOptionBrowser()
-        bob.lspecFile = lspecFile
+        Dim batchOptionBrowser As New Views.BatchOptionBrowser()
+        batchOptionBrowser.lspecFile = lspecFile
 
         Dim BatchOptionBrowserHandler As New BatchOptionBrowserHandler
         Dim eeObjectOption As ExternalEvent = ExternalEvent.Create(BatchOptionBrowserHandler)
 
         'Register event handler object and external event with form class.
-        bob.m_Handler = BatchOptionBrowserHandler
-        bob.m_ExEvent = eeObjectOption
+        batchOptionBrowser.m_Handler = BatchOptionBrowserHandler
+        batchOptionBrowser.m_ExEvent = eeObjectOption
 
         'Seed project data tables to view.
-        bob.RefreshAll()
+        batchOptionBrowser.RefreshAll()
 
         'Show the window
-        Dim hw As New System.Windows.Interop.WindowInteropHelper(bob)
+        Dim hw As New System.Windows.Interop.WindowInteropHelper(batchOptionBrowser)
         hw.Owner = uiapp.MainWindowHandle
-        bob.Show()
+        batchOptionBrowser.Show()
     End Sub
     Public Sub ShowSelObjectOptDialog(uiapp As UIApplication, ByVal Opts As List(Of Models.ObjectOpt), ElemCount As Integer)
         Dim uidoc As UIDocument = uiapp.ActiveUIDocument

@@ -94,8 +94,8 @@ Public Module OptionTools
                         If SbInClosedArea < 1 Then Continue For
 
                         'test that elem is not already added to sbo
-                        Dim ComparositeFound As Integer = (From elemTmp In sbo.Elems Where elemTmp.Id = elem.Id).Count
-                        If ComparositeFound >= 1 Then Continue For
+                        Dim AlreadyAddedCount As Integer = (From elemTmp In sbo.Elems Where elemTmp.Id = elem.Id).Count
+                        If AlreadyAddedCount >= 1 Then Continue For
 
                         ' The comparisons are strict, so an element touching or overlapping the
                         ' box edge is left out. Z is not checked, so only the plan footprint
@@ -1119,18 +1119,18 @@ Public Module OptionTools
 
                 Dim oWorksetModelsWithRules = From wsm As WorksetModel In WorksetModels Where Not String.IsNullOrEmpty(wsm.Rule)
                 If oWorksetModelsWithRules.Count > 0 Then
-                    Dim ListentOpts As IList(Of Entity) = New List(Of Entity)
+                    Dim OptionEntities As IList(Of Entity) = New List(Of Entity)
                     For Each oWorksetModel As WorksetModel In oWorksetModelsWithRules
                         Dim oentOpt As New Entity(oschema2)
                         ' The workset is stored by its integer id, not as an ElementId.
                         oentOpt.Set(Of Integer)("WorksetId", oWorksetModel.Workset.Id.IntegerValue)
                         oentOpt.Set(Of String)("Rule", oWorksetModel.Rule)
-                        ListentOpts.Add(New Entity(oentOpt))
+                        OptionEntities.Add(New Entity(oentOpt))
 
                     Next
                     'This entity holds all of the options
                     Dim ent As New Entity(schema)
-                    ent.Set(Of IList(Of Entity))("Options", ListentOpts)
+                    ent.Set(Of IList(Of Entity))("Options", OptionEntities)
 
                     ProjInfoElem.SetEntity(ent)
                 End If

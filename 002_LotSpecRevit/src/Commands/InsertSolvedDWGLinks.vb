@@ -57,10 +57,10 @@ Namespace Commands
                     t.Start()
 
                     'Schemas
-                    Dim VstoExportedSchema = MySchemas.MasterSetViewSchema()
-                    Dim OstoVsSchema = MySchemas.MasterSetDataSchema()
-                    Dim VstoVtGSchema = MySchemas.MasterSetViewMappingSchema()
-                    Dim OstoVtGSchema = MySchemas.MasterSetViewMapSchema()
+                    Dim masterSetViewSchema = MySchemas.MasterSetViewSchema()
+                    Dim masterSetDataSchema = MySchemas.MasterSetDataSchema()
+                    Dim viewMappingSchema = MySchemas.MasterSetViewMappingSchema()
+                    Dim viewMapSchema = MySchemas.MasterSetViewMapSchema()
 
 
                     Dim vsAnnot_pvfc As New FilteredElementCollector(doc)
@@ -141,11 +141,11 @@ Namespace Commands
 
                                         ' SourceViewId records the exported view's id on the new
                                         ' view, so the view can be traced back to its source.
-                                        Dim viewIndexEntity As New Entity(VstoExportedSchema)
+                                        Dim viewIndexEntity As New Entity(masterSetViewSchema)
                                         viewIndexEntity.[Set](Of Integer)("SourceViewId", exportedView.ViewId)
                                         myView.SetEntity(viewIndexEntity)
 
-                                        Dim v2vStringEntity As New Entity(OstoVsSchema)
+                                        Dim v2vStringEntity As New Entity(masterSetDataSchema)
                                         v2vStringEntity.[Set](Of String)("OptionSetCode", optionSet.OptionSet.Code)
                                         v2vStringEntity.[Set](Of String)("SourceViewName", exportedView.ViewName)
                                         myView.SetEntity(v2vStringEntity)
@@ -159,7 +159,7 @@ Namespace Commands
                                         End Try
 
                                         'Set the values of parameters from imported data
-                                        Dim mapping As Entity = vsAnno.GetEntity(VstoVtGSchema)
+                                        Dim mapping As Entity = vsAnno.GetEntity(viewMappingSchema)
                                         ' The mapping is skipped when project information holds no
                                         ' entity of this schema.
                                         If mapping.IsValid Then
@@ -293,7 +293,7 @@ Namespace Commands
                                             ' the view.
                                             If elemId <> ElementId.InvalidElementId Then
                                                 ' if the link succeeds 
-                                                Dim viewVersionEntity As New Entity(OstoVsSchema)
+                                                Dim viewVersionEntity As New Entity(masterSetDataSchema)
                                                 viewVersionEntity.[Set](Of String)("OptionSetCode", optionSet.OptionSet.Code)
                                                 viewVersionEntity.[Set](Of String)("SourceViewName", exportedView.ViewName)
 
