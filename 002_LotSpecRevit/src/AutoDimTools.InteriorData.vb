@@ -22,11 +22,11 @@ Partial Public Module AutoDimTools
         If iadl.DimensionLineId Is Nothing Then Return
 
         Dim gsRef As GraphicsStyle = Nothing
-        Dim iad_RefId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema)
+        Dim iad_RefId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema)
         If iad_RefId IsNot Nothing Then gsRef = doc.GetElement(iad_RefId)
 
         Dim gsOff As GraphicsStyle = Nothing
-        Dim iad_OffId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema)
+        Dim iad_OffId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema)
         If iad_OffId IsNot Nothing Then gsOff = doc.GetElement(iad_OffId)
 
         Dim gsThinLines As Element = Nothing

@@ -280,7 +280,7 @@ Public Module MySchemas
     Return builder.Finish()
   End Function
 
-  Public Function OptionLabelLineStlyeSchema() As Schema
+  Public Function OptionLabelLineStyleSchema() As Schema
     Dim schemaGuid As Guid = New Guid("{2D4A784F-4FA4-40A6-88BE-B6C3E97760B5}")
     Dim builder As SchemaBuilder = New SchemaBuilder(schemaGuid)
     builder.SetReadAccessLevel(AccessLevel.Public)
@@ -295,7 +295,7 @@ Public Module MySchemas
   ''' The auto-dimension line-style schemas below each hold one ElementId under "Value". They differ
   ''' only by GUID and schema name.
   ''' </summary>
-  Public Function IntAutoDimReferenceLineStlyeSchema() As Schema
+  Public Function IntAutoDimReferenceLineStyleSchema() As Schema
     Dim schemaGuid As Guid = New Guid("{72C548DF-2DDD-4E59-9235-AB056CCE4EF4}")
     Dim builder As SchemaBuilder = New SchemaBuilder(schemaGuid)
     builder.SetReadAccessLevel(AccessLevel.Public)
@@ -307,7 +307,7 @@ Public Module MySchemas
   End Function
 
 
-  Public Function IntAutoDimOffsetLineStlyeSchema() As Schema
+  Public Function IntAutoDimOffsetLineStyleSchema() As Schema
     Dim schemaGuid As Guid = New Guid("{3bcdaaee-24f5-4e20-a04d-aaaeb4612ba8}")
     Dim builder As SchemaBuilder = New SchemaBuilder(schemaGuid)
     builder.SetReadAccessLevel(AccessLevel.Public)

@@ -820,7 +820,7 @@ Public Module OptionLabelTools
             OptLabelTextTypeId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType)
         End If
         Dim gs As GraphicsStyle = Nothing
-        Dim OptionLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema)
+        Dim OptionLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema)
         If Not IsNothing(OptionLabelLineStyleId) Then
             ' gs stays Nothing when there is no line style setting, and the arcs then keep their
             ' default line style.
@@ -1131,7 +1131,7 @@ Public Module OptionLabelTools
         End If
 
         Dim gs As GraphicsStyle = Nothing
-        Dim OptionLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema)
+        Dim OptionLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema)
         If Not IsNothing(OptionLabelLineStyleId) Then
             gs = DirectCast(doc.GetElement(OptionLabelLineStyleId), GraphicsStyle)
 

@@ -63,13 +63,13 @@ Public Class SettingsAndOptionTests
             tg.Start()
             SettingTools.SaveBoolProjectSetting(m.Doc, MySchemas.PurgeAfterSolveSchema, True)
             SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.OptionLabelTextTypeSchema, textType)
-            SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.OptionLabelLineStlyeSchema, Nothing)
+            SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.OptionLabelLineStyleSchema, Nothing)
             SettingTools.SaveLotViewSheetSet(m.Doc, New ViewSheetSetModel(set1))
             tg.Assimilate()
         End Using
         Assert.True(SettingTools.GetBoolProjectSetting(m.Doc, MySchemas.PurgeAfterSolveSchema))
         Assert.Equal(textType, SettingTools.GetElemIdProjectSetting(m.Doc, MySchemas.OptionLabelTextTypeSchema))
-        Assert.Null(SettingTools.GetElemIdProjectSetting(m.Doc, MySchemas.OptionLabelLineStlyeSchema))
+        Assert.Null(SettingTools.GetElemIdProjectSetting(m.Doc, MySchemas.OptionLabelLineStyleSchema))
         Assert.True(set1.GetEntity(MySchemas.LotViewSheetSetSchema).IsValid)
 
         SettingTools.SaveLotViewSheetSet(m.Doc, New ViewSheetSetModel(set2))
@@ -105,7 +105,7 @@ Public Class SettingsAndOptionTests
         Dim m As New TestModel
         AddDefaultTypes(m)
         Dim refStyle = ProjectTools.CreateLineStyle(m.Doc, "Interior Auto Dimension Line", 2, New Color(255, 0, 255), "Dash dot")
-        SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, refStyle)
+        SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.IntAutoDimReferenceLineStyleSchema, refStyle)
         Assert.Contains(ProjectTools.GetLineStyles(m.Doc), Function(e) e.Id = refStyle AndAlso e.Name = "Interior Auto Dimension Line")
 
         Dim ads = SettingTools.GetProjectAutoDimSpacing(m.Doc)

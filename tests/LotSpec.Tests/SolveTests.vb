@@ -408,7 +408,7 @@ Public Class SolveTests
 
         ' As AddEditInteriorAutoDimension does: line styles first, then the line's data.
         Dim refStyle = ProjectTools.CreateLineStyle(m.Doc, "LotSpec Int Auto Dim Reference")
-        SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, refStyle)
+        SettingTools.SaveElemIdProjectSetting(m.Doc, MySchemas.IntAutoDimReferenceLineStyleSchema, refStyle)
         AutoDimTools.SaveIntAutoDimLine(m.Doc, New IntAutoDimLine With {.DimensionLineId = dl.Id, .OffsetLineId = off.Id, .ExteriorOrientation = Orientation.Front})
         Dim iadl = AutoDimTools.GetIntAutoDimLine(off)
         Assert.Equal({dl.Id, off.Id}, {iadl.DimensionLineId, iadl.OffsetLineId})

@@ -23,18 +23,18 @@ Public Class AddEditInteriorAutoDimension
             ' Both line styles are created only when no element id is stored in the project
             ' settings. Later runs reuse the saved ids, so renaming or deleting the styles is not
             ' detected here.
-            Dim autoDimRefLineStyleId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema())
+            Dim autoDimRefLineStyleId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema())
             If autoDimRefLineStyleId Is Nothing Then
                 ' Weight 2, magenta (255, 0, 255), "Dash dot" pattern. The offset style below is
                 ' the same except that it passes an empty pattern name.
                 autoDimRefLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Line", 2, New Color(255, 0, 255), "Dash dot")
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema(), autoDimRefLineStyleId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema(), autoDimRefLineStyleId)
             End If
 
-            Dim autoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema())
+            Dim autoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema())
             If autoDimOffsetLineStyleId Is Nothing Then
                 autoDimOffsetLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Offset Line", 2, New Color(255, 0, 255), "")
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema(), autoDimOffsetLineStyleId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema(), autoDimOffsetLineStyleId)
             End If
 
             Dim sel As Autodesk.Revit.UI.Selection.Selection = uidoc.Selection

@@ -33,17 +33,17 @@ Namespace Commands
 
             'GET SETTINGS
             'line styles
-            Dim refLstyle = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema)
+            Dim refLstyle = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema)
             ' A missing style is created and saved before the style list is loaded below, so the
             ' new style appears in that list.
             If refLstyle Is Nothing Then
                 refLstyle = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Line", 2, New Color(CType(255, Byte), CType(0, Byte), CType(255, Byte)), "Dash dot")
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, refLstyle)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema, refLstyle)
             End If
-            Dim offsLstyle = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema)
+            Dim offsLstyle = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema)
             If offsLstyle Is Nothing Then
                 offsLstyle = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Offset Line", 2, New Color(CType(255, Byte), CType(0, Byte), CType(255, Byte)), "")
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema, offsLstyle)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema, offsLstyle)
             End If
 
             Dim dimSettings As New LotSpec.Revit.Views.AutoDimSettings(doc)
@@ -319,10 +319,10 @@ Namespace Commands
                     ' The variable is reset first, so clearing the style in the dialog saves
                     ' Nothing instead of the id read earlier.
                     If Not dimSettings.IntAutoDimReferenceLineStyle Is Nothing Then refLstyle = dimSettings.IntAutoDimReferenceLineStyle.Id
-                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, refLstyle)
+                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema, refLstyle)
                     offsLstyle = Nothing
                     If Not dimSettings.IntAutoDimOffsetLineStyle Is Nothing Then offsLstyle = dimSettings.IntAutoDimOffsetLineStyle.Id
-                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStlyeSchema, offsLstyle)
+                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimOffsetLineStyleSchema, offsLstyle)
 
                     'hide dims
                     SettingTools.SaveGeneralProjectSetting(doc, MySchemas.IntAutoDimHideDimensionsSchema, dimSettings.IntAutoDimHideDims)

@@ -213,12 +213,12 @@ Namespace Commands
 
             'Workset Header line style
             win.LineStyles = New ObjectModel.ObservableCollection(Of Element)(ProjectTools.GetLineStyles(doc))
-            Dim LineStlyeId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema)
-            If LineStlyeId IsNot Nothing Then
+            Dim LineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema)
+            If LineStyleId IsNot Nothing Then
                 For Each elem As Element In win.LineStyles
                     ' The stored line style is matched by integer id. If nothing matches, no line
                     ' style is preselected.
-                    If elem.Id.IntegerValue = LineStlyeId.IntegerValue Then
+                    If elem.Id.IntegerValue = LineStyleId.IntegerValue Then
                         win.OptionLabelLineStyle = elem
                         Exit For
                     End If
@@ -367,9 +367,9 @@ Namespace Commands
                     End If
 
                     'Option Label Line Style
-                    LineStlyeId = Nothing
-                    If win.OptionLabelLineStyle IsNot Nothing Then LineStlyeId = win.OptionLabelLineStyle.Id
-                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema, LineStlyeId)
+                    LineStyleId = Nothing
+                    If win.OptionLabelLineStyle IsNot Nothing Then LineStyleId = win.OptionLabelLineStyle.Id
+                    SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema, LineStyleId)
 
                     'Lot View Sheet Set
                     SettingTools.SaveLotViewSheetSet(doc, win.SelViewSheetSet)

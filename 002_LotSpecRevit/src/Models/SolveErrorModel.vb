@@ -37,13 +37,13 @@ Public Class SolveErrorModel
         End Set
     End Property
 
-    Public Shared ResoltuionProperty = DependencyProperty.Register("Resoltuion", GetType(String), GetType(SolveErrorModel))
-    Public Property Resoltuion As String
+    Public Shared ResolutionProperty = DependencyProperty.Register("Resolution", GetType(String), GetType(SolveErrorModel))
+    Public Property Resolution As String
         Get
-            Return GetValue(ResoltuionProperty)
+            Return GetValue(ResolutionProperty)
         End Get
         Set(value As String)
-            SetValue(ResoltuionProperty, value)
+            SetValue(ResolutionProperty, value)
         End Set
     End Property
 
@@ -79,7 +79,7 @@ Public Class SolveErrorModel
         Type = ""
         Severity = ""
         Description = ""
-        Resoltuion = ""
+        Resolution = ""
         FailingElementIds = New List(Of Integer)
         AdditionalElementIds = New List(Of Integer)
     End Sub

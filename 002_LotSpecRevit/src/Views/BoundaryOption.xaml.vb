@@ -5,6 +5,6 @@ Namespace Global.LotSpec.Revit.Views
     ''' <summary>
     ''' The code-behind adds no members; the canvas is declared only in the XAML.
     ''' </summary>
-    Public Class BoundryOption
+    Public Class BoundaryOption
     End Class
 End Namespace
