@@ -27,8 +27,7 @@ Public Class ExtApp
     ''' <param name="bm"></param>
     ''' <returns></returns>
     Private Function GetImage(bm As IntPtr) As System.Windows.Media.Imaging.BitmapSource
-        Dim bms = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, System.Windows.Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
-        Return bms
+        Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, System.Windows.Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
     End Function
 
     ''' <summary>

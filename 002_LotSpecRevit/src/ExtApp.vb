@@ -276,10 +276,8 @@ Public Class ExtApp
     ''' of it.
     ''' </summary>
     Private Function GetImage(bm As IntPtr) As BitmapSource
-        Dim BmSource As BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, Int32Rect.Empty,
+        Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, Int32Rect.Empty,
                                     BitmapSizeOptions.FromEmptyOptions())
-
-        Return BmSource
     End Function
     ''' <summary>
     ''' Resource names are the default namespace followed by the file name, for example

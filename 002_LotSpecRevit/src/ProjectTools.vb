@@ -803,13 +803,11 @@ Public Module ProjectTools
     ''' doc has no declared type, so it is passed on as Object.
     ''' </summary>
     Public Function GetXrayHouseCode(ByVal doc) As String
-        Dim houseCode As String = CGVisions.Revit.XRAY.API.Utils.getHouseCodeFromProject(doc)
-        Return houseCode
+        Return CGVisions.Revit.XRAY.API.Utils.getHouseCodeFromProject(doc)
     End Function
 
     Public Function GetXrayHouseName(ByVal doc) As String
-        Dim houseName As String = CGVisions.Revit.XRAY.API.Utils.getHouseNameFromProject(doc)
-        Return houseName
+        Return CGVisions.Revit.XRAY.API.Utils.getHouseNameFromProject(doc)
     End Function
 
     ''' <summary>
