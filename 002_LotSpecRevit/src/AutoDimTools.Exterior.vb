@@ -172,9 +172,9 @@ Partial Public Module AutoDimTools
             fec.OfCategory(BuiltInCategory.OST_GenericAnnotation)
             fec.OfClass(GetType(FamilyInstance))
             ' The collector is limited to generic annotation family instances, and only those from
-            ' the AutoDim(GarbeRen) family are kept.
+            ' the AutoDim(LotSpec) family, which the auto-dimension settings load, are kept.
             Dim annosymmodels = fec.Select(Function(AnnoSym) DirectCast(AnnoSym, AnnotationSymbol)).
-                Where(Function(AnnoSym) AnnoSym.AnnotationSymbolType.Family.Name = "AutoDim(GarbeRen)")
+                Where(Function(AnnoSym) AnnoSym.AnnotationSymbolType.Family.Name = "AutoDim(LotSpec)")
 
             Dim idtodel As New List(Of ElementId)
 
