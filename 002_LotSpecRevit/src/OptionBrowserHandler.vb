@@ -455,8 +455,7 @@ Public Class OptionBrowserHandler
 
                     ' Looked up on the group's representative element. Nothing means the element
                     ' no longer has that parameter.
-                    Dim param As Parameter = uPropertyOpt.Elem.Parameter(vCond.ParameterId.IntegerValue)
-                    If param Is Nothing Then param = uPropertyOpt.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = vCond.ParameterId.IntegerValue)
+                    Dim param As Parameter = ProjectTools.GetParameterById(uPropertyOpt.Elem, vCond.ParameterId.IntegerValue)
                     If param Is Nothing Then
                         Rule_Display &= "**MISSING TARGET PROPERTY**"
                         hasTargetObjects = True

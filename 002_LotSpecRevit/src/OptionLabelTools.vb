@@ -206,8 +206,7 @@ Public Module OptionLabelTools
                     Else
                         ' we have a valid rule and parameter id
                         ' so we need to chaek the oeparameter itself as well
-                        Dim p As Parameter = o1.Elem.Parameter(CType(pc.ParameterId.IntegerValue, BuiltInParameter))
-                        If IsNothing(p) Then p = o1.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = pc.ParameterId.IntegerValue)
+                        Dim p As Parameter = ProjectTools.GetParameterById(o1.Elem, pc.ParameterId.IntegerValue)
                         If IsNothing(p) Then
                             HasErrors = True
                             Exit For
@@ -637,8 +636,7 @@ Public Module OptionLabelTools
                 End If
                 txt = txt & "If " & opc.Rule & " Then"
                 If Not IsNothing(opc.ParameterId) AndAlso opc.ParameterId <> ElementId.InvalidElementId Then
-                    Dim p As Parameter = oo.Elem.Parameter(CType(opc.ParameterId.IntegerValue, BuiltInParameter))
-                    If IsNothing(p) Then p = oo.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = opc.ParameterId.IntegerValue)
+                    Dim p As Parameter = ProjectTools.GetParameterById(oo.Elem, opc.ParameterId.IntegerValue)
                     If Not IsNothing(p) Then
                         txt = txt & vbCrLf & p.Definition.Name & " = "
                         If p.StorageType = StorageType.ElementId Then

@@ -822,8 +822,7 @@ Public Module OptionTools
                         ' element's parameters. The parameter's storage type decides whether the
                         ' value goes to AsElementId or AsString. Only one of the two fields is
                         ' written.
-                        Dim tp As Parameter = opt.Elem.Parameter(CType(con.ParameterId.IntegerValue, BuiltInParameter))
-                        If tp Is Nothing Then tp = opt.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = con.ParameterId.IntegerValue)
+                        Dim tp As Parameter = ProjectTools.GetParameterById(opt.Elem, con.ParameterId.IntegerValue)
                         If tp.StorageType = StorageType.ElementId Then
                             cond.Set(Of ElementId)("AsElementId", con.ElementId)
                         Else

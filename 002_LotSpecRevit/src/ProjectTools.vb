@@ -451,6 +451,16 @@ Public Module ProjectTools
     End Function
 
     ''' <summary>
+    ''' Looks id up as a built-in parameter of elem, then among elem's own parameters, where shared
+    ''' and project parameters are found. Nothing when elem has no such parameter.
+    ''' </summary>
+    Public Function GetParameterById(ByVal elem As Autodesk.Revit.DB.Element, ByVal id As Integer) As Autodesk.Revit.DB.Parameter
+        Dim param = elem.Parameter(CType(id, Autodesk.Revit.DB.BuiltInParameter))
+        If param Is Nothing Then param = elem.Parameters.Cast(Of Autodesk.Revit.DB.Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = id)
+        Return param
+    End Function
+
+    ''' <summary>
     ''' Returns elem's editable parameters as PropertyModels, with parameter -1002052 first when
     ''' present. A Nothing elem gives an empty list.
     ''' </summary>
@@ -847,8 +857,7 @@ Public Module ProjectTools
                 Else
 
                     'Check if parameter is valid
-                    Dim _param = prop.Elem.Parameter(CType(pp.ParameterId.IntegerValue, Autodesk.Revit.DB.BuiltInParameter))
-                    If _param Is Nothing Then _param = prop.Elem.Parameters.Cast(Of Autodesk.Revit.DB.Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = pp.ParameterId.IntegerValue)
+                    Dim _param = GetParameterById(prop.Elem, pp.ParameterId.IntegerValue)
                     If _param Is Nothing Then
                         totalcount += 1
                     Else

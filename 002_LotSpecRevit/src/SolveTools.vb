@@ -667,8 +667,7 @@ Partial Public Module SolveTools
                         ' earlier one that targets the same parameter.
                         If OptionRule.SolveRule(OptSels, poc.Rule) Then
                             If Not poc.ParameterId Is Nothing AndAlso poc.ParameterId <> ElementId.InvalidElementId Then
-                                Dim prm As Parameter = prpo.Elem.Parameter(poc.ParameterId.IntegerValue)
-                                If prm Is Nothing Then prm = prpo.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = poc.ParameterId.IntegerValue)
+                                Dim prm As Parameter = ProjectTools.GetParameterById(prpo.Elem, poc.ParameterId.IntegerValue)
                                 If Not prm Is Nothing Then
                                     ' A read-only parameter skips only this condition; later
                                     ' conditions are still tried.
@@ -815,8 +814,7 @@ Partial Public Module SolveTools
     ''' </summary>
     Private Sub ApplyPropertyOptionCondition(ByVal elem As Element, ByVal cond As PropertyOptCond)
 
-        Dim param As Parameter = elem.Parameter(cond.ParameterId.IntegerValue)
-        If param Is Nothing Then param = elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = cond.ParameterId.IntegerValue)
+        Dim param As Parameter = ProjectTools.GetParameterById(elem, cond.ParameterId.IntegerValue)
         If (param.StorageType = StorageType.ElementId) AndAlso Not cond.ElementId Is Nothing Then
             If cond.ElementId <> ElementId.InvalidElementId Then
                 param.Set(cond.ElementId)

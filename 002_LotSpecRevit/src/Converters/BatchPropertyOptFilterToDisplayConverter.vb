@@ -31,8 +31,8 @@ Public Class BatchPropertyOptFilterToDisplayConverter
                         End If
 
                         ' The parameter comes from the element of the filter's parent property
-                        ' option, matched by its id among the element's parameters.
-                        Dim Param As Parameter = FindParameter(Cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem, Cond.ParameterId)
+                        ' option, looked up by its id.
+                        Dim Param As Parameter = ProjectTools.GetParameterById(Cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem, Cond.ParameterId.IntegerValue)
                         RetVal &= Param.Definition.Name
                         ' IsEqual chooses between = and <>.
                         If Cond.IsEqual Then
@@ -56,15 +56,6 @@ Public Class BatchPropertyOptFilterToDisplayConverter
         ' Any exception discards the text built so far and returns an empty string.
         Return ""
 
-    End Function
-
-    Private Shared Function FindParameter(ByVal Elem As Element, ByVal Id As ElementId) As Parameter
-        For Each P As Parameter In Elem.Parameters
-            If P.Id = Id Then
-                Return P
-            End If
-        Next
-        Return Nothing
     End Function
 
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack

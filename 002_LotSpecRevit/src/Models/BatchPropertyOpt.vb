@@ -231,15 +231,7 @@ Public Class BatchPropertyOpt
                         ' element's own parameters. A condition on a parameter the element lacks
                         ' fails. Parameters with a storage type not handled below pass the
                         ' condition.
-                        Dim para As Parameter = Elem.Parameter(CType(c_.ParameterId.IntegerValue, BuiltInParameter))
-                        If para Is Nothing Then
-                            For Each p As Parameter In Elem.Parameters
-                                If p.Id.IntegerValue = c_.ParameterId.IntegerValue Then
-                                    para = p
-                                    Exit For
-                                End If
-                            Next
-                        End If
+                        Dim para As Parameter = ProjectTools.GetParameterById(Elem, c_.ParameterId.IntegerValue)
                         If para Is Nothing Then
                             c = False
                             Exit For

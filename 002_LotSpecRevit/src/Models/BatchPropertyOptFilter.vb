@@ -108,8 +108,7 @@ Public Class BatchPropertyOptFilter
                     End If
                     ' The id is cast to BuiltInParameter; a shared or project parameter is found
                     ' among the element's parameters.
-                    Dim param As Autodesk.Revit.DB.Parameter = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter(CType(cond.ParameterId.IntegerValue, Autodesk.Revit.DB.BuiltInParameter))
-                    If param Is Nothing Then param = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.Parameters.Cast(Of Autodesk.Revit.DB.Parameter).FirstOrDefault(Function(p) p.Id.IntegerValue = cond.ParameterId.IntegerValue)
+                    Dim param As Autodesk.Revit.DB.Parameter = ProjectTools.GetParameterById(cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem, cond.ParameterId.IntegerValue)
                     filter &= param.Definition.Name
                     If cond.IsEqual Then filter &= " = " Else filter &= " <> "
                     If param.StorageType = StorageType.ElementId Then

@@ -124,8 +124,7 @@ Namespace Models
             For Each p In Properties.ToList
                 Dim varies As Boolean = False
                 For Each item In Elems
-                    Dim pValue = item.Parameter(CType(p.Parameter.Id.IntegerValue, BuiltInParameter))
-                    If pValue Is Nothing Then pValue = item.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = p.Parameter.Id.IntegerValue)
+                    Dim pValue = ProjectTools.GetParameterById(item, p.Parameter.Id.IntegerValue)
                     ' A property missing on any element is removed, so only parameters shared by
                     ' all of Elems remain.
                     If pValue Is Nothing Then
@@ -411,8 +410,7 @@ Namespace Models
             conDisp = $"IF {Rule} THEN "
             If ParameterId IsNot Nothing AndAlso ParameterId <> ElementId.InvalidElementId Then
                 ' The parameter name comes from PropertyOpt.Elem, not from SelProperty.
-                Dim param = PropertyOpt.Elem.Parameter(CType(ParameterId.IntegerValue, BuiltInParameter))
-                If param Is Nothing Then param = PropertyOpt.Elem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(pp) pp.Id.IntegerValue = ParameterId.IntegerValue)
+                Dim param = ProjectTools.GetParameterById(PropertyOpt.Elem, ParameterId.IntegerValue)
                 conDisp &= $"{param.Definition.Name} = "
                 If param.StorageType = StorageType.ElementId Then
                     If ElementId IsNot Nothing AndAlso ElementId <> ElementId.InvalidElementId Then
