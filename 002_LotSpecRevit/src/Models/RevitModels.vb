@@ -784,25 +784,20 @@ Namespace Models
         End Property
 
         Public Sub New(xParam As XElement)
-            ' Properties are assigned in order, so a failure leaves the earlier ones set and the
-            ' later ones at their defaults. A missing attribute makes Attribute return Nothing,
-            ' and reading Value from it throws.
-            Try
-                Id = CInt(xParam.Attribute("Id").Value)
-                Name = xParam.Attribute("Name").Value
-                ' Enum.Parse is case-sensitive and accepts either a member name or a numeric text.
-                ' An unknown name throws and ends the read here.
-                StorageType = [Enum].Parse(GetType(StorageType), xParam.Attribute("StorageType").Value)
-                ' The text is converted with the current culture. Text written with a different
-                ' decimal separator can throw or be misread, and an empty attribute throws.
-                AsDouble = xParam.Attribute("AsDouble").Value
-                ' Text with a fraction is rounded rather than rejected. For example, "2.6" becomes
-                ' 3.
-                AsInteger = xParam.Attribute("AsInteger").Value
-                AsString = xParam.Attribute("AsString").Value
-            Catch ex As Exception
-                Throw
-            End Try
+            ' A missing attribute makes Attribute return Nothing, and reading Value from it
+            ' throws; every exception here passes to the caller.
+            Id = CInt(xParam.Attribute("Id").Value)
+            Name = xParam.Attribute("Name").Value
+            ' Enum.Parse is case-sensitive and accepts either a member name or a numeric text.
+            ' An unknown name throws and ends the read here.
+            StorageType = [Enum].Parse(GetType(StorageType), xParam.Attribute("StorageType").Value)
+            ' The text is converted with the current culture. Text written with a different
+            ' decimal separator can throw or be misread, and an empty attribute throws.
+            AsDouble = xParam.Attribute("AsDouble").Value
+            ' Text with a fraction is rounded rather than rejected. For example, "2.6" becomes
+            ' 3.
+            AsInteger = xParam.Attribute("AsInteger").Value
+            AsString = xParam.Attribute("AsString").Value
 
         End Sub
     End Class
