@@ -344,17 +344,25 @@ Public Class IdleSolveHandler
                                 If dnNextJob.ExportIFC Then
                                     ExportIFCViews(docLotSet, fiSolvedProject)
                                 End If
-
-                                ' The solved copy is the active document here, and Revit will not
-                                ' close the active document, so the original document is
-                                ' reactivated first.
-                                app.OpenAndActivateDocument(doc.PathName)
-                                docLotSet.Close(False)
                             End If
+
+                            ' The solved copy is the active document here, and Revit will not
+                            ' close the active document, so the original document is
+                            ' reactivated first. A cloud model is reopened by its cloud path.
+                            If doc.IsModelInCloud Then
+                                app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
+                            Else
+                                app.OpenAndActivateDocument(doc.PathName)
+                            End If
+                            docLotSet.Close(False)
                         Catch ex As Exception
                             If docLotSet IsNot Nothing AndAlso docLotSet.IsValidObject Then
                                 Try
-                                    app.OpenAndActivateDocument(doc.PathName)
+                                    If doc.IsModelInCloud Then
+                                        app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
+                                    Else
+                                        app.OpenAndActivateDocument(doc.PathName)
+                                    End If
                                     docLotSet.Close(False)
                                 Catch
                                 End Try
@@ -394,7 +402,7 @@ Public Class IdleSolveHandler
                                         sSolvedFiles,
                                         ServerTools.GetSetting("EmailServerName"),
                                         ServerTools.GetSetting("EmailPort"),
-                                        ServerTools.GetSetting("EmailPassword"),
+                                        Tools.UnprotectSetting(ServerTools.GetSetting("EmailPassword")),
                                         bEmailUseSSL)
                     Catch ex As Exception
                     End Try
@@ -425,12 +433,13 @@ Public Class IdleSolveHandler
                                     Nothing,
                                     ServerTools.GetSetting("EmailServerName"),
                                     ServerTools.GetSetting("EmailPort"),
-                                    ServerTools.GetSetting("EmailPassword"),
+                                    Tools.UnprotectSetting(ServerTools.GetSetting("EmailPassword")),
                                     bFailUseSSL)
                 End Try
 
             ElseIf dnNextJob.JobType = JobType.SolveOptSet Then
 
+                Dim docSolved As Document = Nothing
                 Try
                     Dim sProjFile As String = dnNextJob.LotSpecFile.FullName
                     Dim psProject As ProjectSettings = LotSpecXml.GetProjectSettings(sProjFile)
@@ -556,7 +565,7 @@ Public Class IdleSolveHandler
                         Dim oopTemp As New OpenOptions
                         oopTemp.DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets
                         Dim mpSolved As ModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(fiTmpSolvedFile.FullName)
-                        Dim docSolved As Document = app.OpenAndActivateDocument(mpSolved, oopTemp, False).Document
+                        docSolved = app.OpenAndActivateDocument(mpSolved, oopTemp, False).Document
                         If docSolved.IsWorkshared AndAlso docSolved.IsDetached Then
                             ' The detached copy is saved as a central at the temp path so that
                             ' Save at the end writes to the temp file and does not fail.
@@ -752,7 +761,7 @@ CloseDocSolved:
                         ' to. When the primary solve view was missing, nothing was saved, so the
                         ' copied file is the unsolved source copy.
                         If Not bIsWorkshared Then
-                            If bPurgeAfterSolve Then
+                            If bPurgeAfterSolve AndAlso File.Exists(fiTmpPurgedFile.FullName) Then
                                 Dim fiFromFile As New FileInfo(fiTmpPurgedFile.FullName)
                                 fiFromFile.CopyTo(fiTmpOptionSet.FullName, True)
                             Else
@@ -795,6 +804,18 @@ CloseDocSolved:
                     DispatchTools.CompleteJob(dnNextJob, diDispatchQueue)
 
                 Catch ex As Exception
+                    ' A solved copy left open by the failure is closed, as in the project job.
+                    If docSolved IsNot Nothing AndAlso docSolved.IsValidObject Then
+                        Try
+                            If doc.IsModelInCloud Then
+                                app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
+                            Else
+                                app.OpenAndActivateDocument(doc.PathName)
+                            End If
+                            docSolved.Close(False)
+                        Catch
+                        End Try
+                    End If
                     DispatchTools.FailJob(dnNextJob, diDispatchQueue, ex.Message)
                 End Try
 
@@ -803,6 +824,7 @@ CloseDocSolved:
             ExtApp.thisApp.dpServer.IsProcessing = False
 
         Catch ex As Exception
+            ExtApp.thisApp.dpServer.IsProcessing = False
             DispatchTools.FailJob(dnNextJob, diDispatchQueue, ex.Message)
         End Try
 

@@ -251,8 +251,8 @@ Public Class IdleSolveHandler
                             Dim eidLocal As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.PrimarySolveViewSchema)
 
                             ' Without a primary solve view the file is logged as failed. Nothing
-                            ' is solved, saved or closed for it, but its history entry is still
-                            ' written.
+                            ' is solved or saved for it, but it is closed and its history entry is
+                            ' still written.
                             If eidLocal Is Nothing OrElse eidLocal = ElementId.InvalidElementId Then
                                 ExtApp.thisApp.sl.Failed = True
                                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage("", "Primary Solve View not found."))
@@ -335,19 +335,27 @@ Public Class IdleSolveHandler
                                 'export IFC views
                                 If dnJob.ExportIFC Then ExportIFCViews(doc, fiRevitFileSolvedLocation)
 
-                                'activate original project
-                                app.OpenAndActivateDocument(docOriginal.PathName)
-                                'close solved project
-                                doc.Close(False)
-
                             End If
+
+                            'activate original project
+                            If docOriginal.IsModelInCloud Then
+                                app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
+                            Else
+                                app.OpenAndActivateDocument(docOriginal.PathName)
+                            End If
+                            'close solved project
+                            doc.Close(False)
 
                         Catch ex As Exception
                             ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.Message, "Unexpected failure."))
                             If doc IsNot Nothing AndAlso doc.IsValidObject Then
                                 Try
-                                    app.OpenAndActivateDocument(docOriginal.PathName)
+                                    If docOriginal.IsModelInCloud Then
+                                        app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
+                                    Else
+                                        app.OpenAndActivateDocument(docOriginal.PathName)
+                                    End If
                                     doc.Close(False)
                                 Catch
                                 End Try
@@ -395,7 +403,7 @@ Public Class IdleSolveHandler
                         Catch ex As Exception
 
                         End Try
-                        Tools.SendMail(SettingTools.GetAppSetting("EmailAddress"), dnJob.NotifyEmailAddress, dnJob.JobType.ToString & " Complete: " & dnJob.JobName, strBody.ToString(), lotspecFilePath, SettingTools.GetAppSetting("EmailServerName"), SettingTools.GetAppSetting("EmailPort"), SettingTools.GetAppSetting("EmailPassword"), bolEmailUseSSL)
+                        Tools.SendMail(SettingTools.GetAppSetting("EmailAddress"), dnJob.NotifyEmailAddress, dnJob.JobType.ToString & " Complete: " & dnJob.JobName, strBody.ToString(), lotspecFilePath, SettingTools.GetAppSetting("EmailServerName"), SettingTools.GetAppSetting("EmailPort"), Tools.UnprotectSetting(SettingTools.GetAppSetting("EmailPassword")), bolEmailUseSSL)
                     Catch ex As Exception
 
                     End Try
@@ -419,11 +427,12 @@ Public Class IdleSolveHandler
 
                     End Try
 
-                    Tools.SendMail(SettingTools.GetAppSetting("EmailAddress"), dnJob.NotifyEmailAddress, dnJob.JobType.ToString & " Failed: " & dnJob.JobName, strBody.ToString(), Nothing, SettingTools.GetAppSetting("EmailServerName"), SettingTools.GetAppSetting("EmailPort"), SettingTools.GetAppSetting("EmailPassword"), bolEmailUseSSL)
+                    Tools.SendMail(SettingTools.GetAppSetting("EmailAddress"), dnJob.NotifyEmailAddress, dnJob.JobType.ToString & " Failed: " & dnJob.JobName, strBody.ToString(), Nothing, SettingTools.GetAppSetting("EmailServerName"), SettingTools.GetAppSetting("EmailPort"), Tools.UnprotectSetting(SettingTools.GetAppSetting("EmailPassword")), bolEmailUseSSL)
                 End Try
 
             ' *** LOTSPEC OPTIONSET PROJECT JOB ***
             ElseIf dnJob.JobType = JobType.SolveOptSet Then
+                Dim doc As Document = Nothing
                 Try
                     Dim strLotSpecFilePath As String = dnJob.LotSpecFile.FullName
                     Dim psCurrent As Common.Models.ProjectSettings = LotSpecXml.GetProjectSettings(strLotSpecFilePath)
@@ -545,7 +554,7 @@ Public Class IdleSolveHandler
                         oOptOpen.DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets
                         Dim mpLocal As ModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(fiLocalRevitTempFileSolved.FullName)
 
-                        Dim doc As Document = app.OpenAndActivateDocument(mpLocal, oOptOpen, False).Document
+                        doc = app.OpenAndActivateDocument(mpLocal, oOptOpen, False).Document
                         'save file and detach from central
                         If doc.IsWorkshared AndAlso doc.IsDetached Then
                             doc.SaveAs(mpLocal, saOpt)
@@ -743,9 +752,9 @@ Public Class IdleSolveHandler
                         'Return Purge file to origianl name after close of file
                         If Not bolIsCentral Then
                             ' Non-workshared models only reach their final name here. The purged
-                            ' copy is used when purging is on, otherwise the temp file saved by
-                            ' doc.Save().
-                            If bolPurge Then
+                            ' copy is used when purging is on and it was saved, otherwise the temp
+                            ' file saved by doc.Save().
+                            If bolPurge AndAlso IO.File.Exists(fiPurgedFile.FullName) Then
                                 Dim fi As New IO.FileInfo(fiPurgedFile.FullName)
                                 fi.CopyTo(fiLocalRevitFileSolved.FullName, True)
                             Else
@@ -807,6 +816,18 @@ Public Class IdleSolveHandler
                     ' Option set jobs send no e-mail, whether they complete or fail.
                     DispatchTools.CompleteJob(dnJob, diRevitQueue)
                 Catch ex As Exception
+                    ' A solved copy left open by the failure is closed, as in the project job.
+                    If doc IsNot Nothing AndAlso doc.IsValidObject Then
+                        Try
+                            If docOriginal.IsModelInCloud Then
+                                app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
+                            Else
+                                app.OpenAndActivateDocument(docOriginal.PathName)
+                            End If
+                            doc.Close(False)
+                        Catch
+                        End Try
+                    End If
                     DispatchTools.FailJob(dnJob, diRevitQueue, ex.Message)
                 End Try
             End If
@@ -814,6 +835,7 @@ Public Class IdleSolveHandler
             ExtApp.thisApp.ServerPanel.IsProcessing = False
 
         Catch ex As Exception
+            ExtApp.thisApp.ServerPanel.IsProcessing = False
             DispatchTools.FailJob(dnJob, diRevitQueue, ex.Message)
         End Try
 
