@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Mail
+Imports System.Security.Cryptography
+Imports System.Text
 
 Public Module Tools
 
@@ -43,5 +45,26 @@ Public Module Tools
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A secret such as the e-mail password, encrypted for the current Windows user before it is
+    ''' written to a settings file.
+    ''' </summary>
+    Public Function ProtectSetting(value As String) As String
+        If String.IsNullOrEmpty(value) Then Return value
+        Return Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(value), Nothing, DataProtectionScope.CurrentUser))
+    End Function
+
+    ''' <summary>
+    ''' The secret that ProtectSetting wrote. An empty value, or one saved as plain text before
+    ''' secrets were encrypted, is returned as it stands.
+    ''' </summary>
+    Public Function UnprotectSetting(value As String) As String
+        Try
+            Return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(value), Nothing, DataProtectionScope.CurrentUser))
+        Catch ex As Exception
+            Return value
+        End Try
+    End Function
 
 End Module

@@ -146,7 +146,7 @@ Namespace Views
         Dim emailDialog As New Global.LotSpec.Common.Views.EmailSettings(GetSetting("EmailServerName"),
                                            GetSetting("EmailPort"),
                                            GetSetting("EmailAddress"),
-                                           GetSetting("EmailPassword"),
+                                           Tools.UnprotectSetting(GetSetting("EmailPassword")),
                                            ssl)
         ' ShowDialog returns a nullable Boolean; only an explicit True saves.
         If emailDialog.ShowDialog = True Then
@@ -156,7 +156,7 @@ Namespace Views
                 SaveSetting("EmailServerName", emailDialog.ServerName)
                 SaveSetting("EmailPort", emailDialog.Port)
                 SaveSetting("EmailAddress", emailDialog.EmailAddress)
-                SaveSetting("EmailPassword", emailDialog.EmailPassword)
+                SaveSetting("EmailPassword", Tools.ProtectSetting(emailDialog.EmailPassword))
                 ' Writes "True" or "False", the form CBool reads back above.
                 SaveSetting("EmailUseSSL", emailDialog.UseSSL.ToString)
             Catch ex As System.Exception

@@ -135,7 +135,7 @@ Partial Public Class ServerPanel
             SettingTools.GetAppSetting("EmailServerName"),
             SettingTools.GetAppSetting("EmailPort"),
             SettingTools.GetAppSetting("EmailAddress"),
-            SettingTools.GetAppSetting("EmailPassword"),
+            Tools.UnprotectSetting(SettingTools.GetAppSetting("EmailPassword")),
             useSSL)
         Dim dr As Nullable(Of Boolean) = settings.ShowDialog()
         ' ShowDialog returns a nullable Boolean. Only True saves; False or Nothing leaves the
@@ -145,7 +145,7 @@ Partial Public Class ServerPanel
                 SettingTools.SaveAppSetting("EmailServerName", settings.ServerName)
                 SettingTools.SaveAppSetting("EmailPort", settings.Port)
                 SettingTools.SaveAppSetting("EmailAddress", settings.EmailAddress)
-                SettingTools.SaveAppSetting("EmailPassword", settings.EmailPassword)
+                SettingTools.SaveAppSetting("EmailPassword", Tools.ProtectSetting(settings.EmailPassword))
                 ' Stored as "True" or "False" so CBool can read it back when the dialog next
                 ' opens.
                 SettingTools.SaveAppSetting("EmailUseSSL", settings.UseSSL.ToString)
