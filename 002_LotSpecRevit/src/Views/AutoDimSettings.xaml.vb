@@ -735,7 +735,7 @@ Partial Public Class AutoDimSettings
             vm.IgnoreProjIntAutoDimWallTypes = False
             ' Clearing the ignore flag means the project column must be shown again, but only when
             ' this view is the one on display.
-            If SelIntAutoDimView.Equals(vm) Then
+            If vm.Equals(SelIntAutoDimView) Then
                 dgViewIntAutoDimWallTypes.Columns(0).Visibility = Visibility.Visible
             End If
         End If
@@ -753,7 +753,8 @@ Partial Public Class AutoDimSettings
     ''' wtmProj.IsCheckedProjectLevel is read after the click has toggled it. Only checked views are
     ''' updated here. Unchecked views are seeded again from the project list when they are checked
     ''' in IntAutoDimViewClickCommand_Execute. In both branches, a view wall type with its own
-    ''' view-level override keeps its mode and only its link flag changes.
+    ''' view-level override keeps its mode and only its link flag changes. When the box is checked,
+    ''' so does one in a view that ignores project wall types.
     ''' </summary>
     Private Sub ProjIntAutoDimWallTypesClickCommand_Execute(wtmProj As WallTypeModel)
         ' When user clicks on a project level wall's 'IsCheckedProjectLevel' checkcbox
@@ -790,7 +791,7 @@ Partial Public Class AutoDimSettings
                         For Each wtmView As WallTypeModel In vm.IntAutoDimWallTypes
                             If wtmView.WallType.Id.IntegerValue = wtmProj.WallType.Id.IntegerValue Then
                                 wtmView.IsCheckedProjectLevel = True
-                                If Not wtmView.IsCheckedViewLevel Then 'otherwise leave wtmView unchanged
+                                If Not wtmView.IsCheckedViewLevel AndAlso Not vm.IgnoreProjIntAutoDimWallTypes Then 'otherwise leave wtmView unchanged
                                     wtmView.IntAutoDimWallMode = wtmProj.IntAutoDimWallMode
                                 End If
                                 Exit For
