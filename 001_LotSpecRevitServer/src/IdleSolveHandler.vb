@@ -28,9 +28,9 @@ Public Class IdleSolveHandler
 
     Public Sub Execute(ByVal app As UIApplication) Implements IExternalEventHandler.Execute
 
-        ' Later steps switch back to this document by its saved path before closing each solved
-        ' copy, so a document with no path cannot serve as the return point and the server is
-        ' stopped instead.
+        ' Later steps switch back to this document by its saved or cloud path before closing each
+        ' solved copy, so a document with no path cannot serve as the return point and the server
+        ' is stopped instead.
         If String.IsNullOrEmpty(app.ActiveUIDocument.Document.PathName) Then
             ExtApp.thisApp.dpServer.StopServer()
             Exit Sub
