@@ -349,20 +349,12 @@ Public Class IdleSolveHandler
                             ' The solved copy is the active document here, and Revit will not
                             ' close the active document, so the original document is
                             ' reactivated first. A cloud model is reopened by its cloud path.
-                            If doc.IsModelInCloud Then
-                                app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
-                            Else
-                                app.OpenAndActivateDocument(doc.PathName)
-                            End If
+                            ProjectTools.ActivateDocument(app, doc)
                             docLotSet.Close(False)
                         Catch ex As Exception
                             If docLotSet IsNot Nothing AndAlso docLotSet.IsValidObject Then
                                 Try
-                                    If doc.IsModelInCloud Then
-                                        app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
-                                    Else
-                                        app.OpenAndActivateDocument(doc.PathName)
-                                    End If
+                                    ProjectTools.ActivateDocument(app, doc)
                                     docLotSet.Close(False)
                                 Catch
                                 End Try
@@ -745,11 +737,7 @@ CloseDocSolved:
                         ' The solved copy has to stop being the active document before it can be
                         ' closed. A cloud model is reopened by its cloud path because PathName is
                         ' not a local file path.
-                        If doc.IsModelInCloud Then
-                            app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
-                        Else
-                            app.OpenAndActivateDocument(doc.PathName)
-                        End If
+                        ProjectTools.ActivateDocument(app, doc)
 
                         ' Read before Close because the document object cannot be used once it is
                         ' closed.
@@ -807,11 +795,7 @@ CloseDocSolved:
                     ' A solved copy left open by the failure is closed, as in the project job.
                     If docSolved IsNot Nothing AndAlso docSolved.IsValidObject Then
                         Try
-                            If doc.IsModelInCloud Then
-                                app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions, False)
-                            Else
-                                app.OpenAndActivateDocument(doc.PathName)
-                            End If
+                            ProjectTools.ActivateDocument(app, doc)
                             docSolved.Close(False)
                         Catch
                         End Try

@@ -338,11 +338,7 @@ Public Class IdleSolveHandler
                             End If
 
                             'activate original project
-                            If docOriginal.IsModelInCloud Then
-                                app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
-                            Else
-                                app.OpenAndActivateDocument(docOriginal.PathName)
-                            End If
+                            ProjectTools.ActivateDocument(app, docOriginal)
                             'close solved project
                             doc.Close(False)
 
@@ -351,11 +347,7 @@ Public Class IdleSolveHandler
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New Common.Models.FailureMessage(ex.Message, "Unexpected failure."))
                             If doc IsNot Nothing AndAlso doc.IsValidObject Then
                                 Try
-                                    If docOriginal.IsModelInCloud Then
-                                        app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
-                                    Else
-                                        app.OpenAndActivateDocument(docOriginal.PathName)
-                                    End If
+                                    ProjectTools.ActivateDocument(app, docOriginal)
                                     doc.Close(False)
                                 Catch
                                 End Try
@@ -734,11 +726,7 @@ Public Class IdleSolveHandler
 
                         'activate original project
                         'Is not opened in a new window as an application opened project
-                        If docOriginal.IsModelInCloud Then
-                            app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
-                        Else
-                            app.OpenAndActivateDocument(docOriginal.PathName)
-                        End If
+                        ProjectTools.ActivateDocument(app, docOriginal)
 
                         ' IsWorkshared is read before Close because the document object cannot be
                         ' used after it is closed. The value decides whether the final file was
@@ -819,11 +807,7 @@ Public Class IdleSolveHandler
                     ' A solved copy left open by the failure is closed, as in the project job.
                     If doc IsNot Nothing AndAlso doc.IsValidObject Then
                         Try
-                            If docOriginal.IsModelInCloud Then
-                                app.OpenAndActivateDocument(docOriginal.GetCloudModelPath(), New OpenOptions, False)
-                            Else
-                                app.OpenAndActivateDocument(docOriginal.PathName)
-                            End If
+                            ProjectTools.ActivateDocument(app, docOriginal)
                             doc.Close(False)
                         Catch
                         End Try

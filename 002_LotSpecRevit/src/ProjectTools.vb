@@ -461,6 +461,18 @@ Public Module ProjectTools
     End Function
 
     ''' <summary>
+    ''' Makes doc the active document again, so that a solved copy can be closed: a cloud model is
+    ''' reopened by its cloud path, any other by its file path.
+    ''' </summary>
+    Public Sub ActivateDocument(ByVal app As Autodesk.Revit.UI.UIApplication, ByVal doc As Autodesk.Revit.DB.Document)
+        If doc.IsModelInCloud Then
+            app.OpenAndActivateDocument(doc.GetCloudModelPath(), New Autodesk.Revit.DB.OpenOptions, False)
+        Else
+            app.OpenAndActivateDocument(doc.PathName)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Returns elem's editable parameters as PropertyModels, with parameter -1002052 first when
     ''' present. A Nothing elem gives an empty list.
     ''' </summary>

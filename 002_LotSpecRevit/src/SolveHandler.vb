@@ -651,11 +651,7 @@ Public Class SolveHandler
                         ExportFBXViews(docSolve, fiSolve)
                         ExportIFCViews(docSolve, fiSolve)
                     End If
-                    If doc.IsModelInCloud Then
-                        app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions(), False)
-                    Else
-                        app.OpenAndActivateDocument(doc.PathName)
-                    End If
+                    ProjectTools.ActivateDocument(app, doc)
                     ' Close(True) saves the solved document.
                     docSolve.Close(True)
                 Catch ex As Exception
@@ -664,11 +660,7 @@ Public Class SolveHandler
                     ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.Message, "Unexpected failure."))
                     If docSolve IsNot Nothing AndAlso docSolve.IsValidObject Then
                         Try
-                            If doc.IsModelInCloud Then
-                                app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions(), False)
-                            Else
-                                app.OpenAndActivateDocument(doc.PathName)
-                            End If
+                            ProjectTools.ActivateDocument(app, doc)
                             docSolve.Close(False)
                         Catch
                         End Try
@@ -1004,11 +996,7 @@ Public Class SolveHandler
                     End If
                     ' Revit will not close the active document, so the original model is activated
                     ' again before docSolve is closed.
-                    If doc.IsModelInCloud Then
-                        app.OpenAndActivateDocument(doc.GetCloudModelPath(), New OpenOptions(), False)
-                    Else
-                        app.OpenAndActivateDocument(doc.PathName)
-                    End If
+                    ProjectTools.ActivateDocument(app, doc)
                     ' IsWorkshared is read before Close because the Document object can no longer
                     ' be used once it is closed.
                     Dim wasWorkshared As Boolean = docSolve.IsWorkshared
